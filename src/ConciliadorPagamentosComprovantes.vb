@@ -177,7 +177,7 @@ Public Class ConciliadorPagamentosComprovantes
                         Else
                             ' Any parser exception is caught below and becomes the reason for
                             ' this document alone.
-                            Dim comp = Ler(caminho)
+                            Dim comp = LeitorComprovantePdf.Ler(caminho)
                             Dim cnpjPdf As String = New String((comp.Cnpj).Where(AddressOf Char.IsDigit).ToArray())
                             ' Precedência: leitura falhou > CNPJ trocado > número divergente > leitura OK.
                             If comp.NumeroDocumento = "" Then

@@ -79,8 +79,8 @@ Public Class FrmLogin
                                End If
                                AutorizacaoAcesso.Solicitar(email)
                                Dim r = Mensageria.ProcessarPendentes(Nothing)
-                               If r.Enviados = 0 Then
-                                   Throw New InvalidOperationException($"Falha no envio do e-mail: {If(String.IsNullOrEmpty(r.PrimeiroErro), "(sem detalhe)", r.PrimeiroErro)}" & vbCrLf & "Tente 'Reenviar codigo' em instantes.")
+                               If r.Ok = 0 Then
+                                   Throw New InvalidOperationException($"Falha no envio do e-mail: {If(String.IsNullOrEmpty(r.UltimoErro), "(sem detalhe)", r.UltimoErro)}" & vbCrLf & "Tente 'Reenviar codigo' em instantes.")
                                End If
                            End Sub)
 

@@ -21,7 +21,7 @@ End Class
 ''' <summary>
 '''  DADOS EXTRAÍDOS DO COMPROVANTE DE ARRECADAÇÃO
 ''' </summary>
-Public Class ComprovanteArrecadacao
+Public Class DadosComprovante
     Public NumeroDocumento As String = ""      ' "Número do Documento"
     Public Cnpj As String = ""                ' "CNPJ"
     Public Nome As String = ""                ' "Nome Empresarial/Pessoa Física"
@@ -31,15 +31,15 @@ Public Class ComprovanteArrecadacao
     Public Itens As New List(Of ItemComprovante)
 End Class
 
-Friend Module LeitorComprovantePdf
+Friend Module LeitorComprovante
 
     ' ============================================================
     ' Lê o texto do comprovante de arrecadação em PDF e extrai o
     ' cabeçalho e os itens da tabela.
     ' ============================================================
 
-    Public Function Ler(arquivoPdf As String) As ComprovanteArrecadacao
-        Dim r As New ComprovanteArrecadacao
+    Public Function Ler(arquivoPdf As String) As DadosComprovante
+        Dim r As New DadosComprovante
 
         ' ---- 1. Extrai o texto do PDF (todas as páginas) ----
         Dim sb As New System.Text.StringBuilder()
@@ -274,6 +274,14 @@ Friend Module LeitorComprovantePdf
             If s = "Total" OrElse s.EndsWith(" Total") OrElse s = "total" Then Return True
         Next
         Return False
+    End Function
+
+    ' SepararDenominacaoNumRef quebra a linha acima dos números ("0190 - DENOMINAÇÃO.NUMREF",
+    ' ou o código colado na denominação) em (código da receita, denominação, NumRef).
+    Private Function SepararDenominacaoNumRef(linha As String) As Tuple(Of String, String, String)
+        Dim m = Regex.Match(linha, "^(\d{4,6})\s*-?\s*(.*?)(?:\.(\S+))?$")
+        If Not m.Success Then Return Nothing
+        Return Tuple.Create(m.Groups(1).Value, m.Groups(2).Value.Trim(), m.Groups(3).Value)
     End Function
 
     ' ExtrairCodigos separa os códigos de endereçamento.

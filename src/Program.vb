@@ -6,7 +6,6 @@ Public Module Program
     Public Sub Main()
         ' Must run before any form is created; SetCompatibleTextRenderingDefault throws once a
         ' window exists.
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 

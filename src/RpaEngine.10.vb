@@ -363,6 +363,15 @@ Partial Public Class RpaEngine
         Return Nothing
     End Function
 
+    Private Enum StatusPedido
+        Pendente
+        Sucesso
+        Indisponivel
+        SessaoExpirada
+        ErroRede
+        Indefinido
+    End Enum
+
     Private Class PedidoDownload
         Public Property Id As Integer
         Public Property ParticaoId As Integer = 0
@@ -386,12 +395,6 @@ Partial Public Class RpaEngine
                 Return $"{Ano}-{Mes:00}"
             End If
         End Function
-    End Class
-
-    Private Class CompetenciaTotalizador
-        Public Property Id As Integer
-        Public Property Ano As Integer
-        Public Property Mes As Integer
     End Class
 
     Private Class CompetenciaItem

@@ -165,7 +165,7 @@ Partial Public Class RpaEngine
                 v = """" & v & """"
             End If
 
-            jar.Add(New Cookie(nome, v, path, dom))
+            jar.Add(New System.Net.Cookie(nome, v, path, dom))
 
             Return True
         Catch

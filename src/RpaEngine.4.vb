@@ -45,8 +45,9 @@ Partial Public Class RpaEngine
     Private ReadOnly _cbBotoes As Action
 
     ' ── Constantes de timeout ─────────────────────────────────────
-    ' T_LONGO (10s aguardar página/elemento pesado) e POLL_MS (intervalo
-    ' entre as tentativas dos loops de espera).
+    ' T_CURTO (5s elemento leve), T_LONGO (10s aguardar página/elemento pesado) e POLL_MS
+    ' (intervalo entre as tentativas dos loops de espera).
+    Private Const T_CURTO As Integer = 5
 
     ' ── Renovação automática de sessão ────────────────────────────────────────
     ' O sistema exibe periodicamente um modal "Mensagem de Expiração" com

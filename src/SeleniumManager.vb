@@ -247,7 +247,7 @@ Public Module SeleniumManager
         Dim mortos As Integer = 0
         For Each p In Process.GetProcessesByName("chromedriver")
             Try
-                p.Kill(True)
+                p.Kill()
                 p.WaitForExit(3000)
                 mortos += 1
             Catch
@@ -276,7 +276,7 @@ Public Module SeleniumManager
         If pid <= 0 Then Return
         Try
             Dim p = Process.GetProcessById(pid)
-            p.Kill(True)
+            p.Kill()
             p.WaitForExit(5000)
             L($"[OK] {nome}.exe (PID {pid}) encerrado.")
         Catch ex As ArgumentException
