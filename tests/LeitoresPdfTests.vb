@@ -1,6 +1,0 @@
-Public Class LeitoresPdfTests
-    <Fact>
-    Public Sub Placeholder()
-        Assert.True(True)
-    End Sub
-End Class
