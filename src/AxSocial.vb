@@ -2,6 +2,26 @@ Public Class AxSocial
 
     ' Label1 traz o CNPJ e Label2 a razão social, preenchidos pelo FrmPrincipal antes do Show.
 
+    ' Banco do cliente (ESOCIAL_WORKSPACE) e porta DevTools do Chrome desta sessão RPA.
+    Private _ws As WorkspaceManager.WorkspaceInfo
+    Private _porta As Integer
+
+    ''' <summary>CNPJ do Label1, só dígitos (as consultas comparam CNPJ=@CNPJ).</summary>
+    Private Function CnpjDigitos() As String
+        Return New String(Label1.Text.Where(AddressOf Char.IsDigit).ToArray())
+    End Function
+
+    Private Sub AxSocial_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        _ws = WorkspaceManager.BuscarWorkspace(CnpjDigitos())
+        If Not _ws.Encontrado Then
+            Log("[ERRO] " & _ws.MensagemErro)
+            MessageBox.Show(_ws.MensagemErro, "eSocial", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
+        _porta = RpaPortaManager.ObterPortaLivre()
+        Log($"Workspace {_ws.NomeBancoDados} — porta {_porta}.")
+    End Sub
+
     ''' <summary>Thread-safe.</summary>
     Private Sub Log(msg As String)
         If lstLog.InvokeRequired Then
