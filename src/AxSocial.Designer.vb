@@ -84,6 +84,13 @@ Partial Class AxSocial
         Button5.Text = "Voltar"
         Button5.UseVisualStyleBackColor = False
         ' 
+        ' btnFap / btnCancelarFap
+        ' 
+        btnFap = New Button() With {.Name = "btnFap", .Text = "FAP", .BackColor = Color.DarkGreen, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup, .Location = New Point(20, 661), .Size = New Size(169, 44), .TabIndex = 30, .UseVisualStyleBackColor = False}
+        btnCancelarFap = New Button() With {.Name = "btnCancelarFap", .Text = "Cancelar FAP", .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup, .Location = New Point(200, 661), .Size = New Size(169, 44), .TabIndex = 31, .UseVisualStyleBackColor = False}
+        TabPage1.Controls.Add(btnFap)
+        TabPage1.Controls.Add(btnCancelarFap)
+        ' 
         ' TabPage2
         ' 
         TabPage2.BackColor = Color.Black
@@ -131,4 +138,6 @@ Partial Class AxSocial
     Friend WithEvents Button5 As Button
     Friend WithEvents Label1 As Label
     Friend WithEvents Label2 As Label
+    Friend WithEvents btnFap As Button
+    Friend WithEvents btnCancelarFap As Button
 End Class

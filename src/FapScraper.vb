@@ -178,7 +178,7 @@ Public Class FapScraper
         ' running on this machine, and _anexado keeps that browser open at the end.
         If Porta > 0 Then
             RegistrarLog($"Conectando ao Chrome (porta {Porta})...")
-            _driver = New ChromeDriver(CriarOptions())
+            _driver = New ChromeDriver(Servico(), CriarOptions())
             ' Every wait in this class is an explicit polling loop. A non-zero implicit wait would
             ' make each FindElements that finds nothing block for the whole interval.
             _driver.Manage().Timeouts().ImplicitWait = TimeSpan.Zero
@@ -192,10 +192,15 @@ Public Class FapScraper
         Dim opt As New ChromeOptions()
         opt.AddArgument("--start-maximized")
         opt.AddArgument("--disable-notifications")
-        _driver = New ChromeDriver(opt)
+        _driver = New ChromeDriver(Servico(), opt)
         _driver.Manage().Timeouts().ImplicitWait = TimeSpan.Zero
         _anexado = False
     End Sub
+
+    ' No Linux o chromedriver é o do sistema (/usr/bin), achado sem download.
+    Private Shared Function Servico() As ChromeDriverService
+        Return If(Environment.OSVersion.Platform = PlatformID.Unix, ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver"), ChromeDriverService.CreateDefaultService())
+    End Function
 
     Private Function CriarOptions() As ChromeOptions
         Dim opt As New ChromeOptions()
@@ -369,14 +374,16 @@ Public Class FapScraper
     ' Lê o texto dos estabelecimentos visíveis no painel aberto do combo.
     ' =================================================================
     Private Function LerEstabelecimentosAbertos() As List(Of String)
-        ' The scan covers the whole document. Any visible element with at most three children
-        ' whose text holds eleven or more digits is collected, and duplicate texts are dropped.
+        ' The scan covers the items (.br-item) of the establishments combo only: over the whole
+        ' document it also took the combos, the result card and the messages as establishments.
+        ' Any visible item whose text holds eleven or more digits is collected, and duplicate
+        ' texts are dropped.
         ' Character 1 is the separator because the labels can contain commas, spaces and dashes.
         Dim lista As New List(Of String)
         Try
             Dim s As String = Convert.ToString(CType(_driver, IJavaScriptExecutor).ExecuteScript(
             "var out=[];" &
-            "var cands=document.querySelectorAll('li,div,span,a,p,td,[role=option]');" &
+            "var cands=document.querySelectorAll('#" & ID_EST_CONT & " .br-item');" &
             "for(var i=0;i<cands.length;i++){var e=cands[i]; " &
             "if(e.offsetParent===null) continue; " &
             " var t=(e.textContent||'').replace(/\s+/g,' ').trim(); " &
@@ -625,14 +632,15 @@ Public Class FapScraper
     End Function
 
     ' ============================================================
-    ' Localiza o MENOR elemento que contém os dígitos do estabelecimento
-    ' e sobe até o proprietário clicável (option/li/item).
+    ' Localiza, entre os itens do combo de estabelecimentos (na página toda
+    ' o primeiro achado era o contêiner do combo), o que contém os dígitos
+    ' do estabelecimento e sobe até o proprietário clicável (option/li/item).
     ' ============================================================
     Private Function AcharOpcaoPorDigitos(digitos As String) As IWebElement
         Try
             Dim r = CType(_driver, IJavaScriptExecutor).ExecuteScript(
                 "var d=arguments[0];" &
-                "var cands=document.querySelectorAll('li,div,span,a,p,td,[role=option]');" &
+                "var cands=document.querySelectorAll('#" & ID_EST_CONT & " .br-item');" &
                 "var leaf=null;" &
                 "for(var i=0;i<cands.length;i++){var e=cands[i]; " &
                 "if(e.offsetParent===null) continue; " &
@@ -1357,10 +1365,15 @@ Public Class FapScraper
     ' ========================================================================
     '  Consulta e resultado
     ' ========================================================================
+    ' Card na tela antes da consulta (o site o mantém até a resposta chegar).
+    Private _cardAnterior As String = ""
+
     Private Sub ClicarConsultar()
         ' A missing button throws after TimeoutPadraoSeg, and that is handled by the caller's
         ' per-establishment catch.
         Dim btn As IWebElement = AteElemento(TimeoutPadraoSeg, Function(d) AcharBotaoConsultar(d))
+        Dim card As IWebElement = _driver.FindElements(By.Id("grid-fap")).FirstOrDefault()
+        _cardAnterior = If(card Is Nothing, "", card.GetAttribute("outerHTML"))
         Rolar(btn)
         Clicar(btn)
     End Sub
@@ -1392,7 +1405,8 @@ Public Class FapScraper
     Private Function EsperarResultadoOuErro(estabEsperado As String) As Boolean
         ' A card is accepted only when the digits of its first span.label match the target by
         ' containment either way, so a card left over from the previous establishment is not
-        ' taken. If the target has no digits, any card is accepted.
+        ' taken; nor, until the timeout, the card shown before Consultar (the same establishment
+        ' in the previous vigência). If the target has no digits, any card is accepted.
         AguardarReady(TimeoutPadraoSeg)
         Dim digAlvo As String = SomenteDigitos(estabEsperado)
         Dim fim As DateTime = DateTime.Now.AddSeconds(TimeoutPadraoSeg)
@@ -1407,8 +1421,9 @@ Public Class FapScraper
                     Dim labs As ReadOnlyCollection(Of IWebElement) = grids(0).FindElements(By.CssSelector("span.label"))
                     If labs.Count > 0 Then
                         Dim cnpj As String = SomenteDigitos(labs(0).Text)
-                        If String.IsNullOrEmpty(digAlvo) OrElse
-                           cnpj.Contains(digAlvo) OrElse digAlvo.Contains(cnpj) Then
+                        If (String.IsNullOrEmpty(digAlvo) OrElse
+                           cnpj.Contains(digAlvo) OrElse digAlvo.Contains(cnpj)) AndAlso
+                           grids(0).GetAttribute("outerHTML") <> _cardAnterior Then
                             ' This is a short pause before the caller reads the card fields.
                             Threading.Thread.Sleep(200)
                             Return True
