@@ -27,7 +27,7 @@ Public Class FrmLogin
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs)
-        Abertura.Show()
+        FrmPrincipal.Show()
         Me.Close()
     End Sub
 
@@ -49,7 +49,7 @@ Public Class FrmLogin
             Me.EmailAutenticado = Me.txtEmail.Text
             Me.DialogResult = DialogResult.OK
             Program.UsuarioLogado = EmailAutenticado
-            Abertura.Show()
+            FrmPrincipal.Show()
             Me.Close()
         Else
             MessageBox.Show("Senha inválida.", "Acesso negado", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -110,7 +110,7 @@ Public Class FrmLogin
                     Me.EmailAutenticado = email.ToLowerInvariant()
                     Me.DialogResult = DialogResult.OK
                     Program.UsuarioLogado = Me.EmailAutenticado
-                    Abertura.Show()
+                    FrmPrincipal.Show()
                     Me.Close()
                 Case ResultadoValidacao.Expirado
                     Mensagem("Codigo expirado. Clique em 'Reenviar codigo'.", True)

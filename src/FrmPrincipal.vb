@@ -19,7 +19,7 @@ Public Class FrmPrincipal
         AxSocial.Label1.Text = empresa.Cnpj
         AxSocial.Label2.Text = empresa.RazaoSocial
         AxSocial.Show()
-        Close()
+        Hide()
 
     End Sub
 
@@ -31,7 +31,7 @@ Public Class FrmPrincipal
         ' This module receives only the CNPJ, not the company name.
         AxDCTFWeb.Label1.Text = empresa.Cnpj
         AxDCTFWeb.Show()
-        Close()
+        Hide()
     End Sub
 
     Private Sub Button4_Click(sender As Object, e As EventArgs) Handles Button4.Click
@@ -42,7 +42,7 @@ Public Class FrmPrincipal
         AxPERDComp.Label1.Text = empresa.Cnpj
         AxPERDComp.Label2.Text = empresa.RazaoSocial
         AxPERDComp.Show()
-        Close()
+        Hide()
     End Sub
 
     Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
@@ -53,7 +53,7 @@ Public Class FrmPrincipal
         AxPagamentos.Label1.Text = empresa.Cnpj
         AxPagamentos.Label2.Text = empresa.RazaoSocial
         AxPagamentos.Show()
-        Close()
+        Hide()
     End Sub
 
 End Class

@@ -7,7 +7,7 @@ Imports Microsoft.Data.SqlClient
 ''' </summary>
 Public NotInheritable Class Mensageria
 
-    Private Const ConnStr As String =
+    Friend Const ConnStr As String =
         "Data Source=203.0.113.10\sqlexpress,1433;Initial Catalog=FilaMensagensDb;" &
         "User ID=sa;Password=<DB_PASSWORD>;TrustServerCertificate=False;" &
         "Encrypt=False;Connect Timeout=15;"

@@ -31,7 +31,7 @@ Public Module Program
             UsuarioLogado = frm.EmailAutenticado
         End Using
 
-        Application.Run(New FrmPrincipal())
+        Application.Run(FrmPrincipal)
     End Sub
 
 End Module
