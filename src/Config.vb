@@ -49,16 +49,8 @@ Public NotInheritable Class Config
     Public Const SMTP_SENHA As String = "YOUR_SMTP_PASSWORD"
     Public Const SMTP_REMETENTE_NOME As String = "Robo.Mensageiro"
 
-    Public Shared ReadOnly Property SmtpHost As String
-        Get
-            Return SMTP_HOST
-        End Get
-    End Property
-    Public Shared ReadOnly Property SmtpPorta As Integer
-        Get
-            Return SMTP_PORTA
-        End Get
-    End Property
+    Public Shared Property SmtpHost As String = SMTP_HOST
+    Public Shared Property SmtpPorta As Integer = SMTP_PORTA
     Public Shared ReadOnly Property SmtpUsuario As String
         Get
             Return SMTP_USUARIO

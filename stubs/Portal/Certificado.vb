@@ -1,12 +1,12 @@
 ' Local test certificate for the portal stand-in: a CA of this machine and a server certificate for the
-' portal host names, made with openssl on first use. The start script trusts the CA (cert-sync).
+' portal host names (and the SMTP stand-in's host), made with openssl on first use. The start script trusts the CA (cert-sync).
 Imports System.Diagnostics
 
 Public Module Certificado
 
     Public ReadOnly Hosts As String() = {
         "www.esocial.gov.br", "login.esocial.gov.br", "dctfweb.cav.receita.fazenda.gov.br",
-        "www3.cav.receita.fazenda.gov.br", "fap-mps.dataprev.gov.br"}
+        "www3.cav.receita.fazenda.gov.br", "fap-mps.dataprev.gov.br", "email-ssl.com.br"}
 
     ''' <summary>Devolve o caminho do server.pfx na pasta, gerando CA e certificado se faltarem.</summary>
     Public Function Garantir(pasta As String) As String
