@@ -458,6 +458,8 @@ Friend Class Tradutor
         Dim m = ex.Message.Replace("SQLite error" & vbLf, "").Replace("SQLite error", "").Trim()
         Dim tabela = Regex.Match(m, "no such table: (?:main\.)?(\S+)")
         If tabela.Success Then Return $"Invalid object name '{tabela.Groups(1).Value}'."
+        Dim tamanho = Regex.Match(m, "CHECK constraint failed: " & PrefixoTamanho & "(\S+)")
+        If tamanho.Success Then Return $"String or binary data would be truncated in column '{tamanho.Groups(1).Value}'."
         Return m
     End Function
 
@@ -628,9 +630,85 @@ Friend Class Tradutor
             tipo = "INTEGER"
             pecas(idxPk) = "PRIMARY KEY AUTOINCREMENT"
         End If
-        Dim colacao = If(tipo.Contains("CHAR") OrElse tipo.Contains("TEXT"), " COLLATE NOCASE", "")
-        Return $"{nome} {tipo}{colacao} {String.Join(" ", pecas)}".TrimEnd()
+        Return $"{nome} {TipoColuna(nome, tipo)} {String.Join(" ", pecas)}".TrimEnd()
     End Function
+
+    ''' <summary>The type, with text compared without case (SQL Server's default collation) and a
+    ''' check that refuses text longer than the declared size, as SQL Server does.</summary>
+    Private Shared Function TipoColuna(nome As String, tipo As String) As String
+        Dim r = tipo
+        If tipo.Contains("CHAR") OrElse tipo.Contains("TEXT") Then r &= " COLLATE NOCASE"
+        Dim m = Regex.Match(tipo, "^N?(VAR)?CHAR\((\d+)\)$")
+        If m.Success Then r &= $" CONSTRAINT {Aspas(PrefixoTamanho & nome.Trim(""""c))} CHECK (length(rtrim({nome})) <= {m.Groups(2).Value})"
+        Return r
+    End Function
+
+    Private Const PrefixoTamanho As String = "sr_tamanho_"
+
+    ''' <summary>Tokens back to text, with no blanks inside parentheses, so types read as written: NVARCHAR(-1).</summary>
+    Private Shared Function Juntar(toks As IEnumerable(Of Tok)) As String
+        Dim sb As New Text.StringBuilder()
+        Dim ant As Tok = Nothing, antAnt As Tok = Nothing
+        For Each k In toks
+            Dim colado = ant Is Nothing OrElse k.S(")") OrElse k.S(",") OrElse k.S("(") OrElse ant.S("(") OrElse
+                         (ant.S("-") AndAlso antAnt IsNot Nothing AndAlso (antAnt.S("(") OrElse antAnt.S(",")))
+            If Not colado Then sb.Append(" "c)
+            sb.Append(k.Sqlite())
+            antAnt = ant
+            ant = k
+        Next
+        Return sb.ToString()
+    End Function
+
+    ''' <summary>ALTER TABLE t ALTER COLUMN c type: SQLite keeps no sizes in the rows, so only the
+    ''' declared type (and its size check) changes, in the table's stored definition.</summary>
+    Private Sub AlterarColuna(tabela As String, def As List(Of Tok))
+        Dim sql As String = Nothing, nomeReal As String = Nothing
+        Using cmd As New SqliteCommand("SELECT sql, name FROM sqlite_master WHERE type = 'table' AND lower(name) = lower(@n)", _conn)
+            If _tx IsNot Nothing Then cmd.Transaction = _tx
+            cmd.Parameters.Add(New SqliteParameter("@n", SemDbo(tabela)))
+            Using rd = cmd.ExecuteReader()
+                If rd.Read() Then sql = rd.GetString(0) : nomeReal = rd.GetString(1)
+            End Using
+        End Using
+        If sql Is Nothing Then Throw Erro($"Cannot find the object ""{tabela}"" because it does not exist or you do not have permissions.")
+        Dim t = Lexar(sql)
+        Dim abre = t.FindIndex(Function(x) x.S("("))
+        Dim elementos = Dividir(t, abre + 1, Fechar(t, abre))
+        Dim e = elementos.FirstOrDefault(Function(x) x(0).EhNome AndAlso String.Equals(x(0).Valor, def(0).Valor, StringComparison.OrdinalIgnoreCase))
+        If e Is Nothing Then Throw Erro($"Cannot find the column ""{def(0).Valor}"" in table ""{tabela}"".")
+        ' The new type comes as Coluna writes it; the column keeps its other constraints.
+        Dim novo = Lexar(Coluna(def.TakeWhile(Function(x) Not x.E("NULL", "NOT")).ToList()))
+        Dim resto As New List(Of Tok)()
+        Dim j = 2
+        If j < e.Count AndAlso e(j).S("(") Then j = Fechar(e, j) + 1
+        While j < e.Count
+            If e(j).E("COLLATE") OrElse (e(j).E("NOT") AndAlso j + 1 < e.Count AndAlso e(j + 1).E("NULL")) Then
+                j += 2
+            ElseIf e(j).E("NULL") Then
+                j += 1
+            ElseIf e(j).E("CONSTRAINT") AndAlso e(j + 1).Valor.StartsWith(PrefixoTamanho) Then
+                j = Fechar(e, j + 3) + 1
+            Else
+                resto.Add(e(j))
+                j += 1
+            End If
+        End While
+        Dim nulos = If(def.Any(Function(x) x.E("NOT")), Lexar("NOT NULL"), New List(Of Tok)())
+        Dim partes = elementos.Select(Function(x) Juntar(If(x Is e, novo.Concat(nulos).Concat(resto), x)))
+        Dim versao = Convert.ToInt64(Consultar("PRAGMA schema_version").Linhas(0)(0))
+        Atomico(Sub()
+                    Direto("PRAGMA writable_schema = ON")
+                    Using cmd As New SqliteCommand("UPDATE sqlite_master SET sql = @s WHERE type = 'table' AND name = @n", _conn)
+                        If _tx IsNot Nothing Then cmd.Transaction = _tx
+                        cmd.Parameters.Add(New SqliteParameter("@s", $"CREATE TABLE {Aspas(nomeReal)} ({String.Join(", ", partes)})"))
+                        cmd.Parameters.Add(New SqliteParameter("@n", nomeReal))
+                        cmd.ExecuteNonQuery()
+                    End Using
+                    Direto($"PRAGMA schema_version = {versao + 1}")
+                    Direto("PRAGMA writable_schema = OFF")
+                End Sub)
+    End Sub
 
     Private Sub AlterarTabela(t As List(Of Tok))
         If t.Count < 4 OrElse Not t(1).E("TABLE") Then Throw Erro("ALTER statement not supported by the SQL stand-in.")
@@ -642,9 +720,7 @@ Friend Class Tradutor
                 Rodar($"ALTER TABLE {Aspas(nome)} ADD COLUMN {Coluna(e)}", False)
             Next
         ElseIf i + 2 < t.Count AndAlso t(i).E("ALTER") AndAlso t(i + 1).E("COLUMN") Then
-            ' SQLite does not enforce lengths or types, so changing a column's type has nothing to
-            ' change in the stored rows; only the column's existence is checked.
-            If ColLength(nome, t(i + 2).Valor) = "NULL" Then Throw Erro($"Cannot find the object ""{nome}"" or column ""{t(i + 2).Valor}"".")
+            AlterarColuna(nome, t.Skip(i + 2).ToList())
         Else
             Throw Erro("ALTER TABLE form not supported by the SQL stand-in.")
         End If
