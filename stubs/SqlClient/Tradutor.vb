@@ -532,8 +532,12 @@ Friend Class Tradutor
                 Return If(escala.Success, Math.Round(d, CInt(escala.Groups(1).Value), MidpointRounding.AwayFromZero), d)
             ElseIf tipo Is GetType(Integer) OrElse tipo Is GetType(Long) OrElse tipo Is GetType(Boolean) OrElse tipo Is GetType(Double) Then
                 If Not TypeOf v Is String Then Return Convert.ChangeType(v, tipo, CultureInfo.InvariantCulture)
-            ElseIf tipo Is Nothing AndAlso TypeOf v Is String AndAlso Regex.IsMatch(CStr(v), "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3}$") Then
-                Return LerData(CStr(v)).Value
+            ElseIf tipo Is Nothing Then
+                ' An expression: its numbers here come from INT and DECIMAL values, its dates from
+                ' the text form Funcoes writes.
+                If TypeOf v Is String AndAlso Regex.IsMatch(CStr(v), "^\d{4}-\d\d-\d\d \d\d:\d\d:\d\d\.\d{3}$") Then Return LerData(CStr(v)).Value
+                If TypeOf v Is Double Then Return CDec(CDbl(v))
+                If TypeOf v Is Long AndAlso CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue Then Return CInt(CLng(v))
             End If
         Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
         End Try

@@ -27,7 +27,7 @@ Module Program
             End Select
             i += 1
         End While
-        If valorAusente(catalogo, arquivos, consulta) Then
+        If ValorAusente(catalogo, arquivos, consulta) Then
             Console.Error.WriteLine("uso: sqlcmd -d CATALOGO (-i ARQUIVO.sql ... | -Q ""COMANDO"")")
             Return 2
         End If
@@ -59,7 +59,7 @@ Module Program
         Return 0
     End Function
 
-    Private Function valorAusente(catalogo As String, arquivos As List(Of String), consulta As String) As Boolean
+    Private Function ValorAusente(catalogo As String, arquivos As List(Of String), consulta As String) As Boolean
         Return catalogo Is Nothing OrElse arquivos.Contains(Nothing) OrElse (arquivos.Count = 0 AndAlso consulta Is Nothing)
     End Function
 
