@@ -470,7 +470,9 @@ Friend Class Tradutor
             Using cmd = NovoComando(sql)
                 Using rd = cmd.ExecuteReader()
                     For c = 0 To rd.FieldCount - 1
-                        r.Nomes.Add(rd.GetName(c))
+                        ' SQLite names an expression without alias by its text; SqlClient gives "".
+                        Dim nome = rd.GetName(c)
+                        r.Nomes.Add(If(Regex.IsMatch(nome, "^\w+$") OrElse sql.Contains(Aspas(nome)), nome, ""))
                         r.TiposSql.Add(If(rd.GetDataTypeName(c), "").ToUpperInvariant())
                     Next
                     While rd.Read()
