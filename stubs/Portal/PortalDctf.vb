@@ -51,7 +51,8 @@ Public Class PortalDctf
         Dim ultimo = New Date(Date.Today.Year, Date.Today.Month, 1).AddMonths(-1)
         ' Most recent first, companies interleaved as the portal lists by transmission date.
         For m = 0 To 7
-            For Each e In empresas.Where(Function(x) x.Meses > m)
+            Dim mes = m
+            For Each e In empresas.Where(Function(x) x.Meses > mes)
                 Dim pa = ultimo.AddMonths(-m)
                 Dim dec As New Declaracao With {
                     .Codigo = codigo, .Ni = e.Ni, .Nome = e.Nome, .Periodo = pa.ToString("MM/yyyy"),
