@@ -24,6 +24,11 @@ Partial Class AxPERDComp
         Label1 = New Label()
         Label2 = New Label()
         Button5 = New Button()
+        Button1 = New Button()
+        Button2 = New Button()
+        Button3 = New Button()
+        Button4 = New Button()
+        Button6 = New Button()
         TabPage2 = New TabPage()
         lstLog = New ListBox()
         TabControl1.SuspendLayout()
@@ -47,6 +52,11 @@ Partial Class AxPERDComp
         TabPage1.Controls.Add(Label1)
         TabPage1.Controls.Add(Label2)
         TabPage1.Controls.Add(Button5)
+        TabPage1.Controls.Add(Button1)
+        TabPage1.Controls.Add(Button2)
+        TabPage1.Controls.Add(Button3)
+        TabPage1.Controls.Add(Button4)
+        TabPage1.Controls.Add(Button6)
         TabPage1.Location = New Point(4, 29)
         TabPage1.Name = "TabPage1"
         TabPage1.Padding = New Padding(3)
@@ -83,6 +93,51 @@ Partial Class AxPERDComp
         Button5.TabIndex = 14
         Button5.Text = "Voltar"
         Button5.UseVisualStyleBackColor = False
+        ' 
+        ' Button1
+        ' 
+        Button1.Location = New Point(20, 110)
+        Button1.Name = "Button1"
+        Button1.Size = New Size(169, 44)
+        Button1.TabIndex = 1
+        Button1.Text = "Passo 1"
+        Button1.UseVisualStyleBackColor = True
+        ' 
+        ' Button2
+        ' 
+        Button2.Location = New Point(20, 170)
+        Button2.Name = "Button2"
+        Button2.Size = New Size(169, 44)
+        Button2.TabIndex = 2
+        Button2.Text = "Prosseguir"
+        Button2.UseVisualStyleBackColor = True
+        ' 
+        ' Button3
+        ' 
+        Button3.Location = New Point(20, 230)
+        Button3.Name = "Button3"
+        Button3.Size = New Size(169, 44)
+        Button3.TabIndex = 3
+        Button3.Text = "Cancelar"
+        Button3.UseVisualStyleBackColor = True
+        ' 
+        ' Button4
+        ' 
+        Button4.Location = New Point(20, 290)
+        Button4.Name = "Button4"
+        Button4.Size = New Size(169, 44)
+        Button4.TabIndex = 4
+        Button4.Text = "Importar PDFs"
+        Button4.UseVisualStyleBackColor = True
+        ' 
+        ' Button6
+        ' 
+        Button6.Location = New Point(20, 350)
+        Button6.Name = "Button6"
+        Button6.Size = New Size(169, 44)
+        Button6.TabIndex = 5
+        Button6.Text = "Gerar Excel"
+        Button6.UseVisualStyleBackColor = True
         ' 
         ' TabPage2
         ' 
@@ -129,6 +184,11 @@ Partial Class AxPERDComp
     Friend WithEvents TabPage2 As TabPage
     Friend WithEvents lstLog As ListBox
     Friend WithEvents Button5 As Button
+    Friend WithEvents Button1 As Button
+    Friend WithEvents Button2 As Button
+    Friend WithEvents Button3 As Button
+    Friend WithEvents Button4 As Button
+    Friend WithEvents Button6 As Button
     Friend WithEvents Label1 As Label
     Friend WithEvents Label2 As Label
 End Class

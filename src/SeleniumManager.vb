@@ -14,7 +14,8 @@ Public Module SeleniumManager
 
     Private ReadOnly _caminhosChrome As String() = {
         "C:\Program Files\Google\Chrome\Application\chrome.exe",
-        "C:\Program Files (x86)\Google\Chrome\Application\chrome.exe"
+        "C:\Program Files (x86)\Google\Chrome\Application\chrome.exe",
+        "/usr/bin/chromium"
     }
 
     Private _driver As ChromeDriver = Nothing
@@ -148,7 +149,8 @@ Public Module SeleniumManager
             ' driver's process.
             Dim antes = PidsChromedriver()
 
-            _service = ChromeDriverService.CreateDefaultService()
+            ' On Linux the distribution's chromedriver is used, found without the network.
+            _service = If(IO.File.Exists("/usr/bin/chromedriver"), ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver"), ChromeDriverService.CreateDefaultService())
             _service.HideCommandPromptWindow = True
 
             ' Each WebDriver command may wait up to 120 seconds.

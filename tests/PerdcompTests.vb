@@ -1,0 +1,91 @@
+Imports OpenQA.Selenium.Chrome
+Imports Portal
+
+''' <summary>R2 once against the PER/DCOMP part of the portal stand-in; R3/R4 use what it saved.</summary>
+Public Class PerdcompExecucao
+    Implements IDisposable
+
+    Public Const CNPJ As String = "11222333000181"
+    Public Parte As PortalPerdcomp
+    Public ReadOnly Pc As PortalChromium
+    Public ReadOnly Logs As New List(Of String)
+    Public ReadOnly Registros As List(Of RegistroPERDCOMP)
+
+    Public Sub New()
+        Pc = Iniciar(Parte)
+        Registros = Rodar(Pc, Logs, Nothing)
+    End Sub
+
+    Public ReadOnly Property PastaRecibos As String
+        Get
+            Return Path.Combine(Pc.Pasta, "eCac_PERDCOMP" & CNPJ)
+        End Get
+    End Property
+
+    Public Shared Function Iniciar(ByRef parte As PortalPerdcomp) As PortalChromium
+        Dim p As PortalPerdcomp = Nothing
+        Dim pc As New PortalChromium(Sub(srv) p = PortalPerdcomp.Registrar(srv, New Dictionary(Of String, String) From {{"cnpj", CNPJ}}),
+                                     $"https://{PortalPerdcomp.Host}/perdcomp-web/")
+        parte = p
+        Return pc
+    End Function
+
+    ''' <summary>ProcessarTodoGrid on a driver attached to the test's Chromium; aoLogar sees each log line.</summary>
+    Public Shared Function Rodar(pc As PortalChromium, logs As List(Of String), aoLogar As Action(Of ProcessadorPERDCOMP, String)) As List(Of RegistroPERDCOMP)
+        Using driver As New ChromeDriver(ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver"),
+                                         New ChromeOptions With {.DebuggerAddress = $"127.0.0.1:{pc.PortaDebug}"})
+            Dim proc As New ProcessadorPERDCOMP()
+            AddHandler proc.LogEvent, Sub(m)
+                                          logs.Add(m)
+                                          aoLogar?.Invoke(proc, m)
+                                      End Sub
+            Return proc.ProcessarTodoGrid(driver, pc.Pasta, CNPJ)
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Pc.Dispose()
+    End Sub
+End Class
+
+Public Class PerdcompTests
+    Implements IClassFixture(Of PerdcompExecucao)
+
+    Private ReadOnly _x As PerdcompExecucao
+
+    Public Sub New(x As PerdcompExecucao)
+        _x = x
+    End Sub
+
+    <Fact>
+    Public Sub R2_MapeiaAsDuasPaginasGravaRecibosECsvEPulaOReciboQueAApiNaoTem()
+        Dim docs = _x.Parte.Documentos
+        Assert.True(docs.Count > PortalPerdcomp.POR_PAGINA)
+        Assert.Equal(docs.Select(Function(d) d.Numero), _x.Registros.Select(Function(r) r.NumeroPERDCOMP))
+        ' The document sent today has no copy yet: logged with the 404 and left without a receipt.
+        Dim hoje = _x.Registros.Single(Function(r) r.Tipo = "E")
+        Assert.False(hoje.ReciboDownloaded)
+        Assert.Contains(_x.Logs, Function(l) l.Contains("✘ " & hoje.NumeroPERDCOMP & " — API status 404"))
+        Dim pdfs = Directory.GetFiles(_x.PastaRecibos, "*.pdf")
+        Assert.Equal(docs.Count - 1, pdfs.Length)
+        Assert.All(_x.Registros.Where(Function(r) r.Tipo = "R"), Sub(r) Assert.True(r.ReciboDownloaded AndAlso File.Exists(r.ArquivoRecibo)))
+        Dim csv = File.ReadAllLines(Directory.GetFiles(_x.PastaRecibos, "PERDCOMP_*.csv").Single())
+        Assert.Equal(docs.Count + 1, csv.Length)
+        Assert.StartsWith($"""R"";""{docs(1).Data:dd\/MM\/yyyy}"";""{docs(1).Numero}""", csv(2))
+    End Sub
+
+    <Fact>
+    Public Sub R2_CancelarParaEntrePaginasESemBaixar()
+        Dim parte As PortalPerdcomp = Nothing
+        Dim logs As New List(Of String)
+        Using pc = PerdcompExecucao.Iniciar(parte)
+            Dim regs = PerdcompExecucao.Rodar(pc, logs, Sub(proc, m) If m.Contains("  • ") Then proc.Cancelar())
+            Assert.Equal(PortalPerdcomp.POR_PAGINA, regs.Count)
+            Assert.All(regs, Sub(r) Assert.False(r.ReciboDownloaded))
+            Dim pasta = Path.Combine(pc.Pasta, "eCac_PERDCOMP" & PerdcompExecucao.CNPJ)
+            Assert.Empty(Directory.GetFiles(pasta, "*.pdf"))
+            Assert.Equal(regs.Count + 1, File.ReadAllLines(Directory.GetFiles(pasta, "PERDCOMP_*.csv").Single()).Length)
+        End Using
+    End Sub
+
+End Class
