@@ -19,10 +19,10 @@ Public Class PortalPerdcomp
     Public ReadOnly Nome As String
     Public ReadOnly Documentos As New List(Of DocumentoPerdcomp)
 
-    ''' <summary>Registers the part on the server (needs --cnpj) and returns it.</summary>
+    ''' <summary>Options: cnpj (company signed in, default as the other parts), nome (its name).</summary>
     Public Shared Function Registrar(srv As Servidor, op As Dictionary(Of String, String)) As PortalPerdcomp
-        If Not op.ContainsKey("cnpj") Then Return Nothing
-        Dim p As New PortalPerdcomp(op("cnpj"), If(op.ContainsKey("nome"), op("nome"), ""))
+        Dim v As String = Nothing
+        Dim p As New PortalPerdcomp(If(op.TryGetValue("cnpj", v), v, "11222333000181"), If(op.TryGetValue("nome", v), v, ""))
         srv.Registrar(Host, AddressOf p.Atender)
         Return p
     End Function
