@@ -48,9 +48,9 @@ Friend Module LeitorComprovante
                 sb.AppendLine(ContentOrderTextExtractor.GetText(pagina))
             Next
         End Using
-        ' The text is cut on the CR LF pair that AppendLine adds on Windows. Every later step
-        ' reads this array line by line.
-        Dim linhas() = sb.ToString().Split(vbCrLf)
+        ' AppendLine (here and in the extractor) writes the platform newline; it is brought to LF
+        ' and the text cut there. Every later step reads this array line by line.
+        Dim linhas() = sb.ToString().Replace(vbCrLf, vbLf).Split(ControlChars.Lf)
         ' ---- 2. Localiza os marcadores de CABEÇALHO e pega o valor da
         '          mesma linha; para os campos que o PDF quebra em 2 linhas
         '          (CNPJ e Número de Autenticação) cai na linha de baixo. ----
@@ -151,9 +151,8 @@ Friend Module LeitorComprovante
                 While toks.Count < 4
                     toks.Add("0,00")
                 End While
-                ' After padding nT is at least 4, so Multa, Juros and Total are always taken,
-                ' counted from the end. Principal is taken only with five or more tokens, and
-                ' tokens above the last four are never read.
+                ' After padding nT is at least 4, so Principal, Multa, Juros and Total are always
+                ' taken, counted from the end; tokens above the last four are never read.
                 Dim nT = toks.Count
                 ' j is the line above the denomination line. It feeds Enderecamento and the
                 ' month/year test below.
@@ -165,7 +164,7 @@ Friend Module LeitorComprovante
                 Dim vMulta As Decimal? = Nothing
                 Dim vJurosEncar As Decimal? = Nothing
                 Dim vTotal As Decimal? = Nothing
-                If nT > 4 Then vPrin = ConvValor(toks(nT - 4))
+                If nT >= 4 Then vPrin = ConvValor(toks(nT - 4))
                 If nT > 3 Then vMulta = ConvValor(toks(nT - 3))
                 If nT > 2 Then vJurosEncar = ConvValor(toks(nT - 2))
                 If nT > 1 Then vTotal = ConvValor(toks(nT - 1))
