@@ -24,6 +24,10 @@ Partial Class AxPagamentos
         Label1 = New Label()
         Label2 = New Label()
         Button5 = New Button()
+        Button1 = New Button()
+        Button2 = New Button()
+        Button3 = New Button()
+        chkReparar = New CheckBox()
         TabPage2 = New TabPage()
         lstLog = New ListBox()
         TabControl1.SuspendLayout()
@@ -47,6 +51,10 @@ Partial Class AxPagamentos
         TabPage1.Controls.Add(Label1)
         TabPage1.Controls.Add(Label2)
         TabPage1.Controls.Add(Button5)
+        TabPage1.Controls.Add(Button1)
+        TabPage1.Controls.Add(Button2)
+        TabPage1.Controls.Add(Button3)
+        TabPage1.Controls.Add(chkReparar)
         TabPage1.Location = New Point(4, 29)
         TabPage1.Name = "TabPage1"
         TabPage1.Padding = New Padding(3)
@@ -83,6 +91,43 @@ Partial Class AxPagamentos
         Button5.TabIndex = 14
         Button5.Text = "Voltar"
         Button5.UseVisualStyleBackColor = False
+        ' 
+        ' Button1
+        ' 
+        Button1.Location = New Point(20, 110)
+        Button1.Name = "Button1"
+        Button1.Size = New Size(280, 40)
+        Button1.TabIndex = 0
+        Button1.Text = "Importar comprovantes (PDF)"
+        Button1.UseVisualStyleBackColor = True
+        ' 
+        ' Button2
+        ' 
+        Button2.Location = New Point(20, 165)
+        Button2.Name = "Button2"
+        Button2.Size = New Size(280, 40)
+        Button2.TabIndex = 1
+        Button2.Text = "Gerar Excel"
+        Button2.UseVisualStyleBackColor = True
+        ' 
+        ' Button3
+        ' 
+        Button3.Location = New Point(20, 220)
+        Button3.Name = "Button3"
+        Button3.Size = New Size(280, 40)
+        Button3.TabIndex = 2
+        Button3.Text = "Conciliar pagamentos"
+        Button3.UseVisualStyleBackColor = True
+        ' 
+        ' chkReparar
+        ' 
+        chkReparar.AutoSize = True
+        chkReparar.ForeColor = Color.White
+        chkReparar.Location = New Point(320, 229)
+        chkReparar.Name = "chkReparar"
+        chkReparar.TabIndex = 3
+        chkReparar.Text = "Reparar pagamentos faltantes"
+        chkReparar.UseVisualStyleBackColor = True
         ' 
         ' TabPage2
         ' 
@@ -131,4 +176,8 @@ Partial Class AxPagamentos
     Friend WithEvents Button5 As Button
     Friend WithEvents Label1 As Label
     Friend WithEvents Label2 As Label
+    Friend WithEvents Button1 As Button
+    Friend WithEvents Button2 As Button
+    Friend WithEvents Button3 As Button
+    Friend WithEvents chkReparar As CheckBox
 End Class
