@@ -37,7 +37,7 @@ Public Class SqlStandInTests
     End Function
 
     ''' <summary>Applies src/schema.sql, batch by batch, as sqlcmd does.</summary>
-    Private Shared Sub AplicarSchema(catalogo As String)
+    Friend Shared Sub AplicarSchema(catalogo As String)
         Dim texto = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema.sql"))
         For Each lote In Text.RegularExpressions.Regex.Split(texto, "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
             If lote.Trim() <> "" Then Rodar(catalogo, lote)
