@@ -26,7 +26,8 @@ Partial Public Class RpaEngine
             "C:\Program Files\Google\Chrome\Application\chrome.exe",
             "C:\Program Files (x86)\Google\Chrome\Application\chrome.exe",
             IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
-                            "Google\Chrome\Application\chrome.exe")
+                            "Google\Chrome\Application\chrome.exe"),
+            "/usr/bin/chromium"
         }
         For Each c In candidatos
             If IO.File.Exists(c) Then Return c

@@ -7,12 +7,12 @@ Public Module WorkspaceManager
     '------------------------------------------------------------------------------------------
     ' String de conexão do banco central
     '------------------------------------------------------------------------------------------
-    Public Property ConnStringCentral As String =
-        "Data Source=203.0.113.10\sqlexpress,1433;" &
-        "Initial Catalog=BancoCentral;" &
-        "User ID=sa;" &
-        "Password=<PASSWORD>;" &
-        "TrustServerCertificate=False;Encrypt=True;Connect Timeout=15;"
+    ' E o mesmo banco central de Config (robo.config.json), onde tambem fica Ax_Acesso.
+    Public ReadOnly Property ConnStringCentral As String
+        Get
+            Return Config.ConnStringCentral
+        End Get
+    End Property
     ' Resultado da busca de workspace
     Public Class WorkspaceInfo
         Public Property Encontrado As Boolean = False

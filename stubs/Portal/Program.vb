@@ -10,6 +10,7 @@ Module Program
         Dim pasta = If(op.ContainsKey("pasta"), op("pasta"), Path.Combine(Path.GetTempPath(), "portal-local"))
         Dim srv As New Servidor(If(op.ContainsKey("porta"), CInt(op("porta")), 443), Certificado.Garantir(pasta))
         ' Parts of the portal (one line each):
+        PortalESocial.Registrar(srv, op)
         srv.Iniciar()
         Console.WriteLine($"Portal stand-in on 127.0.0.1:{srv.Porta} ({String.Join(", ", Certificado.Hosts)})")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
