@@ -8,10 +8,13 @@ Public Module WorkspaceManager
     ' String de conexão do banco central
     '------------------------------------------------------------------------------------------
     ' E o mesmo banco central de Config (robo.config.json), onde tambem fica Ax_Acesso.
-    Public ReadOnly Property ConnStringCentral As String
+    Public Property ConnStringCentral As String
         Get
             Return Config.ConnStringCentral
         End Get
+        Set(value As String)
+            Config.ConnStringCentral = value
+        End Set
     End Property
     ' Resultado da busca de workspace
     Public Class WorkspaceInfo
