@@ -32,9 +32,9 @@ Public Class ESocialTests
         Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
     End Sub
 
-    Private Function Portal(Optional cnpjPortal As String = CNPJ) As PortalChromium
+    Private Function Portal(Optional cnpjPortal As String = CNPJ, Optional url As String = "https://www.esocial.gov.br/portal/Home") As PortalChromium
         Return New PortalChromium(Sub(srv) PortalESocial.Registrar(srv, New Dictionary(Of String, String) From {
-                                      {"cnpj", cnpjPortal}, {"inicio", Mes1.ToString("MM/yyyy")}}), "https://www.esocial.gov.br/portal/Home")
+                                      {"cnpj", cnpjPortal}, {"inicio", Mes1.ToString("MM/yyyy")}}), url)
     End Function
 
     Private Function NovoRobo(pc As PortalChromium) As RpaEngine
@@ -74,6 +74,17 @@ Public Class ESocialTests
         Dim c = robo.RPAConsultaSolicitacoes()
         Assert.True(c.Sucesso, c.MensagemErro)
         Assert.Equal(2, c.TotalCapturados)
+    End Sub
+
+    ''' <summary>Signed in as another employer, the robot takes the company's profile as its attorney; the jobs then run.</summary>
+    <Fact>
+    Public Sub E2_PreencherCNPJ_TrocaParaOPerfilDaEmpresa()
+        Using pc = Portal("44555666000199," & CNPJ, "https://login.esocial.gov.br/Login.aspx")
+            Dim robo = NovoRobo(pc)
+            robo.PreencherCNPJNoPortal()
+            Dim r = robo.RPAResumoFolha()
+            Assert.True(r.Sucesso, r.MensagemErro)
+        End Using
     End Sub
 
     <Fact>
