@@ -2,7 +2,7 @@
 -- Apply each part to the catalog named above it (sqlcmd, or stubs/SqlCmd with the SQL stand-in).
 -- Every part is guarded, so the whole file can also be applied to any catalog more than once.
 
--- Central catalog (WorkspaceManager.ConnStringCentral: BancoCentral): one row per client company.
+-- Central catalog (Config.ConnStringCentral, robo.config.json; default eSocial): one row per client company.
 -- SIGLA names the client's own catalog, SIGLA + '_DB'.
 IF OBJECT_ID('dbo.ESOCIAL_WORKSPACE','U') IS NULL
 CREATE TABLE dbo.ESOCIAL_WORKSPACE (
