@@ -12,6 +12,7 @@ Module Program
         ' Parts of the portal (one line each):
         PortalDctf.Registrar(srv, op)
         PortalPerdcomp.Registrar(srv, op)
+        PortalESocial.Registrar(srv, op)
         srv.Iniciar()
         Console.WriteLine($"Portal stand-in on 127.0.0.1:{srv.Porta} ({String.Join(", ", Certificado.Hosts)})")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
