@@ -84,6 +84,14 @@ Partial Class AxSocial
         Button5.Text = "Voltar"
         Button5.UseVisualStyleBackColor = False
         ' 
+        ' btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador (E4, E5, E10)
+        ' 
+        btnVigencias = New Button() With {.Name = "btnVigencias", .Text = "Vigências", .Location = New Point(992, 461), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        btnParticoes = New Button() With {.Name = "btnParticoes", .Text = "Partições", .Location = New Point(992, 511), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        btnDashboard = New Button() With {.Name = "btnDashboard", .Text = "Dashboard", .Location = New Point(992, 561), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        btnDashboardNavegador = New Button() With {.Name = "btnDashboardNavegador", .Text = "Dashboard no navegador", .Location = New Point(992, 611), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        TabPage1.Controls.AddRange({btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador})
+        ' 
         ' TabPage2
         ' 
         TabPage2.BackColor = Color.Black
@@ -131,4 +139,5 @@ Partial Class AxSocial
     Friend WithEvents Button5 As Button
     Friend WithEvents Label1 As Label
     Friend WithEvents Label2 As Label
+    Friend WithEvents btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador As Button
 End Class

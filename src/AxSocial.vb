@@ -32,6 +32,41 @@ Public Class AxSocial
         lstLog.TopIndex = lstLog.Items.Count - 1
     End Sub
 
+#Region "Vigências, partições e dashboard"
+
+    ''' <summary>Banco do cliente encontrado no Load; senão avisa e devolve False.</summary>
+    Private Function TemWorkspace() As Boolean
+        If _ws.Encontrado Then Return True
+        MessageBox.Show(_ws.MensagemErro, "eSocial", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+        Return False
+    End Function
+
+    Private Sub btnVigencias_Click(sender As Object, e As EventArgs) Handles btnVigencias.Click
+        If Not TemWorkspace() Then Return
+        FrmVigencias.Label2.Text = CnpjDigitos()
+        FrmVigencias.Label3.Text = _ws.NomeBancoDados
+        FrmVigencias.Show()
+    End Sub
+
+    Private Sub btnParticoes_Click(sender As Object, e As EventArgs) Handles btnParticoes.Click
+        If Not TemWorkspace() Then Return
+        Using f As New FrmParticaoSolicitacao(_ws.ConnStringCliente, CnpjDigitos(), Label2.Text)
+            f.ShowDialog(Me)
+        End Using
+    End Sub
+
+    Private Sub btnDashboard_Click(sender As Object, e As EventArgs) Handles btnDashboard.Click
+        If Not TemWorkspace() Then Return
+        DashboardSolicitacoes.AbrirNoSistema(_ws.ConnStringCliente, CnpjDigitos(), Label2.Text)
+    End Sub
+
+    Private Sub btnDashboardNavegador_Click(sender As Object, e As EventArgs) Handles btnDashboardNavegador.Click
+        If Not TemWorkspace() Then Return
+        DashboardSolicitacoes.Abrir(_ws.ConnStringCliente, CnpjDigitos(), Label2.Text)
+    End Sub
+
+#End Region
+
 #Region "Voltar"
 
     Private Sub Button5_Click(sender As Object, e As EventArgs) Handles Button5.Click
