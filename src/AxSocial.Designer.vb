@@ -249,6 +249,13 @@ Partial Class AxSocial
         lblStatus.Location = New Point(20, 661)
         lblStatus.Name = "lblStatus"
         lblStatus.TabIndex = 32
+        ' btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador (E4, E5, E10)
+        ' 
+        btnVigencias = New Button() With {.Name = "btnVigencias", .Text = "Vigências", .Location = New Point(992, 461), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        btnParticoes = New Button() With {.Name = "btnParticoes", .Text = "Partições", .Location = New Point(992, 511), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        btnDashboard = New Button() With {.Name = "btnDashboard", .Text = "Dashboard", .Location = New Point(992, 561), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        btnDashboardNavegador = New Button() With {.Name = "btnDashboardNavegador", .Text = "Dashboard no navegador", .Location = New Point(992, 611), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        TabPage1.Controls.AddRange({btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador})
         ' 
         ' TabPage2
         ' 
@@ -310,4 +317,5 @@ Partial Class AxSocial
     Friend WithEvents btnCancelar As Button
     Friend WithEvents pbProgresso As ProgressBar
     Friend WithEvents lblStatus As Label
+    Friend WithEvents btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador As Button
 End Class
