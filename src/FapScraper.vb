@@ -192,6 +192,8 @@ Public Class FapScraper
         Dim opt As New ChromeOptions()
         opt.AddArgument("--start-maximized")
         opt.AddArgument("--disable-notifications")
+        ' No Linux, o lançador /usr/bin/chromium (lê as opções de /etc/chromium.d).
+        If Environment.OSVersion.Platform = PlatformID.Unix Then opt.BinaryLocation = "/usr/bin/chromium"
         _driver = New ChromeDriver(Servico(), opt)
         _driver.Manage().Timeouts().ImplicitWait = TimeSpan.Zero
         _anexado = False
