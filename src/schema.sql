@@ -46,3 +46,13 @@ CREATE TABLE dbo.ReceitaPagamentos (
     CaminhoArquivo  VARCHAR(400) NULL
 );
 GO
+
+-- Central catalog of the login (Config.ConnStringCentral, robo.config.json; eSocial by default): the companies each
+-- user may open in the main menu (EmpresasAutorizadas), one row per e-mail and company.
+IF OBJECT_ID('dbo.Ax_Acesso','U') IS NULL
+CREATE TABLE dbo.Ax_Acesso (
+    EMAIL        VARCHAR(150) NOT NULL,
+    CNPJ         VARCHAR(18)  NOT NULL,
+    RAZAO_SOCIAL VARCHAR(200) NOT NULL
+);
+GO
