@@ -18,14 +18,14 @@ for p in src stubs/SqlCmd stubs/Smtp stubs/Portal; do dotnet build "$p" -nologo 
 BIN=src/bin/Debug/net48
 SQLCMD="mono stubs/SqlCmd/bin/Debug/net48/sqlcmd.exe"
 
-# Databases: the schema in the central catalogs, the demo user's companies (Ax_Acesso, in the catalog that
-# robo.config.json's ConnStringCentral names) and the demo company's eSocial workspace (ESOCIAL_WORKSPACE).
-for db in eSocial BancoCentral; do $SQLCMD -d $db -i src/schema.sql >/dev/null; done
+# Databases: the schema in the central catalog (robo.config.json's ConnStringCentral), the demo user's companies
+# (Ax_Acesso) and the demo company's eSocial workspace (ESOCIAL_WORKSPACE).
+$SQLCMD -d eSocial -i src/schema.sql >/dev/null
 $SQLCMD -d eSocial -Q "DELETE FROM Ax_Acesso WHERE EMAIL = '$EMAIL'" >/dev/null
 $SQLCMD -d eSocial -Q "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES ('$EMAIL', '$CNPJ', '$RAZAO')" >/dev/null
 $SQLCMD -d eSocial -Q "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES ('$EMAIL', '45997418000153', 'SEGUNDA EMPRESA EXEMPLO SA')" >/dev/null
-$SQLCMD -d BancoCentral -Q "DELETE FROM ESOCIAL_WORKSPACE WHERE CNPJ = '$CNPJ'" >/dev/null
-$SQLCMD -d BancoCentral -Q "INSERT INTO ESOCIAL_WORKSPACE (CNPJ, RAZAO_SOCIAL, SIGLA) VALUES ('$CNPJ', '$RAZAO', 'DEMO')" >/dev/null
+$SQLCMD -d eSocial -Q "DELETE FROM ESOCIAL_WORKSPACE WHERE CNPJ = '$CNPJ'" >/dev/null
+$SQLCMD -d eSocial -Q "INSERT INTO ESOCIAL_WORKSPACE (CNPJ, RAZAO_SOCIAL, SIGLA) VALUES ('$CNPJ', '$RAZAO', 'DEMO')" >/dev/null
 printf '{ "ConnStringCentral": "Data Source=localhost;Initial Catalog=eSocial;Integrated Security=True;" }\n' > "$BIN/robo.config.json"
 
 # Host names of the portals and of the SMTP server → this machine.
@@ -46,7 +46,7 @@ PIDS=$!
 trap 'kill $PIDS 2>/dev/null || true' EXIT
 for _ in $(seq 60); do [ -f "$CERT/server.pfx" ] && break; sleep 0.5; done
 cert-sync "$CERT/ca.crt" >/dev/null
-mono stubs/Portal/bin/Debug/net48/Portal.exe --porta 443 --pasta "$CERT" --cnpj "$CNPJ" &
+mono stubs/Portal/bin/Debug/net48/Portal.exe --porta 443 --pasta "$CERT" --cnpj "$CNPJ" --nome "$RAZAO" &
 PIDS="$PIDS $!"
 echo "Login: $EMAIL — the code arrives in $DADOS/emails"
 MONO_IOMAP=all mono "$BIN/SeldaRen.exe"
