@@ -24,6 +24,8 @@ Public Class LoginTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Config.ConnStringCentral = _centralOriginal
+        Config.SmtpHost = Config.SMTP_HOST : Config.SmtpPorta = Config.SMTP_PORTA
+        ServicePointManager.ServerCertificateValidationCallback = Nothing
         Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
         If Directory.Exists(_pasta) Then Directory.Delete(_pasta, True)
     End Sub
