@@ -1,8 +1,8 @@
 #!/usr/bin/env bash
 # Starts SeldaRen on this machine with its stand-ins: builds, creates the databases from src/schema.sql (SQL Server
 # stand-in), seeds the demo user's companies in Ax_Acesso, points the SMTP and portal host names at 127.0.0.1
-# (/etc/hosts, /etc/chromium.d), trusts the local test CA (cert-sync), starts the SMTP and portal stand-ins, then the
-# program under Mono. Run as root, with DISPLAY set. Settings (environment): SELDAREN_DADOS (data folder),
+# (/etc/hosts, /etc/chromium.d), trusts the local test CA (update-ca-certificates, cert-sync), starts the SMTP and
+# portal stand-ins, then the program under Mono. Run as root, with DISPLAY set. Settings (environment): SELDAREN_DADOS (data folder),
 # DEMO_EMAIL, DEMO_CNPJ, DEMO_RAZAO. The mails (login codes) are written to $SELDAREN_DADOS/emails.
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -14,7 +14,7 @@ RAZAO=${DEMO_RAZAO:-EMPRESA DEMONSTRACAO LTDA}
 CERT="$DADOS/portal"
 mkdir -p "$DADOS/sql" "$DADOS/emails"
 
-for p in src stubs/SqlCmd stubs/Smtp stubs/Portal; do dotnet build "$p" -nologo -v q -clp:NoSummary; done
+for p in src stubs/SqlCmd stubs/Smtp stubs/Portal; do dotnet build "$p" -nologo -v q; done
 BIN=src/bin/Debug/net48
 SQLCMD="mono stubs/SqlCmd/bin/Debug/net48/sqlcmd.exe"
 
@@ -45,7 +45,13 @@ mono stubs/Smtp/bin/Debug/net48/Smtp.exe --porta 587 --pasta "$DADOS/emails" --c
 PIDS=$!
 trap 'kill $PIDS 2>/dev/null || true' EXIT
 for _ in $(seq 60); do [ -f "$CERT/server.pfx" ] && break; sleep 0.5; done
-cert-sync "$CERT/ca.crt" >/dev/null
+# Debian's hook of ca-certificates-mono runs cert-sync on the whole bundle, so Mono keeps the system CAs too. A new CA
+# has the old one's name, so the old one leaves the store first.
+CA=/usr/local/share/ca-certificates/seldaren-local.crt
+if ! cmp -s "$CERT/ca.crt" $CA; then
+    rm -f $CA && update-ca-certificates >/dev/null
+    cp "$CERT/ca.crt" $CA && update-ca-certificates >/dev/null
+fi
 mono stubs/Portal/bin/Debug/net48/Portal.exe --porta 443 --pasta "$CERT" --cnpj "$CNPJ" --nome "$RAZAO" &
 PIDS="$PIDS $!"
 echo "Login: $EMAIL — the code arrives in $DADOS/emails"
