@@ -1,3 +1,5 @@
+Imports ClosedXML.Excel
+Imports Microsoft.Data.SqlClient
 Imports OpenQA.Selenium.Chrome
 Imports Portal
 
@@ -49,13 +51,36 @@ Public Class PerdcompExecucao
 End Class
 
 Public Class PerdcompTests
-    Implements IClassFixture(Of PerdcompExecucao)
+    Implements IClassFixture(Of PerdcompExecucao), IDisposable
 
+    ' The form's database (Data Source is never contacted by the SQL stand-in), in a new folder per test.
+    Private Const CONN As String = "Data Source=.\sqlexpress;Initial Catalog=eSOCIAL;User ID=sa;Password=x;"
+    Private ReadOnly _pastaSql As String = Path.Combine(Path.GetTempPath(), "seldaren-sql-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _x As PerdcompExecucao
 
     Public Sub New(x As PerdcompExecucao)
         _x = x
+        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", _pastaSql)
     End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
+        If Directory.Exists(_pastaSql) Then Directory.Delete(_pastaSql, True)
+    End Sub
+
+    Private Shared Function Consultar(sql As String, Optional numero As String = "") As Object
+        Using cn As New SqlConnection(CONN)
+            cn.Open()
+            Using cmd As New SqlCommand(sql, cn)
+                cmd.Parameters.AddWithValue("@n", numero)
+                Return cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    Private Function Importar() As List(Of PerdcompDocumento)
+        Return New ImportadorPerdcompPdf With {.ConnString = CONN, .FiltroCnpj = PerdcompExecucao.CNPJ}.Executar(_x.PastaRecibos)
+    End Function
 
     <Fact>
     Public Sub R2_MapeiaAsDuasPaginasGravaRecibosECsvEPulaOReciboQueAApiNaoTem()
@@ -72,6 +97,33 @@ Public Class PerdcompTests
         Dim csv = File.ReadAllLines(Directory.GetFiles(_x.PastaRecibos, "PERDCOMP_*.csv").Single())
         Assert.Equal(docs.Count + 1, csv.Length)
         Assert.StartsWith($"""R"";""{docs(1).Data:dd\/MM\/yyyy}"";""{docs(1).Numero}""", csv(2))
+    End Sub
+
+    <Fact>
+    Public Sub R3_ImportaOsRecibosNasTresTabelasEUmaSegundaImportacaoSubstitui()
+        Dim comRecibo = _x.Parte.Documentos.Where(Function(d) d.Tipo = "R").ToList()
+        Assert.Equal(comRecibo.Count, Importar().Count)
+        Importar()
+        Assert.Equal(comRecibo.Count, CInt(Consultar("SELECT COUNT(*) FROM dbo.PerdcompDocumentos")))
+        Assert.Equal(comRecibo.Sum(Function(d) d.Origens.Count), CInt(Consultar("SELECT COUNT(*) FROM dbo.PerdcompOrigensCredito")))
+        Assert.Equal(comRecibo.Sum(Function(d) d.Debitos.Count), CInt(Consultar("SELECT COUNT(*) FROM dbo.PerdcompDebitos")))
+        Dim doc = comRecibo.Last()
+        Assert.Equal(doc.Debitos.Sum(Function(b) b.Principal + b.Multa + b.Juros),
+                     CDec(Consultar("SELECT TotalGeralDebitos FROM dbo.PerdcompDocumentos WHERE NumeroPerdcomp = @n", doc.Numero)))
+    End Sub
+
+    <Fact>
+    Public Sub R4_ExcelTemAsTresAbasComAsLinhasImportadas()
+        Dim docs = Importar()
+        Dim xlsx = Path.Combine(_pastaSql, "perdcomp.xlsx")
+        Call New ExportadorExcelPerdcomp With {.ConnString = CONN}.Executar(xlsx, PerdcompExecucao.CNPJ)
+        Using wb As New XLWorkbook(xlsx)
+            Assert.Equal({"Documentos", "OrigensCredito", "Debitos"}, wb.Worksheets.Select(Function(w) w.Name))
+            Assert.Equal(docs.Count + 1, wb.Worksheet("Documentos").LastRowUsed().RowNumber())
+            Assert.Equal(docs.Sum(Function(d) d.Origens.Count) + 1, wb.Worksheet("OrigensCredito").LastRowUsed().RowNumber())
+            Assert.Equal(docs.Sum(Function(d) d.Debitos.Count) + 1, wb.Worksheet("Debitos").LastRowUsed().RowNumber())
+            Assert.Equal(PortalPerdcomp.FormatarCnpj(PerdcompExecucao.CNPJ), wb.Worksheet("Documentos").Cell(2, 2).GetString())
+        End Using
     End Sub
 
     <Fact>
