@@ -99,7 +99,10 @@ Partial Class AxPagamentos
         Button1.Size = New Size(280, 40)
         Button1.TabIndex = 0
         Button1.Text = "Importar comprovantes (PDF)"
-        Button1.UseVisualStyleBackColor = True
+        Button1.BackColor = Color.SteelBlue
+        Button1.FlatStyle = FlatStyle.Popup
+        Button1.ForeColor = Color.White
+        Button1.UseVisualStyleBackColor = False
         ' 
         ' Button2
         ' 
@@ -108,7 +111,10 @@ Partial Class AxPagamentos
         Button2.Size = New Size(280, 40)
         Button2.TabIndex = 1
         Button2.Text = "Gerar Excel"
-        Button2.UseVisualStyleBackColor = True
+        Button2.BackColor = Color.SteelBlue
+        Button2.FlatStyle = FlatStyle.Popup
+        Button2.ForeColor = Color.White
+        Button2.UseVisualStyleBackColor = False
         ' 
         ' Button3
         ' 
@@ -117,7 +123,10 @@ Partial Class AxPagamentos
         Button3.Size = New Size(280, 40)
         Button3.TabIndex = 2
         Button3.Text = "Conciliar pagamentos"
-        Button3.UseVisualStyleBackColor = True
+        Button3.BackColor = Color.SteelBlue
+        Button3.FlatStyle = FlatStyle.Popup
+        Button3.ForeColor = Color.White
+        Button3.UseVisualStyleBackColor = False
         ' 
         ' chkReparar
         ' 
