@@ -249,6 +249,7 @@ Partial Class AxSocial
         lblStatus.Location = New Point(20, 661)
         lblStatus.Name = "lblStatus"
         lblStatus.TabIndex = 32
+        ' 
         ' btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador (E4, E5, E10)
         ' 
         btnVigencias = New Button() With {.Name = "btnVigencias", .Text = "Vigências", .Location = New Point(992, 461), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
