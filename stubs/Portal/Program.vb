@@ -13,6 +13,7 @@ Module Program
         PortalDctf.Registrar(srv, op)
         PortalPerdcomp.Registrar(srv, op)
         PortalESocial.Registrar(srv, op)
+        PortalFap.Registrar(srv, op)
         srv.Iniciar()
         Console.WriteLine($"Portal stand-in on 127.0.0.1:{srv.Porta} ({String.Join(", ", Certificado.Hosts)})")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
