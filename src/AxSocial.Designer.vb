@@ -249,6 +249,7 @@ Partial Class AxSocial
         lblStatus.Location = New Point(20, 661)
         lblStatus.Name = "lblStatus"
         lblStatus.TabIndex = 32
+        ' 
         ' btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador (E4, E5, E10)
         ' 
         btnVigencias = New Button() With {.Name = "btnVigencias", .Text = "Vigências", .Location = New Point(992, 461), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
@@ -256,6 +257,10 @@ Partial Class AxSocial
         btnDashboard = New Button() With {.Name = "btnDashboard", .Text = "Dashboard", .Location = New Point(992, 561), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         btnDashboardNavegador = New Button() With {.Name = "btnDashboardNavegador", .Text = "Dashboard no navegador", .Location = New Point(992, 611), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         TabPage1.Controls.AddRange({btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador})
+        ' btnFap (E11; cancelado pelo btnCancelar)
+        ' 
+        btnFap = New Button() With {.Name = "btnFap", .Text = "FAP", .Location = New Point(250, 170), .Size = New Size(220, 44), .BackColor = Color.DarkSlateGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        TabPage1.Controls.Add(btnFap)
         ' 
         ' TabPage2
         ' 
@@ -318,4 +323,5 @@ Partial Class AxSocial
     Friend WithEvents pbProgresso As ProgressBar
     Friend WithEvents lblStatus As Label
     Friend WithEvents btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador As Button
+    Friend WithEvents btnFap As Button
 End Class

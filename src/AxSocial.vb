@@ -60,7 +60,7 @@ Public Class AxSocial
     End Sub
 
     Private Sub HabilitarBotoes(ativo As Boolean)
-        For Each b In {btnAbrirEsocial, btnSelecionarEmpresa, btnMapearFolha, btnSolicitarXml, btnCapturarNumeros, btnBaixarXml, btnTotalizadores}
+        For Each b In {btnAbrirEsocial, btnSelecionarEmpresa, btnMapearFolha, btnSolicitarXml, btnCapturarNumeros, btnBaixarXml, btnTotalizadores, btnFap}
             b.Enabled = ativo
         Next
     End Sub
@@ -147,7 +147,19 @@ Public Class AxSocial
     Private Sub btnCancelar_Click(sender As Object, e As EventArgs) Handles btnCancelar.Click
         If _rpa Is Nothing Then Return
         _rpa.Cancelar()
+        _fap?.Cancelar()
         Log("Cancelamento solicitado — o trabalho para no próximo item.")
+    End Sub
+
+    Private _fap As FapScraper
+
+    ''' <summary>FAP da raiz do CNPJ, lido no Chrome desta sessão (porta _porta), para ESOCIAL_FAP_COLETA do banco do cliente.</summary>
+    Private Sub btnFap_Click(sender As Object, e As EventArgs) Handles btnFap.Click
+        Dim cnpj = CnpjDigitos()
+        Executar("FAP", Sub()
+                            _fap = New FapScraper With {.Porta = _porta, .ConnString = _ws.ConnStringCliente, .LogCallback = AddressOf Log}
+                            Concluir("FAP", New With {.RegistrosGravados = _fap.ColetarFap(cnpj)})
+                        End Sub)
     End Sub
 
     ''' <summary>Ao fechar: encerra o Chrome do robô e devolve a porta ao pool.</summary>
