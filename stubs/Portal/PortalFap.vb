@@ -108,8 +108,8 @@ Public Class PortalFap
             "<script>" & Script & "</script></body></html>"
     End Function
 
-    ' Comportamento do select do padrão gov.br (filtro ao digitar, setas/Enter/Esc, clique no item; como num
-' componente React, um evento 'input' sem mudança de valor não muda nada) e do formulário:
+    ' Comportamento do select do padrão gov.br (filtro ao digitar, desfeito ao escolher; setas/Enter/Esc, clique no
+    ' item; como num componente React, um evento 'input' sem mudança de valor não muda nada) e do formulário:
     ' a consulta limpa a mensagem anterior ao enviar; o card anterior fica até chegar a resposta seguinte.
     Private Const Script As String = "
 function $(id){return document.getElementById(id);}
@@ -124,7 +124,8 @@ function combo(contId,inputId){
  c.preencher=function(textos){lista.innerHTML='';textos.forEach(function(t,k){var it=document.createElement('div');it.className='br-item';it.tabIndex=-1;
   it.innerHTML='<div class=""br-radio""><input type=""radio"" id=""'+inputId+'-'+k+'"" name=""'+inputId+'-op"" value=""'+esc(t)+'""><label for=""'+inputId+'-'+k+'"">'+esc(t)+'</label></div>';lista.appendChild(it);});
   c.valor='';inp.value=ultimo='';inp.placeholder=textos.length?'Selecione o estabelecimento':'Informe o CNPJ raiz';};
- c.escolher=function(it){var t=it.querySelector('label').textContent;c.valor=t;inp.value=ultimo=t;it.querySelector('input').checked=true;c.abrir(false);};
+ c.escolher=function(it){var t=it.querySelector('label').textContent;c.valor=t;inp.value=ultimo=t;it.querySelector('input').checked=true;
+  [].forEach.call(lista.querySelectorAll('.br-item'),function(i){i.hidden=false;});c.abrir(false);};
  btn.addEventListener('click',function(){c.abrir(cont.getAttribute('aria-expanded')!=='true');});
  inp.addEventListener('click',function(){c.abrir(true);});
  inp.addEventListener('input',function(){if(inp.value===ultimo)return;ultimo=inp.value;c.valor='';var f=inp.value.replace(/\s+/g,'').toLowerCase();
