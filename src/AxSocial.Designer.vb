@@ -255,7 +255,7 @@ Partial Class AxSocial
         btnVigencias = New Button() With {.Name = "btnVigencias", .Text = "Vigências", .Location = New Point(992, 461), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         btnParticoes = New Button() With {.Name = "btnParticoes", .Text = "Partições", .Location = New Point(992, 511), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         btnDashboard = New Button() With {.Name = "btnDashboard", .Text = "Dashboard", .Location = New Point(992, 561), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
-        btnDashboardNavegador = New Button() With {.Name = "btnDashboardNavegador", .Text = "Dashboard no navegador", .Location = New Point(992, 611), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
+        btnDashboardNavegador = New Button() With {.Name = "btnDashboardNavegador", .Text = "Dashboard (web)", .Location = New Point(992, 611), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         TabPage1.Controls.AddRange({btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador})
         ' btnFap (E11; cancelado pelo btnCancelar)
         ' 

@@ -65,7 +65,9 @@ Public Module DashboardSolicitacoes
             IO.File.WriteAllText(tmp, html, Encoding.UTF8)
             ' UseShellExecute must be True for an .html path to open in the default browser.
             ' Without it, Process.Start tries to run the file as a program.
-            Process.Start(New ProcessStartInfo(tmp) With {.UseShellExecute = True})
+            ' Mono's shell execute hands no file to xdg-open, so on Linux xdg-open opens it.
+            Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", $"""{tmp}"""),
+                             New ProcessStartInfo(tmp) With {.UseShellExecute = True}))
         Catch ex As Exception
             ' Every failure from the database, the HTML build or the file write ends here, so
             ' callers never see an exception from Abrir.

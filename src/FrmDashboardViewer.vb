@@ -80,7 +80,9 @@ Public Class FrmDashboardViewer
             Dim tmp = System.IO.Path.Combine(System.IO.Path.GetTempPath(),
                 $"dash_seldaren_{Date.Now:yyyyMMddHHmmss}.html")
             System.IO.File.WriteAllText(tmp, _htmlAtual, System.Text.Encoding.UTF8)
-            Process.Start(New ProcessStartInfo(tmp) With {.UseShellExecute = True})
+            ' Mono's shell execute hands no file to xdg-open, so on Linux xdg-open opens it.
+            Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", $"""{tmp}"""),
+                             New ProcessStartInfo(tmp) With {.UseShellExecute = True}))
         Catch ex As Exception
             MessageBox.Show($"Erro ao abrir no navegador:{Environment.NewLine}{ex.Message}", "Dashboard",
                             MessageBoxButtons.OK, MessageBoxIcon.Error)
