@@ -26,6 +26,7 @@ $SQLCMD -d eSocial -Q "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES 
 $SQLCMD -d eSocial -Q "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES ('$EMAIL', '45997418000153', 'SEGUNDA EMPRESA EXEMPLO SA')" >/dev/null
 $SQLCMD -d eSocial -Q "DELETE FROM ESOCIAL_WORKSPACE WHERE CNPJ = '$CNPJ'" >/dev/null
 $SQLCMD -d eSocial -Q "INSERT INTO ESOCIAL_WORKSPACE (CNPJ, RAZAO_SOCIAL, SIGLA) VALUES ('$CNPJ', '$RAZAO', 'DEMO')" >/dev/null
+$SQLCMD -d DEMO_DB -i src/schema.sql >/dev/null   # the workspace's own catalog (SIGLA_DB), for the eSocial jobs
 printf '{ "ConnStringCentral": "Data Source=localhost;Initial Catalog=eSocial;Integrated Security=True;" }\n' > "$BIN/robo.config.json"
 
 # Host names of the portals and of the SMTP server → this machine.

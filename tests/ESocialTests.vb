@@ -37,8 +37,8 @@ Public Class ESocialTests
                                       {"cnpj", cnpjPortal}, {"inicio", Mes1.ToString("MM/yyyy")}}), url)
     End Function
 
-    Private Function NovoRobo(pc As PortalChromium) As RpaEngine
-        Return New RpaEngine(pc.PortaDebug, CNPJ, AddressOf _saida.WriteLine, Nothing, Sub(p) _saida.WriteLine($"{p}%"),
+    Private Function NovoRobo(pc As PortalChromium, Optional barra As Action(Of Integer) = Nothing) As RpaEngine
+        Return New RpaEngine(pc.PortaDebug, CNPJ, AddressOf _saida.WriteLine, Nothing, If(barra, Sub(p) _saida.WriteLine($"{p}%")),
                              AddressOf _saida.WriteLine, Nothing) With {.ConnString = _conn, .SiglaCliente = "TST", .PastaDownload = pc.Pasta}
     End Function
 
@@ -97,6 +97,19 @@ Public Class ESocialTests
         Assert.Equal({$"{Mes1.Year}|{Mes1.Month}|Fechada", $"{Mes1.AddMonths(1).Year}|{Mes1.AddMonths(1).Month}|Fechada",
                       $"{Mes1.AddMonths(2).Year}|{Mes1.AddMonths(2).Month}|Aberta"},
                      Executar("SELECT Ano, Mes, Situacao FROM ESOCIAL_FolhaSituacao WHERE CNPJ = @p0 ORDER BY Id", CNPJ))
+    End Sub
+
+    ''' <summary>Cancelar during the first month: the job stops there, reports no success and keeps that month.</summary>
+    <Fact>
+    Public Sub E12_Cancelar_ParaOTrabalhoNoMesSeguinte()
+        Using pc = Portal()
+            Dim robo As RpaEngine = Nothing
+            robo = NovoRobo(pc, Sub(p) robo.Cancelar())
+            Dim r = robo.RPAResumoFolha()
+            Assert.False(r.Sucesso)
+            Assert.Equal(1, r.TotalMeses)
+        End Using
+        Assert.Single(Executar("SELECT Id FROM ESOCIAL_FolhaSituacao"))
     End Sub
 
     ''' <summary>Only past months are requested; each request's number is then read back into its month.</summary>

@@ -1,9 +1,10 @@
 ' Stand-in for the eSocial portal (www.esocial.gov.br and login.esocial.gov.br), one part of the portal stand-in.
 ' Sign-in is not rebuilt: the user is already signed in and the header shows the employer of the current profile,
 ' at first the first CNPJ of --cnpj (a comma list of the companies the user holds an electronic power of attorney
-' for; the profile page switches among them). The payroll runs from --inicio (MM/yyyy, default twelve months back)
-' to the current month: past months are closed, the current one open. XML requests are kept with the numbers
-' issued to them; each download is a ZIP built from its request, and the totals come from the same figures.
+' for; the profile page switches among them), whose name --nome gives. The payroll runs from --inicio (MM/yyyy,
+' default twelve months back) to the current month: past months are closed, the current one open. XML requests are
+' kept with the numbers issued to them; each download is a ZIP built from its request, and the totals come from the
+' same figures.
 Imports System.Globalization
 Imports System.IO.Compression
 Imports System.Net
@@ -12,6 +13,7 @@ Public Class PortalESocial
     Private Shared ReadOnly PtBr As New CultureInfo("pt-BR")
     Private ReadOnly _cnpjs As String()
     Private ReadOnly _inicio As Date
+    Private ReadOnly _nome As String
     Private ReadOnly _sessao As String = Guid.NewGuid().ToString("N")
     Private ReadOnly _pedidos As New List(Of Pedido)
     Private _perfil As String
@@ -32,6 +34,7 @@ Public Class PortalESocial
         op.TryGetValue("cnpj", v)
         _cnpjs = If(v, "").Split(","c).Select(AddressOf Digitos).Where(Function(c) c <> "").ToArray()
         _perfil = _cnpjs.FirstOrDefault()
+        _nome = If(op.TryGetValue("nome", v), v, "")
         Dim mes = Date.Today.AddDays(1 - Date.Today.Day)
         _inicio = If(op.TryGetValue("inicio", v), Date.ParseExact(v, "MM/yyyy", CultureInfo.InvariantCulture), mes.AddMonths(-12))
     End Sub
@@ -209,7 +212,7 @@ Public Class PortalESocial
         If Not temResumo Then Return Pagina("Contribuição Previdenciária", corpo & "<p class=""alert alert-warning"">Não há totalizador para o período informado.</p>")
         Dim b = Base(_perfil, d.Year, mes), seg = Math.Round(b * 0.09D, 2), fam = Math.Round(b * 0.01D, 2)
         Return Pagina("Contribuição Previdenciária", corpo & "<h2>Resumo da Folha de Pagamento</h2>" &
-            $"<p>Razão Social: <span id=""RazaoSocial"">Empresa {Formatar(_perfil)}</span> — Período: {WebUtility.HtmlEncode(periodo)}</p>" &
+            $"<p>Razão Social: <span id=""RazaoSocial"">{If(_perfil = _cnpjs.FirstOrDefault() AndAlso _nome <> "", WebUtility.HtmlEncode(_nome), $"Empresa {Formatar(_perfil)}")}</span> — Período: {WebUtility.HtmlEncode(periodo)}</p>" &
             "<table><thead><tr><th>Bases de Cálculo</th><th>Valor</th></tr></thead><tbody>" &
             Linha("Remuneração dos segurados empregados", b) & Linha("Base de cálculo da contribuição previdenciária", b) & "</tbody></table>" &
             "<table><thead><tr><th>Contribuições do Segurado</th><th>Calculado</th><th>Descontado</th></tr></thead><tbody>" &
