@@ -28,24 +28,25 @@ Public Class PortalDctf
     Public ReadOnly Declaracoes As New List(Of Declaracao)
     Public ReadOnly PorPagina As Integer
 
-    ''' <summary>Options: cnpj (company signed in), dctf-por-pagina (rows per page, default 10).</summary>
+    ''' <summary>Options: cnpj and nome (company signed in), dctf-por-pagina (rows per page, default 10).</summary>
     Public Shared Function Registrar(srv As Servidor, op As Dictionary(Of String, String)) As PortalDctf
         Dim v As String = Nothing
-        Dim p As New PortalDctf(If(op.TryGetValue("cnpj", v), v, "11222333000181"),
+        Dim p As New PortalDctf(If(op.TryGetValue("cnpj", v), v, "11222333000181"), If(op.TryGetValue("nome", v), v, ""),
                                 If(op.TryGetValue("dctf-por-pagina", v), CInt(v), 10))
         srv.Registrar(Host, AddressOf p.Atender)
         Return p
     End Function
 
-    Public Sub New(cnpj As String, linhasPorPagina As Integer)
+    Public Sub New(cnpj As String, nome As String, linhasPorPagina As Integer)
         PorPagina = linhasPorPagina
         Dim d = New String(cnpj.Where(AddressOf Char.IsDigit).ToArray()).PadLeft(14, "0"c)
         Dim semente = d.Aggregate(17, Function(a, c) (a * 31 + AscW(c)) Mod 1000003)
         Dim rnd As New Random(semente)
         Dim outra = ComDv(((semente Mod 89999999) + 10000000).ToString() & "0001")
+        If nome = "" Then nome = "EMPRESA " & d.Substring(0, 8) & " LTDA"
         Dim empresas = {
-            (Ni:=d, Nome:="EMPRESA " & d.Substring(0, 8) & " LTDA", Meses:=8),
-            (Ni:=ComDv(d.Substring(0, 8) & "0002"), Nome:="EMPRESA " & d.Substring(0, 8) & " LTDA", Meses:=3),
+            (Ni:=d, Nome:=nome, Meses:=8),
+            (Ni:=ComDv(d.Substring(0, 8) & "0002"), Nome:=nome, Meses:=3),
             (Ni:=outra, Nome:="COMERCIAL " & outra.Substring(0, 8) & " S.A.", Meses:=4)}
         Dim codigo = 100000 + rnd.Next(800000)
         Dim ultimo = New Date(Date.Today.Year, Date.Today.Month, 1).AddMonths(-1)
