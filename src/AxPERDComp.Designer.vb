@@ -96,48 +96,63 @@ Partial Class AxPERDComp
         ' 
         ' Button1
         ' 
+        Button1.BackColor = Color.FromArgb(CByte(31), CByte(78), CByte(121))
+        Button1.FlatStyle = FlatStyle.Flat
+        Button1.ForeColor = Color.White
         Button1.Location = New Point(20, 110)
         Button1.Name = "Button1"
         Button1.Size = New Size(169, 44)
         Button1.TabIndex = 1
         Button1.Text = "Passo 1"
-        Button1.UseVisualStyleBackColor = True
+        Button1.UseVisualStyleBackColor = False
         ' 
         ' Button2
         ' 
+        Button2.BackColor = Color.FromArgb(CByte(31), CByte(78), CByte(121))
+        Button2.FlatStyle = FlatStyle.Flat
+        Button2.ForeColor = Color.White
         Button2.Location = New Point(20, 170)
         Button2.Name = "Button2"
         Button2.Size = New Size(169, 44)
         Button2.TabIndex = 2
         Button2.Text = "Prosseguir"
-        Button2.UseVisualStyleBackColor = True
+        Button2.UseVisualStyleBackColor = False
         ' 
         ' Button3
         ' 
+        Button3.BackColor = Color.FromArgb(CByte(31), CByte(78), CByte(121))
+        Button3.FlatStyle = FlatStyle.Flat
+        Button3.ForeColor = Color.White
         Button3.Location = New Point(20, 230)
         Button3.Name = "Button3"
         Button3.Size = New Size(169, 44)
         Button3.TabIndex = 3
         Button3.Text = "Cancelar"
-        Button3.UseVisualStyleBackColor = True
+        Button3.UseVisualStyleBackColor = False
         ' 
         ' Button4
         ' 
+        Button4.BackColor = Color.FromArgb(CByte(31), CByte(78), CByte(121))
+        Button4.FlatStyle = FlatStyle.Flat
+        Button4.ForeColor = Color.White
         Button4.Location = New Point(20, 290)
         Button4.Name = "Button4"
         Button4.Size = New Size(169, 44)
         Button4.TabIndex = 4
         Button4.Text = "Importar PDFs"
-        Button4.UseVisualStyleBackColor = True
+        Button4.UseVisualStyleBackColor = False
         ' 
         ' Button6
         ' 
+        Button6.BackColor = Color.FromArgb(CByte(31), CByte(78), CByte(121))
+        Button6.FlatStyle = FlatStyle.Flat
+        Button6.ForeColor = Color.White
         Button6.Location = New Point(20, 350)
         Button6.Name = "Button6"
         Button6.Size = New Size(169, 44)
         Button6.TabIndex = 5
         Button6.Text = "Gerar Excel"
-        Button6.UseVisualStyleBackColor = True
+        Button6.UseVisualStyleBackColor = False
         ' 
         ' TabPage2
         ' 
