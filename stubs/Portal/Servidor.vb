@@ -60,21 +60,27 @@ Public Class Servidor
     End Sub
 
     Public Sub Iniciar()
-        _listener = New TcpListener(IPAddress.Loopback, Porta)
-        _listener.Start()
+        _listener = Escutar(Porta, AddressOf Atender)
+    End Sub
+
+    ''' <summary>Aceita conexões em 127.0.0.1:porta numa thread de fundo; cada uma é atendida no pool.</summary>
+    Public Shared Function Escutar(porta As Integer, atender As Action(Of TcpClient)) As TcpListener
+        Dim l As New TcpListener(IPAddress.Loopback, porta)
+        l.Start()
         Dim t As New Thread(Sub()
                                 Do
                                     Dim cli As TcpClient
                                     Try
-                                        cli = _listener.AcceptTcpClient()
+                                        cli = l.AcceptTcpClient()
                                     Catch
                                         Return
                                     End Try
-                                    ThreadPool.QueueUserWorkItem(Sub() Atender(cli))
+                                    ThreadPool.QueueUserWorkItem(Sub() atender(cli))
                                 Loop
                             End Sub) With {.IsBackground = True}
         t.Start()
-    End Sub
+        Return l
+    End Function
 
     Public Sub Parar()
         _listener?.Stop()

@@ -22,20 +22,7 @@ Public Class ServidorSmtp
     End Sub
 
     Public Sub Iniciar()
-        _listener = New TcpListener(IPAddress.Loopback, Porta)
-        _listener.Start()
-        Dim t As New Thread(Sub()
-                                Do
-                                    Dim cli As TcpClient
-                                    Try
-                                        cli = _listener.AcceptTcpClient()
-                                    Catch
-                                        Return
-                                    End Try
-                                    ThreadPool.QueueUserWorkItem(Sub() Atender(cli))
-                                Loop
-                            End Sub) With {.IsBackground = True}
-        t.Start()
+        _listener = Portal.Servidor.Escutar(Porta, AddressOf Atender)
     End Sub
 
     Public Sub Parar()
