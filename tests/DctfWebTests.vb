@@ -1,33 +1,16 @@
 Imports System.IO.Compression
 Imports ClosedXML.Excel
-Imports Microsoft.Data.SqlClient
 Imports Portal
 
 Public Class DctfWebTests
-    Implements IDisposable
+    Inherits BancoTeste
 
     Private Const Cnpj As String = "12345678000195"
     Private Const _conn As String = "Data Source=.\sqlexpress;Initial Catalog=eSOCIAL;User ID=sa;Password=x;"
-    Private ReadOnly _pasta As String = Path.Combine(Path.GetTempPath(), "dctf-teste-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Path.Combine(_pasta, "sql"))
-        Directory.CreateDirectory(_pasta)
+        MyBase.New("sql")
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
-        Directory.Delete(_pasta, True)
-    End Sub
-
-    Private Function Escalar(sql As String) As Object
-        Using cn As New SqlConnection(_conn)
-            cn.Open()
-            Using cmd As New SqlCommand(sql, cn)
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
 
     <Fact>
     Public Sub Prosseguir_grava_so_o_cnpj_solicitado_com_recibos_e_xmls()
@@ -44,9 +27,9 @@ Public Class DctfWebTests
             Assert.True(portal.Declaracoes.Count > portal.PorPagina AndAlso portal.Declaracoes.Count > minhas.Count)
             Assert.Equal({minhas.Count, minhas.Count, minhas.Count, 2}, contagem)
             Assert.Equal(minhas.Count, New RepositorioDCTFWeb(_conn).Contar(Cnpj))
-            Assert.Equal(0, CInt(Escalar($"SELECT COUNT(1) FROM dbo.DctfWebDeclaracoes WHERE NumeroIdentificacao <> '{Cnpj}'")))
+            Assert.Equal(0, CInt(Escalar(_conn, $"SELECT COUNT(1) FROM dbo.DctfWebDeclaracoes WHERE NumeroIdentificacao <> '{Cnpj}'")))
             ' Número do recibo lido do PDF baixado.
-            Assert.Equal(1, CInt(Escalar($"SELECT COUNT(1) FROM dbo.DctfWebDeclaracoes WHERE NumeroRecibo = '{minhas(0).Recibo}'")))
+            Assert.Equal(1, CInt(Escalar(_conn, $"SELECT COUNT(1) FROM dbo.DctfWebDeclaracoes WHERE NumeroRecibo = '{minhas(0).Recibo}'")))
             Assert.Equal(minhas.Count, Directory.GetFiles(pasta, "*.pdf").Length)
             Assert.Equal(minhas.Count, Directory.GetFiles(pasta, "*.xml").Length)
         End Using
@@ -75,9 +58,9 @@ Public Class DctfWebTests
         ' O mesmo XML de novo não duplica.
         File.Copy(Path.Combine(_pasta, "Processados", "a.xml"), Path.Combine(_pasta, "a.xml"))
         imp.Executar()
-        Assert.Equal(3, CInt(Escalar("SELECT COUNT(1) FROM dbo.DctfWebXmlDeclaracoes")))
-        Assert.Equal(6, CInt(Escalar("SELECT COUNT(1) FROM dbo.DctfWebXmlCreditos")))
-        Assert.Equal("022024", CStr(Escalar("SELECT PerApuracao FROM dbo.DctfWebXmlDeclaracoes WHERE NumRecibo = '333'")))
+        Assert.Equal(3, CInt(Escalar(_conn, "SELECT COUNT(1) FROM dbo.DctfWebXmlDeclaracoes")))
+        Assert.Equal(6, CInt(Escalar(_conn, "SELECT COUNT(1) FROM dbo.DctfWebXmlCreditos")))
+        Assert.Equal("022024", CStr(Escalar(_conn, "SELECT PerApuracao FROM dbo.DctfWebXmlDeclaracoes WHERE NumRecibo = '333'")))
 
         Dim xlsx = Path.Combine(_pasta, "rel.xlsx")
         Assert.Equal(xlsx, New ExportadorExcelDctfWeb With {.ConnString = _conn, .CaminhoArquivo = xlsx, .FiltroCnpj = Cnpj}.Executar())

@@ -8,26 +8,20 @@ Imports Microsoft.Data.SqlClient
 ''' As MessageBox que os formulários abrem são fechadas por um timer e guardadas como "título: texto".
 ''' </summary>
 Public Class ESocialTelasTests
-    Implements IDisposable
+    Inherits BancoTeste
 
     Private Const Cnpj = "11222333000181"
     Private Const Conn = "Data Source=.;Initial Catalog=TST_DB;"
-    Private ReadOnly _pasta As String = Path.Combine(Path.GetTempPath(), "seldaren-telas-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _mensagens As New List(Of String)
     Private WithEvents _fechador As New Timer With {.Interval = 100, .Enabled = True}
 
     Public Sub New()
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", _pasta)
-        Dim schema = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema.sql"))
-        For Each lote In Regex.Split(schema, "^\s*GO\s*$", RegexOptions.Multiline).Where(Function(l) l.Trim() <> "")
-            Executar(lote)
-        Next
+        AplicarSchema(Conn)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         _fechador.Dispose()
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
-        Directory.Delete(_pasta, True)
+        MyBase.Dispose()
     End Sub
 
     Private Sub _fechador_Tick(sender As Object, e As EventArgs) Handles _fechador.Tick
@@ -36,16 +30,6 @@ Public Class ESocialTelasTests
             f.Close()
         Next
     End Sub
-
-    Private Shared Function Executar(sql As String, ParamArray valores() As Object) As Object
-        Using cn As New SqlConnection(Conn), cmd As New SqlCommand(sql, cn)
-            cn.Open()
-            For i = 0 To valores.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, valores(i))
-            Next
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
     Private Shared Function Ctl(Of T As Control)(f As Form, nome As String) As T
         Return DirectCast(f.Controls.Find(nome, True).Single(), T)
@@ -62,22 +46,22 @@ Public Class ESocialTelasTests
             Ctl(Of DateTimePicker)(f, "DateTimePicker2").Value = #8/5/2025#
             f.Show()
             Ctl(Of Button)(f, "Button1").PerformClick()
-            contagens.Add(CInt(Executar("SELECT COUNT(*) FROM ESOCIAL_FolhaSituacao WHERE CNPJ=@p0 AND Situacao='ADD'", Cnpj)))
+            contagens.Add(CInt(Escalar(Conn, "SELECT COUNT(*) FROM ESOCIAL_FolhaSituacao WHERE CNPJ=@p0 AND Situacao='ADD'", Cnpj)))
         Next
         ' 06/2024 a 08/2025: 15 meses, mais o 13º de 2024 e o de 2025.
         Assert.Equal({17, 17}, contagens)
-        Assert.Equal(1, CInt(Executar("SELECT COUNT(*) FROM ESOCIAL_FolhaSituacao WHERE Ano='2025' AND Mes='13'")))
+        Assert.Equal(1, CInt(Escalar(Conn, "SELECT COUNT(*) FROM ESOCIAL_FolhaSituacao WHERE Ano='2025' AND Mes='13'")))
         Assert.Contains("17 competência(s) incluída(s), 0 já existente(s)", _mensagens(0))
         Assert.Contains("0 competência(s) incluída(s), 17 já existente(s)", _mensagens(1))
     End Sub
 
     <Fact>
     Public Sub Particoes_GravaOsIntervalosEPulaMesJaSolicitado()
-        Executar("INSERT INTO ESOCIAL_FolhaSituacao (CNPJ, Ano, Mes, Situacao) VALUES (@p0,'2024','01','ADD'), (@p0,'2024','02','ADD')", Cnpj)
+        Escalar(Conn, "INSERT INTO ESOCIAL_FolhaSituacao (CNPJ, Ano, Mes, Situacao) VALUES (@p0,'2024','01','ADD'), (@p0,'2024','02','ADD')", Cnpj)
         Dim f As New FrmParticaoSolicitacao(Conn, Cnpj, "Empresa Teste")
         f.Show()
         ' Fevereiro já tem uma partição solicitada no portal.
-        Executar("INSERT INTO ESOCIAL_FolhaParticao (FolhaSituacaoId, CNPJ, Ano, Mes, DataInicio, DataFim, DataSolicitacao) " &
+        Escalar(Conn, "INSERT INTO ESOCIAL_FolhaParticao (FolhaSituacaoId, CNPJ, Ano, Mes, DataInicio, DataFim, DataSolicitacao) " &
                  "SELECT Id, CNPJ, Ano, Mes, @p0, @p1, @p2 FROM ESOCIAL_FolhaSituacao WHERE Mes='02'", #2/1/2024#, #2/29/2024#, Date.Now)
         Dim grd = Ctl(Of DataGridView)(f, "grdCompetencias")
         Assert.Equal(2, grd.Rows.Count)
@@ -113,16 +97,16 @@ Public Class ESocialTelasTests
         End Using
         Dim d0 = #3/1/2024#
         Dim ins = "INSERT INTO ESOCIAL_FolhaSituacao (CNPJ, Ano, Mes, Situacao, DataCriacao, DataSolicitacao, DataDownload) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)"
-        Executar(ins, Cnpj, "2024", "01", "Aberta", d0, DBNull.Value, DBNull.Value)                    ' só mapeada
-        Executar(ins, Cnpj, "2024", "02", "Fechada", d0, d0.AddHours(2), DBNull.Value)                 ' solicitada
-        Executar(ins, Cnpj, "2024", "03", "Fechada", d0, d0.AddHours(2), d0.AddHours(6))               ' baixada
-        Executar(ins, Cnpj, "2024", "04", DBNull.Value, d0, d0, d0)                                     ' datas trocadas pelas partições
-        Executar(ins, "99888777000166", "2024", "05", "Aberta", d0, d0, d0)                             ' outra empresa
+        Escalar(Conn, ins, Cnpj, "2024", "01", "Aberta", d0, DBNull.Value, DBNull.Value)                    ' só mapeada
+        Escalar(Conn, ins, Cnpj, "2024", "02", "Fechada", d0, d0.AddHours(2), DBNull.Value)                 ' solicitada
+        Escalar(Conn, ins, Cnpj, "2024", "03", "Fechada", d0, d0.AddHours(2), d0.AddHours(6))               ' baixada
+        Escalar(Conn, ins, Cnpj, "2024", "04", DBNull.Value, d0, d0, d0)                                     ' datas trocadas pelas partições
+        Escalar(Conn, ins, "99888777000166", "2024", "05", "Aberta", d0, d0, d0)                             ' outra empresa
         Dim part = "INSERT INTO ESOCIAL_FolhaParticao (FolhaSituacaoId, CNPJ, Ano, Mes, DataInicio, DataFim, DataSolicitacao, DataDownload) " &
                    "SELECT Id, CNPJ, Ano, Mes, @p0, @p0, @p1, @p2 FROM ESOCIAL_FolhaSituacao WHERE Mes='04'"
-        Executar(part, #4/1/2024#, d0.AddHours(4), d0.AddHours(8))
-        Executar(part, #4/2/2024#, d0.AddHours(4), DBNull.Value)
-        Executar(part, #4/3/2024#, DBNull.Value, DBNull.Value)
+        Escalar(Conn, part, #4/1/2024#, d0.AddHours(4), d0.AddHours(8))
+        Escalar(Conn, part, #4/2/2024#, d0.AddHours(4), DBNull.Value)
+        Escalar(Conn, part, #4/3/2024#, DBNull.Value, DBNull.Value)
 
         Dim html = DashboardSolicitacoes.GerarHtmlCompleto(Conn, Cnpj, "Empresa Teste")
 

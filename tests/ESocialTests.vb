@@ -11,25 +11,16 @@ Imports Xunit.Abstractions
 ''' this month (open).
 ''' </summary>
 Public Class ESocialTests
-    Implements IDisposable
+    Inherits BancoTeste
 
     Private Const CNPJ As String = "11222333000181"
     Private Shared ReadOnly Mes1 As Date = Date.Today.AddDays(1 - Date.Today.Day).AddMonths(-2)
     Private ReadOnly _saida As ITestOutputHelper
-    Private ReadOnly _sql As String = Path.Combine(Path.GetTempPath(), "esocial-sql-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _conn As String = "Data Source=.;Initial Catalog=TST_DB;"
 
     Public Sub New(saida As ITestOutputHelper)
         _saida = saida
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", _sql)
-        For Each lote In Text.RegularExpressions.Regex.Split(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema.sql")),
-                                                             "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
-            If lote.Trim() <> "" Then Executar(lote)
-        Next
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
+        AplicarSchema(_conn)
     End Sub
 
     Private Function Portal(Optional cnpjPortal As String = CNPJ, Optional url As String = "https://www.esocial.gov.br/portal/Home") As PortalChromium

@@ -3,20 +3,13 @@ Imports Microsoft.Data.SqlClient
 Imports Portal
 
 Public Class FapTests
-    Implements IDisposable
+    Inherits BancoTeste
 
     Private Const A As String = "12345678000195", B As String = "12345678000276"
     Private Const _conn As String = "Data Source=.\sqlexpress;Initial Catalog=TST_DB;User ID=sa;Password=x;"
-    Private ReadOnly _pasta As String = Path.Combine(Path.GetTempPath(), "fap-teste-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
-        Directory.CreateDirectory(_pasta)
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Path.Combine(_pasta, "sql"))
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
-        Directory.Delete(_pasta, True)
+        MyBase.New("sql")
     End Sub
 
     <Fact>

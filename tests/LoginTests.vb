@@ -2,32 +2,26 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Windows.Forms
-Imports Microsoft.Data.SqlClient
 
 ''' <summary>Login por codigo (AutorizacaoAcesso, Mensageria, EmailLocaweb) e menu principal, cada teste numa pasta nova.</summary>
 Public Class LoginTests
-    Implements IDisposable
+    Inherits BancoTeste
 
     ' Catalogos da fila e dos codigos (Mensageria.ConnStr) e das empresas; o stand-in nao contata Data Source.
     Private Const Fila As String = "Data Source=localhost;Initial Catalog=FilaMensagensDb;"
     Private Const Central As String = "Data Source=localhost;Initial Catalog=eSocial;"
-    Private ReadOnly _pasta As String = Path.Combine(Path.GetTempPath(), "seldaren-login-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _centralOriginal As String = Config.ConnStringCentral
 
     Public Sub New()
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", _pasta)
         Config.ConnStringCentral = Central
-        For Each lote In Regex.Split(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema.sql")), "^\s*GO\s*$", RegexOptions.Multiline)
-            If lote.Trim() <> "" Then Sql(Central, lote)
-        Next
+        AplicarSchema(Central)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         Config.ConnStringCentral = _centralOriginal
         Config.SmtpHost = Config.SMTP_HOST : Config.SmtpPorta = Config.SMTP_PORTA
         ServicePointManager.ServerCertificateValidationCallback = Nothing
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
-        If Directory.Exists(_pasta) Then Directory.Delete(_pasta, True)
+        MyBase.Dispose()
     End Sub
 
     Private Shared Function NovoEmail() As String
@@ -53,18 +47,6 @@ Public Class LoginTests
         Return Nothing
     End Function
 
-    Private Shared Function Sql(conn As String, texto As String, ParamArray valores As Object()) As Object
-        Using c As New SqlConnection(conn)
-            c.Open()
-            Using cmd As New SqlCommand(texto, c)
-                For i = 0 To valores.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, valores(i))
-                Next
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
     <Fact>
     Public Sub CodigoEnfileiradoChegaPorSmtpEValeUmaVez()
         Dim srv = NovoSmtp()
@@ -86,7 +68,7 @@ Public Class LoginTests
         Dim email = NovoEmail()
         Assert.Equal(ResultadoValidacao.SemCodigoPendente, AutorizacaoAcesso.Validar(email, "123456"))
         AutorizacaoAcesso.Solicitar(email)
-        Dim certo = Sql(Fila, "SELECT CODIGO FROM BX_CODIGOS_ACESSO WHERE EMAIL = @p0", email).ToString()
+        Dim certo = Escalar(Fila, "SELECT CODIGO FROM BX_CODIGOS_ACESSO WHERE EMAIL = @p0", email).ToString()
         Dim errado = If(certo = "000000", "000001", "000000")
         For i = 1 To 4
             Assert.Equal(ResultadoValidacao.CodigoIncorreto, AutorizacaoAcesso.Validar(email, errado))
@@ -96,8 +78,8 @@ Public Class LoginTests
 
         ' Um novo pedido substitui o codigo esgotado; vencido, da Expirado.
         AutorizacaoAcesso.Solicitar(email)
-        certo = Sql(Fila, "SELECT CODIGO FROM BX_CODIGOS_ACESSO WHERE EMAIL = @p0", email).ToString()
-        Sql(Fila, "UPDATE BX_CODIGOS_ACESSO SET DT_EXPIRA = @p1 WHERE EMAIL = @p0", email, Date.Now.AddMinutes(-1))
+        certo = Escalar(Fila, "SELECT CODIGO FROM BX_CODIGOS_ACESSO WHERE EMAIL = @p0", email).ToString()
+        Escalar(Fila, "UPDATE BX_CODIGOS_ACESSO SET DT_EXPIRA = @p1 WHERE EMAIL = @p0", email, Date.Now.AddMinutes(-1))
         Assert.Equal(ResultadoValidacao.Expirado, AutorizacaoAcesso.Validar(email, certo))
     End Sub
 
@@ -109,14 +91,14 @@ Public Class LoginTests
         Assert.True(AutorizacaoAcesso.ExisteAlgumUsuario())
         Assert.True(AutorizacaoAcesso.UsuarioAutorizado(email.ToUpperInvariant()))
         Assert.False(AutorizacaoAcesso.UsuarioAutorizado(NovoEmail()))
-        Sql(Fila, "UPDATE BX_USUARIOS SET ATIVO = 0 WHERE EMAIL = @p0", email)
+        Escalar(Fila, "UPDATE BX_USUARIOS SET ATIVO = 0 WHERE EMAIL = @p0", email)
         Assert.False(AutorizacaoAcesso.UsuarioAutorizado(email))
     End Sub
 
     Private Shared Sub Empresas(email As String)
-        Sql(Central, "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES (@p0, '11222333000181', 'ALFA LTDA')", email.ToUpperInvariant())
-        Sql(Central, "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES (@p0, '45997418000153', 'BETA SA')", email)
-        Sql(Central, "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES ('outro@teste.example', '33000167000101', 'GAMA SA')")
+        Escalar(Central, "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES (@p0, '11222333000181', 'ALFA LTDA')", email.ToUpperInvariant())
+        Escalar(Central, "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES (@p0, '45997418000153', 'BETA SA')", email)
+        Escalar(Central, "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES ('outro@teste.example', '33000167000101', 'GAMA SA')")
     End Sub
 
     <Fact>

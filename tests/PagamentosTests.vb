@@ -6,20 +6,10 @@ Imports Microsoft.Data.SqlClient
 ''' fresh catalog of the SQL Server stand-in.
 ''' </summary>
 Public Class PagamentosTests
-    Implements IDisposable
+    Inherits BancoTeste
 
-    Private ReadOnly _pasta As String = PdfTeste.PastaNova()
     ' Catálogo do módulo (o do AxPagamentos); o Data Source nunca é contatado pelo stand-in.
     Private Const cs As String = "Data Source=.\sqlexpress;Initial Catalog=eSOCIAL;User ID=sa;Password=x;"
-
-    Public Sub New()
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", _pasta)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
-        Directory.Delete(_pasta, True)
-    End Sub
 
     Private Const Cnpj As String = "12.345.678/0001-95"
     Private Const N1 As String = "07201234567890123", N2 As String = "07201234567890124"
@@ -40,13 +30,6 @@ Public Class PagamentosTests
         Return imp
     End Function
 
-    Private Shared Function Escalar(sql As String) As Object
-        Using cn As New SqlConnection(cs)
-            cn.Open()
-            Using cmd As New SqlCommand(sql, cn) : Return cmd.ExecuteScalar() : End Using
-        End Using
-    End Function
-
     <Fact>
     Public Sub G1_ImportaSoOsComprovantesDoCnpjComNumero()
         Dim log As New List(Of String)
@@ -55,11 +38,11 @@ Public Class PagamentosTests
         Assert.Equal(2, imp.TotalNoBanco)
         Assert.Contains(log, Function(l) l.Contains("[IGNORADO] 07201234567890999"))
         Assert.Contains(log, Function(l) l.Contains("[PULADO] d.pdf"))
-        Assert.Equal(4, CInt(Escalar("SELECT COUNT(*) FROM dbo.ReceitaComprovanteItens")))
+        Assert.Equal(4, CInt(Escalar(cs, "SELECT COUNT(*) FROM dbo.ReceitaComprovanteItens")))
         ' Reimportar não duplica (UPSERT por NumeroDocumento).
         Importar(log)
-        Assert.Equal(2, CInt(Escalar("SELECT COUNT(*) FROM dbo.ReceitaComprovantes")))
-        Assert.Equal(4, CInt(Escalar("SELECT COUNT(*) FROM dbo.ReceitaComprovanteItens")))
+        Assert.Equal(2, CInt(Escalar(cs, "SELECT COUNT(*) FROM dbo.ReceitaComprovantes")))
+        Assert.Equal(4, CInt(Escalar(cs, "SELECT COUNT(*) FROM dbo.ReceitaComprovanteItens")))
     End Sub
 
     <Fact>
@@ -84,22 +67,13 @@ Public Class PagamentosTests
 
     <Fact>
     Public Sub G3_ConciliaContagemESomaEReparaOPagamentoFaltante()
-        SqlStandInTests.AplicarSchema("eSOCIAL")
+        AplicarSchema(cs)
         Importar(New List(Of String))
         ' N1 tem pagamento; o pagamento 0720...777 não tem comprovante; N2 não tem pagamento.
-        Using cn As New SqlConnection(cs)
-            cn.Open()
-            For Each p In {(N1, "3.052,50"), ("07201234567890777", "100,00")}
-                Using cmd As New SqlCommand("INSERT INTO dbo.ReceitaPagamentos (CNPJ, Pagina, Linha, NumeroDocumento, ValorTotal, CaminhoArquivo) " &
-                                            "VALUES (@c, 1, 1, @d, @v, @a)", cn)
-                    cmd.Parameters.AddWithValue("@c", "12345678000195")
-                    cmd.Parameters.AddWithValue("@d", p.Item1)
-                    cmd.Parameters.AddWithValue("@v", p.Item2)
-                    cmd.Parameters.AddWithValue("@a", Path.Combine(Path.GetTempPath(), "nao-existe.pdf"))
-                    cmd.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
+        For Each p In {(N1, "3.052,50"), ("07201234567890777", "100,00")}
+            Escalar(cs, "INSERT INTO dbo.ReceitaPagamentos (CNPJ, Pagina, Linha, NumeroDocumento, ValorTotal, CaminhoArquivo) " &
+                        "VALUES (@p0, 1, 1, @p1, @p2, @p3)", "12345678000195", p.Item1, p.Item2, Path.Combine(Path.GetTempPath(), "nao-existe.pdf"))
+        Next
         Dim log As New List(Of String)
         Dim r = New ConciliadorPagamentosComprovantes With {.ConnString = cs, .LogCallback = AddressOf log.Add}.Executar(Cnpj)
 

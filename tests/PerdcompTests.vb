@@ -1,5 +1,4 @@
 Imports ClosedXML.Excel
-Imports Microsoft.Data.SqlClient
 Imports OpenQA.Selenium.Chrome
 Imports Portal
 
@@ -51,32 +50,16 @@ Public Class PerdcompExecucao
 End Class
 
 Public Class PerdcompTests
-    Implements IClassFixture(Of PerdcompExecucao), IDisposable
+    Inherits BancoTeste
+    Implements IClassFixture(Of PerdcompExecucao)
 
     ' The form's database (Data Source is never contacted by the SQL stand-in), in a new folder per test.
     Private Const CONN As String = "Data Source=.\sqlexpress;Initial Catalog=eSOCIAL;User ID=sa;Password=x;"
-    Private ReadOnly _pastaSql As String = Path.Combine(Path.GetTempPath(), "seldaren-sql-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _x As PerdcompExecucao
 
     Public Sub New(x As PerdcompExecucao)
         _x = x
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", _pastaSql)
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
-        If Directory.Exists(_pastaSql) Then Directory.Delete(_pastaSql, True)
-    End Sub
-
-    Private Shared Function Consultar(sql As String, Optional numero As String = "") As Object
-        Using cn As New SqlConnection(CONN)
-            cn.Open()
-            Using cmd As New SqlCommand(sql, cn)
-                cmd.Parameters.AddWithValue("@n", numero)
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
 
     Private Function Importar() As List(Of PerdcompDocumento)
         Return New ImportadorPerdcompPdf With {.ConnString = CONN, .FiltroCnpj = PerdcompExecucao.CNPJ}.Executar(_x.PastaRecibos)
@@ -104,18 +87,18 @@ Public Class PerdcompTests
         Dim comRecibo = _x.Parte.Documentos.Where(Function(d) d.Tipo = "R").ToList()
         Assert.Equal(comRecibo.Count, Importar().Count)
         Importar()
-        Assert.Equal(comRecibo.Count, CInt(Consultar("SELECT COUNT(*) FROM dbo.PerdcompDocumentos")))
-        Assert.Equal(comRecibo.Sum(Function(d) d.Origens.Count), CInt(Consultar("SELECT COUNT(*) FROM dbo.PerdcompOrigensCredito")))
-        Assert.Equal(comRecibo.Sum(Function(d) d.Debitos.Count), CInt(Consultar("SELECT COUNT(*) FROM dbo.PerdcompDebitos")))
+        Assert.Equal(comRecibo.Count, CInt(Escalar(CONN, "SELECT COUNT(*) FROM dbo.PerdcompDocumentos")))
+        Assert.Equal(comRecibo.Sum(Function(d) d.Origens.Count), CInt(Escalar(CONN, "SELECT COUNT(*) FROM dbo.PerdcompOrigensCredito")))
+        Assert.Equal(comRecibo.Sum(Function(d) d.Debitos.Count), CInt(Escalar(CONN, "SELECT COUNT(*) FROM dbo.PerdcompDebitos")))
         Dim doc = comRecibo.Last()
         Assert.Equal(doc.Debitos.Sum(Function(b) b.Principal + b.Multa + b.Juros),
-                     CDec(Consultar("SELECT TotalGeralDebitos FROM dbo.PerdcompDocumentos WHERE NumeroPerdcomp = @n", doc.Numero)))
+                     CDec(Escalar(CONN, "SELECT TotalGeralDebitos FROM dbo.PerdcompDocumentos WHERE NumeroPerdcomp = @p0", doc.Numero)))
     End Sub
 
     <Fact>
     Public Sub R4_ExcelTemAsTresAbasComAsLinhasImportadas()
         Dim docs = Importar()
-        Dim xlsx = Path.Combine(_pastaSql, "perdcomp.xlsx")
+        Dim xlsx = Path.Combine(_pasta, "perdcomp.xlsx")
         Call New ExportadorExcelPerdcomp With {.ConnString = CONN}.Executar(xlsx, PerdcompExecucao.CNPJ)
         Using wb As New XLWorkbook(xlsx)
             Assert.Equal({"Documentos", "OrigensCredito", "Debitos"}, wb.Worksheets.Select(Function(w) w.Name))

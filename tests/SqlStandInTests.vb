@@ -7,42 +7,19 @@ Imports Microsoft.Data.SqlClient
 
 ''' <summary>The program's own SQL through the SQL Server stand-in, each test in a new folder.</summary>
 Public Class SqlStandInTests
-    Implements IDisposable
+    Inherits BancoTeste
 
-    Private ReadOnly _pasta As String = Path.Combine(Path.GetTempPath(), "seldaren-sql-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _centralOriginal As String = WorkspaceManager.ConnStringCentral
 
-    Public Sub New()
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", _pasta)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         WorkspaceManager.ConnStringCentral = _centralOriginal
-        Environment.SetEnvironmentVariable("SELDAREN_SQL_DIR", Nothing)
-        If Directory.Exists(_pasta) Then Directory.Delete(_pasta, True)
+        MyBase.Dispose()
     End Sub
 
     ' Data Source and password are never contacted by the stand-in.
     Private Shared Function Conn(catalogo As String) As String
         Return $"Data Source=203.0.113.10\sqlexpress,1433;Initial Catalog={catalogo};User ID=sa;Password=x;"
     End Function
-
-    Private Shared Function Rodar(catalogo As String, sql As String) As Object
-        Using cn As New SqlConnection(Conn(catalogo))
-            cn.Open()
-            Using cmd As New SqlCommand(sql, cn)
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
-    End Function
-
-    ''' <summary>Applies src/schema.sql, batch by batch, as sqlcmd does.</summary>
-    Friend Shared Sub AplicarSchema(catalogo As String)
-        Dim texto = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "schema.sql"))
-        For Each lote In Text.RegularExpressions.Regex.Split(texto, "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
-            If lote.Trim() <> "" Then Rodar(catalogo, lote)
-        Next
-    End Sub
 
     <Fact>
     Public Sub DctfWeb_SalvarDuasVezesAMesmaChaveAtualizaALinha()
@@ -54,8 +31,8 @@ Public Class SqlStandInTests
         Assert.Equal(0, repo.Contar("111"))
         Assert.Equal(1, repo.Contar("222"))
         ' An empty receipt path keeps the stored one.
-        Assert.Equal("recibo.pdf", Rodar("esocial", "SELECT CaminhoRecibo FROM DctfWebDeclaracoes"))
-        Assert.Equal("decl.xml", Rodar("esocial", "SELECT CaminhoXml FROM DctfWebDeclaracoes"))
+        Assert.Equal("recibo.pdf", Escalar(Conn("esocial"), "SELECT CaminhoRecibo FROM DctfWebDeclaracoes"))
+        Assert.Equal("decl.xml", Escalar(Conn("esocial"), "SELECT CaminhoXml FROM DctfWebDeclaracoes"))
     End Sub
 
     Private Shared Function Comprovante(numero As String, ParamArray codigos As String()) As ComprovanteArrecadacao
@@ -93,11 +70,11 @@ Public Class SqlStandInTests
 
     <Fact>
     Public Sub Conciliador_ValorNaoNumericoSomaZeroEReparoInsereUmaVez()
-        AplicarSchema("Pagamentos")
+        AplicarSchema(Conn("Pagamentos"))
         Dim repo As New RepositorioComprovantes(Conn("Pagamentos"))
         repo.GarantirTabelas()
         repo.Salvar(Comprovante("0001", "1082", "1099"))
-        Rodar("Pagamentos", "INSERT INTO ReceitaPagamentos (CNPJ, NumeroDocumento, ValorTotal, CaminhoArquivo) VALUES " &
+        Escalar(Conn("Pagamentos"), "INSERT INTO ReceitaPagamentos (CNPJ, NumeroDocumento, ValorTotal, CaminhoArquivo) VALUES " &
               "('11222333000144', '0007', '1.234,56', 'a.pdf'), ('11222333000144', '0008', 'n/d', 'b.pdf')")
         Dim logs As New List(Of String)()
         Dim conc As New ConciliadorPagamentosComprovantes With {.ConnString = Conn("Pagamentos"), .RepararFaltantes = True, .LogCallback = AddressOf logs.Add}
@@ -107,20 +84,20 @@ Public Class SqlStandInTests
         Assert.Equal(1234.56D, r.SomaValorPagamentos)
         ' The repair rebuilt 0001 from the receipt: the first item's code and the total in pt-BR text.
         Assert.Equal(New Object() {"1082", "150,25"}, New Object() {
-            Rodar("Pagamentos", "SELECT CodigoReceita FROM ReceitaPagamentos WHERE NumeroDocumento = '0001'"),
-            Rodar("Pagamentos", "SELECT ValorTotal FROM ReceitaPagamentos WHERE NumeroDocumento = '0001'")})
+            Escalar(Conn("Pagamentos"), "SELECT CodigoReceita FROM ReceitaPagamentos WHERE NumeroDocumento = '0001'"),
+            Escalar(Conn("Pagamentos"), "SELECT ValorTotal FROM ReceitaPagamentos WHERE NumeroDocumento = '0001'")})
         Assert.Contains(logs, Function(l) l.Contains("[REPARO] 1 linha(s)"))
         conc.Executar("11222333000144")
         ' The second repair finds the row (WHERE NOT EXISTS) and adds none.
-        Assert.Equal(3L, Rodar("Pagamentos", "SELECT COUNT(*) FROM ReceitaPagamentos"))
+        Assert.Equal(3L, Escalar(Conn("Pagamentos"), "SELECT COUNT(*) FROM ReceitaPagamentos"))
     End Sub
 
     <Fact>
     Public Sub PeriodoImplementacao_TryCastIgnoraAnoInvalidoETrataMesNaoNumericoComoAnual()
-        AplicarSchema("ABC_DB")
+        AplicarSchema(Conn("ABC_DB"))
         For Each am In {"2024|01", "2024|06", "2025|01", "2024|xx", "abcd|03", "2024|13", "2024|"}
             Dim p = am.Split("|"c)
-            Rodar("ABC_DB", $"INSERT INTO ESOCIAL_FolhaSituacao (CNPJ, Ano, Mes) VALUES ('11222333000144', '{p(0)}', '{p(1)}')")
+            Escalar(Conn("ABC_DB"), $"INSERT INTO ESOCIAL_FolhaSituacao (CNPJ, Ano, Mes) VALUES ('11222333000144', '{p(0)}', '{p(1)}')")
         Next
         Dim logs As New List(Of String)()
         Dim rpa As New RpaEngine(0, "11222333000144", AddressOf logs.Add, Nothing, Nothing, Nothing, Nothing) With {.ConnString = Conn("abc_db")}
@@ -129,7 +106,7 @@ Public Class SqlStandInTests
         ' 01 and 06 of 2024, plus the annual rows of 2024 (13, blank and the non-numeric "xx").
         Assert.Equal(5, rpa.DefinirPeriodoImplementacao(2024, 1, 2024, 12))
         Assert.DoesNotContain(logs, Function(l) l.StartsWith("[BD]"))
-        Assert.Equal(5L, Rodar("abc_db", "SELECT COUNT(*) FROM ESOCIAL_FolhaSituacao WHERE FlagImplementacao = 1"))
+        Assert.Equal(5L, Escalar(Conn("abc_db"), "SELECT COUNT(*) FROM ESOCIAL_FolhaSituacao WHERE FlagImplementacao = 1"))
     End Sub
 
     <Fact>
@@ -141,8 +118,8 @@ Public Class SqlStandInTests
         Assert.StartsWith("Erro ao consultar banco central: Invalid object name", semTabela.MensagemErro)
 
         WorkspaceManager.ConnStringCentral = Conn("BancoCentral")
-        AplicarSchema("BancoCentral")
-        Rodar("BancoCentral", "INSERT INTO ESOCIAL_WORKSPACE (CNPJ, RAZAO_SOCIAL, SIGLA) VALUES ('11222333000144', N'Empresa Ação ', 'ABC')")
+        AplicarSchema(Conn("BancoCentral"))
+        Escalar(Conn("BancoCentral"), "INSERT INTO ESOCIAL_WORKSPACE (CNPJ, RAZAO_SOCIAL, SIGLA) VALUES ('11222333000144', N'Empresa Ação ', 'ABC')")
         Dim ws = WorkspaceManager.BuscarWorkspace("11.222.333/0001-44")
         Assert.True(ws.Encontrado, ws.MensagemErro)
         Assert.Equal("Empresa Ação", ws.RazaoSocial)
