@@ -12,6 +12,7 @@ Public Class ConfiguracaoSalva
     Public Property PastaOrganizados As String = ""
     Public Property ConnStringCentral As String = ""
     Public Property PastaGoogleDrive As String = ""
+    Public Property SenhaBypass As String = ""
     ''' <summary>
     ''' A file without this property reads as 60.
     ''' </summary>
@@ -42,6 +43,8 @@ Public NotInheritable Class Config
 
     Public Shared Property ConnStringCentral As String = CONN_CENTRAL_PADRAO
     Public Shared Property PastaGoogleDrive As String = ""
+    ''' <summary>Senha do acesso sem codigo (robo.config.json); vazia desliga esse acesso.</summary>
+    Public Shared Property SenhaBypass As String = ""
 
     Public Const SMTP_HOST As String = "email-ssl.com.br"
     Public Const SMTP_PORTA As Integer = 587
@@ -117,6 +120,7 @@ Public NotInheritable Class Config
                     PastaOrganizadosManual = If(cfg.PastaOrganizados, "")
                     If Not String.IsNullOrWhiteSpace(cfg.ConnStringCentral) Then ConnStringCentral = cfg.ConnStringCentral
                     PastaGoogleDrive = If(cfg.PastaGoogleDrive, "")
+                    SenhaBypass = If(cfg.SenhaBypass, "")
                     ' Zero or negative timeouts keep the current value.
                     If cfg.TimeoutSegundos > 0 Then TimeoutSegundos = cfg.TimeoutSegundos
                 End If
@@ -169,6 +173,7 @@ Public NotInheritable Class Config
                 .PastaOrganizados = PastaOrganizadosManual,
                 .ConnStringCentral = ConnStringCentral,
                 .PastaGoogleDrive = PastaGoogleDrive,
+                .SenhaBypass = SenhaBypass,
                 .TimeoutSegundos = TimeoutSegundos
             }
             Dim opcoes = New JsonSerializerOptions With {.WriteIndented = True}

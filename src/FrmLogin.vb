@@ -45,7 +45,8 @@ Public Class FrmLogin
             senha = frm.Senha
         End Using
 
-        If senha = "<SENHA_BYPASS>" Then
+        If Config.SenhaBypass <> "" AndAlso senha = Config.SenhaBypass AndAlso
+           AutorizacaoAcesso.UsuarioAutorizado(Me.txtEmail.Text) Then
             Me.EmailAutenticado = Me.txtEmail.Text
             Me.DialogResult = DialogResult.OK
             Program.UsuarioLogado = EmailAutenticado

@@ -17,7 +17,8 @@ Public Class FrmVigencias
         Dim dataInicio As Date = DateTimePicker1.Value
         Dim dataFim As Date = DateTimePicker2.Value
 
-        Dim strConn = $"Data Source=203.0.113.10\sqlexpress,1433;Initial Catalog={Label3.Text};User ID=sa;Password=YOUR_PASSWORD;TrustServerCertificate=False;Encrypt=False;Connect Timeout=15;"
+        ' Mesmo servidor/credenciais do banco central (robo.config.json), no banco do cliente.
+        Dim strConn = New SqlConnectionStringBuilder(Config.ConnStringCentral) With {.InitialCatalog = Label3.Text, .TrustServerCertificate = False, .Encrypt = True}.ConnectionString
         ' NOT EXISTS lets re-runs skip existing periods. TRY_CAST compares Ano and Mes as numbers,
         ' so a stored "6" matches "06", and a value that cannot be cast never matches.
         Dim sqlInsert As String = "INSERT INTO ESOCIAL_FolhaSituacao (cnpj, Ano, Mes, Situacao, DataCriacao, CRIADO_FERRAMENTA) " &

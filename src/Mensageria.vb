@@ -10,7 +10,7 @@ Public NotInheritable Class Mensageria
     Friend Const ConnStr As String =
         "Data Source=203.0.113.10\sqlexpress,1433;Initial Catalog=FilaMensagensDb;" &
         "User ID=sa;Password=<DB_PASSWORD>;TrustServerCertificate=False;" &
-        "Encrypt=False;Connect Timeout=15;"
+        "Encrypt=True;Connect Timeout=15;"
 
     Public Const TABELA As String = "BX_MENSAGERIA"
     Public Const SIT_PENDENTE As String = "PENDENTE"

@@ -95,6 +95,35 @@ Public Class LoginTests
         Assert.False(AutorizacaoAcesso.UsuarioAutorizado(email))
     End Sub
 
+    ''' <summary>Acesso sem codigo (Button1): so com a senha de robo.config.json e para usuario ativo em BX_USUARIOS.</summary>
+    <Fact>
+    Public Sub AcessoSemCodigoPedeSenhaConfiguradaEUsuarioAtivo()
+        Dim ativo = NovoEmail(), digitada = "", entrou As New List(Of Boolean)
+        AutorizacaoAcesso.CadastrarUsuario(ativo, Nothing)
+        Using relogio As New System.Windows.Forms.Timer With {.Interval = 100}
+            AddHandler relogio.Tick,
+                Sub()
+                    For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+                        If TypeOf f Is FrmSenhaDialog Then f.Controls.OfType(Of TextBox)().Single().Text = digitada : f.DialogResult = DialogResult.OK
+                        If f.GetType().Name = "MessageBoxForm" Then f.Close()
+                    Next
+                End Sub
+            relogio.Start()
+            For Each caso In {("<SENHA_BYPASS>", "", NovoEmail()), ("s3nha", "s3nha", NovoEmail()), ("s3nha", "s3nha", ativo)}
+                digitada = caso.Item1 : Config.SenhaBypass = caso.Item2
+                Using login As New FrmLogin()
+                    login.Show()
+                    Achar(login, "txtEmail").Text = caso.Item3
+                    CType(Achar(login, "Button1"), Button).PerformClick()
+                    entrou.Add(login.DialogResult = DialogResult.OK)
+                End Using
+            Next
+        End Using
+        Config.SenhaBypass = ""
+        For Each f In Application.OpenForms.OfType(Of FrmPrincipal)().ToList() : f.Close() : Next
+        Assert.Equal({False, False, True}, entrou)
+    End Sub
+
     Private Shared Sub Empresas(email As String)
         Escalar(Central, "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES (@p0, '11222333000181', 'ALFA LTDA')", email.ToUpperInvariant())
         Escalar(Central, "INSERT INTO Ax_Acesso (EMAIL, CNPJ, RAZAO_SOCIAL) VALUES (@p0, '45997418000153', 'BETA SA')", email)
