@@ -150,6 +150,8 @@ Public Module DashboardSolicitacoes
                         DataSolicitacao, DataDownload
                    FROM ESOCIAL_FolhaParticao
                   WHERE CNPJ=@CNPJ
+                    AND TRY_CAST(Ano AS INT) IS NOT NULL
+                    AND TRY_CAST(Mes AS INT) IS NOT NULL
                   ORDER BY Ano, Mes, DataInicio", cn)
 
                 cm.Parameters.AddWithValue("@CNPJ", cnpj)

@@ -175,7 +175,7 @@ Public Class FapScraper
     ' ========================================================================
     Private Sub IniciarDriver()
         ' With a port, the driver attaches through the debugger address to a Chrome already
-        ' running on this machine, and _anexado keeps that browser open at the end.
+        ' running on this machine, and that browser stays open at the end (_anexado).
         If Porta > 0 Then
             RegistrarLog($"Conectando ao Chrome (porta {Porta})...")
             _driver = New ChromeDriver(Servico(), CriarOptions())
@@ -243,9 +243,9 @@ Public Class FapScraper
 
     Private Sub EncerrarDriver()
         Try
-            ' An attached browser is never quit here, so its signed-in session survives; only the
-            ' reference is dropped.
-            If _driver IsNot Nothing AndAlso Not _anexado Then _driver.Quit()
+            ' Quit ends the session and stops the chromedriver process. An attached browser is not
+            ' closed by it (chromedriver did not start it), so its signed-in session survives.
+            If _driver IsNot Nothing Then _driver.Quit()
         Catch
         End Try
         _driver = Nothing

@@ -143,6 +143,15 @@ Partial Public Class RpaEngine
 
                             ' Snapshot ANTES — captura o estado da pasta de download
                             Dim arquivosAntes As New HashSet(Of String)(Directory.GetFiles(PastaDownload))
+                            Dim pastaSistema As String = Path.Combine(
+                                Environment.GetFolderPath(Environment.SpecialFolder.UserProfile),
+                                "Downloads")
+                            ' Snapshot of the user's Downloads folder before the click, so only
+                            ' files that appear after this point count as the new download in
+                            ' the fallback below. If that folder is missing, the target folder is
+                            ' listed instead.
+                            Dim arquivosDownloads As New HashSet(Of String)(
+                                Directory.GetFiles(If(Directory.Exists(pastaSistema), pastaSistema, PastaDownload)))
 
                             ' Clicar
                             ClicarMostrando(driver, btnDownload, $"Botao 'Download' da solicitacao {numSolicitacao}")
@@ -160,15 +169,6 @@ Partial Public Class RpaEngine
                                 Log($"[OK] {numSolicitacao} -> {Path.GetFileName(arquivoNovo)}")
                             Else
                                 ' ── CDP não configurou: monitorar Downloads e MOVER ──
-                                Dim pastaSistema As String = Path.Combine(
-                                    Environment.GetFolderPath(Environment.SpecialFolder.UserProfile),
-                                    "Downloads")
-                                ' Snapshot of the user's Downloads folder before watching it, so
-                                ' only files that appear after this point count as the new
-                                ' download. If that folder is missing, the target folder is listed
-                                ' instead.
-                                Dim arquivosDownloads As New HashSet(Of String)(
-                                    Directory.GetFiles(If(Directory.Exists(pastaSistema), pastaSistema, PastaDownload)))
 
                                 ' Only 3 seconds here, because the 60-second wait for the target
                                 ' folder has already passed before this branch is reached.

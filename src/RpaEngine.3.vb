@@ -320,11 +320,11 @@ IF OBJECT_ID('VW_FolhaResumo_Comparativo','V') IS NULL
                         Dim nomePrint As String
                         If is13 Then
                             '' Um print por fase; o status identifica o estado.
-                            nomePrint = $"{_cnpj}_{comp.Ano}_13Salario_" &
+                            nomePrint = $"{cnpjNum}_{comp.Ano}_13Salario_" &
                                 $"ContribPrevidenciaria_{faseRotulo}.png"
                         Else
                             '' Um print por fase; o status identifica o estado.
-                            nomePrint = $"{_cnpj}_{comp.Ano}{comp.Mes:00}_" &
+                            nomePrint = $"{cnpjNum}_{comp.Ano}{comp.Mes:00}_" &
                                 $"ContribPrevidenciaria_{faseRotulo}.png"
                         End If
                         Dim caminhoPrint As String = Path.Combine(pastaPrintsCnpj, nomePrint)
@@ -528,11 +528,13 @@ IF OBJECT_ID('VW_FolhaResumo_Comparativo','V') IS NULL
 
         '' --- (B) Fallback: screenshot só do viewport ---
         Try
-            ' This captures only the visible area. A failure is logged and not thrown.
+            ' This captures only the visible area. A failure is logged and thrown, so the
+            ' caller does not mark the period with a missing print.
             Dim shot As Screenshot = DirectCast(driver, ITakesScreenshot).GetScreenshot()
             shot.SaveAsFile(caminho)
         Catch ex As Exception
             Log($"[AVISO] Falha ao salvar print: {ex.Message}")
+            Throw
         End Try
     End Sub
 

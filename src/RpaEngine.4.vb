@@ -318,7 +318,7 @@ Partial Public Class RpaEngine
         Try
             ' This matches any chrome.exe whose command line contains the profile path and
             ' force-stops it. Errors for individual processes are silenced.
-            Dim cmd = "Get-CimInstance Win32_Process -Filter ""Name='chrome.exe'"" | " &
+            Dim cmd = "Get-CimInstance Win32_Process -Filter \""Name='chrome.exe'\"" | " &
                       "Where-Object { $_.CommandLine -like '*" & perfil &
                       "*' } | ForEach-Object { Stop-Process -Id $_.ProcessId -Force " &
                       "-ErrorAction SilentlyContinue }"

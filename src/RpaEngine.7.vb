@@ -91,6 +91,8 @@ Partial Public Class RpaEngine
             AteElemento(driver, 5,
                 Function(d) ElementoCliclavel(d, By.Id("btn-verificar-procuracao-cnpj"))).Click()
         Catch te As WebDriverTimeoutException
+            ' Passed on, so a caller does not go on as if profile and CNPJ were set and verified.
+            Throw
         End Try
     End Sub
 
@@ -468,7 +470,8 @@ Partial Public Class RpaEngine
     ''' antiforgery/verificationtoken), FORM (no #TipoPedido or no enclosing form) or ERR. Disabled
     ''' attributes are removed before FormData is built because FormData skips disabled fields.
     ''' FormData(f) also carries every other named input of the form, hidden ones included. Any
-    ''' reply whose text contains "sucesso" counts as OK, and ERR details are cut to 180 characters.
+    ''' reply whose text says "sucesso", but not after "não" or "sem" in the same sentence, counts
+    ''' as OK, and ERR details are cut to 180 characters.
     ''' </summary>
     Private Function SolicitarViaPost(driver As IWebDriver, dataInicio As String, dataFim As String) As String
         ' submete a solicitacao via POST assincrono no proprio form do portal
@@ -506,7 +509,8 @@ Partial Public Class RpaEngine
                     "  var d=new DOMParser().parseFromString(x.responseText,'text/html');" &
                     "  var okEl=d.querySelector('.alert-success, .mensagem-sucesso, #msgSucesso');" &
                     "  var txtTudo=(d.body? d.body.textContent : x.responseText).toLowerCase();" &
-                    "  if(okEl || txtTudo.indexOf('sucesso')>=0) return 'OK|';" &
+                    "  if(okEl || (txtTudo.indexOf('sucesso')>=0 &&" &
+                    "      !/(n[aã]o|sem)[^.]*sucesso/.test(txtTudo))) return 'OK|';" &
                     "  if(txtTudo.indexOf('antiforgery')>=0||" &
                     "     txtTudo.indexOf('verificationtoken')>=0)" &
                     "      return 'TOKEN|token na resposta';" &

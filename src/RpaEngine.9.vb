@@ -451,7 +451,7 @@ SELECT TOP 1 Mes, Ano FROM (
             While IO.File.Exists(novoPath) AndAlso Not novoPath.Equals(caminho, StringComparison.OrdinalIgnoreCase)
                 novoPath = IO.Path.Combine(
                 IO.Path.GetDirectoryName(caminho),
-                $"{_cnpj}_{mes}_{ano}_{numSol}_{seq}{extensao}")
+                $"{IO.Path.GetFileNameWithoutExtension(nomeNovo)}_{seq}{extensao}")
                 seq += 1
             End While
             ' The file already has its target name, so there is nothing to move.

@@ -339,6 +339,8 @@ END", cn)
             IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Downloads")
         If Not IO.Directory.Exists(downloadsNaVisao) Then downloadsNaVisao = pasta
 
+        ' porNum.Count when this page was last read again after a grid reload (-1: not yet).
+        Dim restavamNaReleitura As Integer = -1
         Try
             ' Reopens the query so the scan starts on page 1 of a fresh grid, whatever the HTTP
             ' pass left on screen.
@@ -356,6 +358,7 @@ END", cn)
                 Log($"[INFO] Pag {paginaAtual}/{totalPag} — {linhas.Count} linha(s)")
 
                 ' Iterates over a copy of the row list taken before any click.
+                Dim recarregou As Boolean = False
                 For Each linha In New List(Of IWebElement)(linhas)
                     ' Stops scanning the page once every queued order has been handled.
                     If _cancelado OrElse porNum.Count = 0 Then Exit For
@@ -432,11 +435,20 @@ END", cn)
                         ' Pauses between clicks on the same page.
                         Threading.Thread.Sleep(600)
                     Catch ex As StaleElementReferenceException
-                        ' Grid recarregou durante iteracao; segue proximo
+                        ' Grid recarregou durante iteracao; a pagina e lida de novo
+                        recarregou = True
+                        Exit For
                     Catch ex As Exception
                         Log($"[ERRO linha] {ex.Message}")
                     End Try
                 Next
+
+                ' A page whose grid reloaded is read again, unless that already happened with
+                ' the same orders left (no download since), so a grid that keeps reloading ends.
+                If recarregou AndAlso porNum.Count <> restavamNaReleitura Then
+                    restavamNaReleitura = porNum.Count
+                    Continue Do
+                End If
 
                 ' Stops when nothing is left to find, on the last counted page, or when Next is
                 ' disabled.
@@ -446,6 +458,7 @@ END", cn)
                 ' and are later recorded as expired.
                 If Not NavegarParaPagina(driver, paginaAtual + 1) Then Exit Do
                 paginaAtual += 1
+                restavamNaReleitura = -1
             Loop
 
         Catch ex As Exception

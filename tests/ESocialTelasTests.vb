@@ -107,6 +107,9 @@ Public Class ESocialTelasTests
         Escalar(Conn, part, #4/1/2024#, d0.AddHours(4), d0.AddHours(8))
         Escalar(Conn, part, #4/2/2024#, d0.AddHours(4), DBNull.Value)
         Escalar(Conn, part, #4/3/2024#, DBNull.Value, DBNull.Value)
+        ' Partição com mês não numérico: fica fora, sem derrubar o painel.
+        Escalar(Conn, "INSERT INTO ESOCIAL_FolhaParticao (FolhaSituacaoId, CNPJ, Ano, Mes, DataInicio, DataFim) " &
+                      "SELECT Id, CNPJ, Ano, 'x', @p0, @p0 FROM ESOCIAL_FolhaSituacao WHERE Mes='01'", d0)
 
         Dim html = DashboardSolicitacoes.GerarHtmlCompleto(Conn, Cnpj, "Empresa Teste")
 

@@ -23,8 +23,11 @@ Public Class FapTests
         File.WriteAllLines(dados, {linha(A, ano), $"{B};{ano}", linha(A, ano - 1), linha(B, ano - 1)})
         Dim portal As PortalFap = Nothing
         Using pc As New PortalChromium(Sub(srv) portal = PortalFap.Registrar(srv, New Dictionary(Of String, String) From {{"fap-dados", dados}}))
+            Dim antes = Process.GetProcessesByName("chromedriver").Length
             Dim fap As New FapScraper With {.Porta = pc.PortaDebug, .ConnString = _conn}
             Dim qtd = fap.ColetarFap(A)
+            ' O chromedriver da coleta anexada termina com ela.
+            Assert.Equal(antes, Process.GetProcessesByName("chromedriver").Length)
 
             Dim esperado = portal.Dados.Where(Function(d) d.Existe).OrderByDescending(Function(d) d.Ano).ThenBy(Function(d) d.Cnpj).
                 Select(Function(d) String.Join("|", d.Ano, PortalFap.Formatar(d.Cnpj), PortalFap.Formatar(d.Cnpj), d.Responsavel,
