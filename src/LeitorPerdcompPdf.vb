@@ -175,7 +175,9 @@ Public Class LeitorPerdcompPdf
         If mTotGeral.Count > 0 Then doc.TotalGeralDebitos = ParseValor(mTotGeral(mTotGeral.Count - 1).Groups(1).Value)
 
         ' Origens (tabela "ORIGEM DO CRÉDITO")
-        Dim blocoOrigens = Secao(texto, "ORIGEM DO CRÉDITO", {"CRÉDITO ", "001."})
+        ' "001." ends the section only at the start of a line (the first "001. Débito"), so an
+        ' amount such as "1.001.500,00" or a CNPJ such as "12.001.345/0001-90" does not.
+        Dim blocoOrigens = Secao(texto, "ORIGEM DO CRÉDITO", {"CRÉDITO ", vbLf & "001."})
         For Each m As Match In Regex.Matches(blocoOrigens, "(?m)^[ \t]*(\d+)[ \t]*\.[ \t]*Período de Apuração[ \t]+(\d{2}/\d{2}/\d{4})")
             Dim o As New PerdcompOrigem() With {
                 .Sequencia = CInt(m.Groups(1).Value),

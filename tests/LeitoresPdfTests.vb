@@ -162,6 +162,20 @@ Public Class LeitoresPdfTests
     End Sub
 
     <Fact>
+    Public Sub Perdcomp_ValorDaOrigemAcimaDeUmMilhaoNaoCortaAsOrigens()
+        Dim pdf = PdfTeste.Gravar(Path.Combine(PdfTeste.PastaNova(), "p.pdf"),
+            "ORIGEM DO CRÉDITO",
+            "1. Período de Apuração 30/06/2023",
+            "Valor do Principal 1.001.500,00",
+            "Valor Total 1.001.500,00",
+            "2. Período de Apuração 31/07/2023",
+            "Valor Total 500,00",
+            "CRÉDITO PAGAMENTO INDEVIDO OU A MAIOR")
+        Dim d = LeitorPerdcompPdf.Ler(pdf)
+        Assert.Equal({1001500D, 500D}, d.Origens.Select(Function(o) o.ValorTotal.Value))
+    End Sub
+
+    <Fact>
     Public Sub LeitorAntigo_ItemSeparaCodigoDenominacaoNumRefELeOsQuatroValores()
         Dim pdf = PdfTeste.Gravar(Path.Combine(PdfTeste.PastaNova(), "a.pdf"),
             "Código da Receita Denominação Principal Multa Juros Total",
