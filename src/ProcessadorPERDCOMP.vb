@@ -59,10 +59,11 @@ Public Class ProcessadorPERDCOMP
     Private _registros As New List(Of RegistroPERDCOMP)
     ''' <summary>
     ''' -1 means the grid is in the top document. Otherwise this is the index of a top-level frame.
-    ''' When the grid sits in a nested frame, only the outer index is stored, so ReentrarIframe
-    ''' lands in the outer frame.
+    ''' When the grid sits in a nested frame, _subIframeIdx holds its index inside that frame, so
+    ''' ReentrarIframe lands in the nested frame.
     ''' </summary>
     Private _iframeIdx As Integer = -1
+    Private _subIframeIdx As Integer = -1
     Private _pastaDownloadChrome As String = ""
 
     Public Event LogEvent(mensagem As String)
@@ -340,6 +341,7 @@ Public Class ProcessadorPERDCOMP
     Private Function EntrarIframe() As Boolean
         Try
             _driver.SwitchTo().DefaultContent()
+            _subIframeIdx = -1
 
             ' Waits up to 20 s for any iframe. If none appears, the loop below does nothing and
             ' only the top document is checked.
@@ -380,9 +382,10 @@ Public Class ProcessadorPERDCOMP
                             Thread.Sleep(200)
                             If TemGrid() Then
                                 Log("  Grid em sub-iframe " & j & ".")
-                                ' Stores the outer index i, not j. Later re-entries go only to the
-                                ' outer frame.
+                                ' Stores the outer index i and the nested index j, so later
+                                ' re-entries go back into the nested frame.
                                 _iframeIdx = i
+                                _subIframeIdx = j
                                 Return True
                             End If
                             ' Returns to frame i before trying the next sibling. After an error,
@@ -423,6 +426,7 @@ Public Class ProcessadorPERDCOMP
         Try
             _driver.SwitchTo().DefaultContent()
             If _iframeIdx >= 0 Then _driver.SwitchTo().Frame(_iframeIdx)
+            If _subIframeIdx >= 0 Then _driver.SwitchTo().Frame(_subIframeIdx)
         Catch
         End Try
     End Sub

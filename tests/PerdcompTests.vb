@@ -23,10 +23,10 @@ Public Class PerdcompExecucao
         End Get
     End Property
 
-    Public Shared Function Iniciar(ByRef parte As PortalPerdcomp) As PortalChromium
+    Public Shared Function Iniciar(ByRef parte As PortalPerdcomp, Optional caminho As String = "/perdcomp-web/") As PortalChromium
         Dim p As PortalPerdcomp = Nothing
         Dim pc As New PortalChromium(Sub(srv) p = PortalPerdcomp.Registrar(srv, New Dictionary(Of String, String) From {{"cnpj", CNPJ}}),
-                                     $"https://{PortalPerdcomp.Host}/perdcomp-web/")
+                                     $"https://{PortalPerdcomp.Host}{caminho}")
         parte = p
         Return pc
     End Function
@@ -120,6 +120,17 @@ Public Class PerdcompTests
             Dim pasta = Path.Combine(pc.Pasta, "eCac_PERDCOMP" & PerdcompExecucao.CNPJ)
             Assert.Empty(Directory.GetFiles(pasta, "*.pdf"))
             Assert.Equal(regs.Count + 1, File.ReadAllLines(Directory.GetFiles(pasta, "PERDCOMP_*.csv").Single()).Length)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub R2_GridNumFrameDentroDoFrameDoECacMapeiaTodasAsPaginas()
+        Dim parte As PortalPerdcomp = Nothing
+        Dim logs As New List(Of String)
+        Using pc = PerdcompExecucao.Iniciar(parte, "/ecac/Aplicacao.aspx")
+            ' Only the mapping is looked at: cancelled before the downloads.
+            Dim regs = PerdcompExecucao.Rodar(pc, logs, Sub(proc, m) If m.Contains("Mapeamento concluído") Then proc.Cancelar())
+            Assert.Equal(parte.Documentos.Select(Function(d) d.Numero), regs.Select(Function(r) r.NumeroPERDCOMP))
         End Using
     End Sub
 

@@ -2,6 +2,7 @@
 ' started with (--cnpj, --nome): the page whose #informacao-perfil shows that CNPJ, the grid of documents sent
 ' (inside an iframe, with a pager) and the copy API that returns each document's receipt as a PDF made on the
 ' fly from that document's data. The documents are generated from the CNPJ; one sent today has no copy yet (404).
+' /ecac/Aplicacao.aspx is the e-CAC page that shows the application inside its own frame (frmApp).
 Imports System.Globalization
 Imports UglyToad.PdfPig.Content
 Imports UglyToad.PdfPig.Core
@@ -49,6 +50,8 @@ Public Class PortalPerdcomp
             Return If(d Is Nothing, Resposta.NaoEncontrado(), Resposta.Arquivo(Recibo(d), "application/pdf", num & ".pdf"))
         End If
         If req.Caminho = "/perdcomp-web/documentos-enviados" Then Return Resposta.Html(Grid(req.Valor("pagina")))
+        If req.Caminho = "/ecac/Aplicacao.aspx" Then Return Resposta.Html("<!DOCTYPE html><html><head><meta charset=""utf-8""><title>e-CAC</title></head><body>" &
+            "<iframe id=""frmApp"" src=""/perdcomp-web/"" style=""width:100%;height:640px""></iframe></body></html>")
         If req.Caminho <> "/" AndAlso Not req.Caminho.StartsWith("/perdcomp-web") Then Return Resposta.NaoEncontrado()
         Dim ni = FormatarCnpj(Cnpj)
         Return Resposta.Html("<!DOCTYPE html><html><head><meta charset=""utf-8""><title>PER/DCOMP Web</title></head><body>" &
