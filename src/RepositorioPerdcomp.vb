@@ -135,7 +135,8 @@ Public Class RepositorioPerdcomp
                     ' Re-importing a number replaces the earlier row instead of colliding with the
                     ' unique index on NumeroPerdcomp. ON DELETE CASCADE removes that row's origins
                     ' and debits. The new row gets a new Id and a new DataImportacao.
-                    del.Parameters.AddWithValue("@n", CObj(d.NumeroPerdcomp))
+                    ' Passed through P like the insert, so it matches the trimmed and cut stored value.
+                    P(del, "@n", d.NumeroPerdcomp, 30)
                     del.ExecuteNonQuery()
                 End Using
 

@@ -134,4 +134,14 @@ Public Class PerdcompTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub R3_ReimportarNumeroComEspacosSubstituiODocumento()
+        Dim repo As New RepositorioPerdcomp(CONN)
+        repo.GarantirTabelas()
+        Dim doc As New PerdcompDocumento With {.NumeroPerdcomp = " 12345.12345.123456.1.3.04-1234 "}
+        repo.Salvar(doc)
+        repo.Salvar(doc)
+        Assert.Equal(1, CInt(Escalar(CONN, "SELECT COUNT(*) FROM dbo.PerdcompDocumentos WHERE NumeroPerdcomp = @p0", "12345.12345.123456.1.3.04-1234")))
+    End Sub
+
 End Class
