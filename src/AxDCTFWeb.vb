@@ -343,14 +343,14 @@ Public Class AxDCTFWeb
         ' STUFF inserts '/' after the first two characters, e.g. '032024' becomes '03/2024'. The
         ' WHERE clause strips '.', '/' and '-' so a stored "12.345.678/0001-95" matches the
         ' digits-only parameter. NULL becomes '', which never equals an 11 or 14 digit value.
-        ' PerApuracao DESC sorts as text.
+        ' Periods are sorted by year, then month, both descending.
         Dim sql As String =
             "SELECT d.InscContrib, d.NomeContribuinte, STUFF(d.PerApuracao,3,0,'/') AS Periodo," &
             " d.NumRecibo, c.CodReceita, c.CtDescricaoTributo, c.CtValor, c.SaldoAPagar" &
             " FROM dbo.DctfWebXmlCreditos c" &
             " INNER JOIN dbo.DctfWebXmlDeclaracoes d ON d.Id = c.XmlId" &
             " WHERE REPLACE(REPLACE(REPLACE(ISNULL(d.InscContrib,''),'.',''),'/',''),'-','') = @cnpj" &
-            " ORDER BY d.InscContrib, d.PerApuracao DESC, c.CodReceita"
+            " ORDER BY d.InscContrib, SUBSTRING(d.PerApuracao,3,4) DESC, LEFT(d.PerApuracao,2) DESC, c.CodReceita"
 
         ' The UTF-8 BOM lets Excel detect the encoding and show accented names correctly. The ';'
         ' separator matches what Excel expects where ',' is the decimal mark.
