@@ -195,8 +195,8 @@ Public Class ConciliadorPagamentosComprovantes
                     motivo = "exceção ao ler: " & ex.Message
                 End Try
                 Log($"   • {d} → {motivo}")
-                ' Agrupa pela "categoria" até o ":" para sumário
-                Dim chave As String = motivo.Split("—"c)(0).Split(":"c)(0).Trim()
+                ' Agrupa pela "categoria" até o ":" para sumário (sem os valores entre parênteses)
+                Dim chave As String = Text.RegularExpressions.Regex.Replace(motivo, "\s*\([^)]*\)", "").Split("—"c)(0).Split(":"c)(0).Trim()
                 contagem(chave) = If(contagem.ContainsKey(chave), contagem(chave), 0) + 1
             Next
         End Using
@@ -216,6 +216,8 @@ Public Class ConciliadorPagamentosComprovantes
         ' Set de documentos que TÊM linha em cada origem, para achar os "sem par".
         Dim docsComPagamento As New HashSet(Of String)
         Dim docsComComprovante As New HashSet(Of String)
+        ' Documentos com linha de pagamento SEM CaminhoArquivo (ex.: reparados sem o PDF na pasta).
+        Dim docsSemArquivo As New HashSet(Of String)
 
         Using cn As New SqlConnection(ConnString)
             cn.Open()
@@ -223,15 +225,16 @@ Public Class ConciliadorPagamentosComprovantes
             ' ReceitaPagamentos (PDFs baixados) — soma do ValorTotal.
             Using cmd As New SqlCommand("SELECT ISNULL(NumeroDocumento,''), " &
                 "ISNULL(TRY_CONVERT(DECIMAL(18,2),  " &
-                " REPLACE(REPLACE(ValorTotal,'.',''),',','.')), 0) " &
-                "FROM dbo.ReceitaPagamentos WHERE CNPJ = @c  " &
-                " AND CaminhoArquivo IS NOT NULL AND CaminhoArquivo <> ''", cn)
+                " REPLACE(REPLACE(ValorTotal,'.',''),',','.')), 0), ISNULL(CaminhoArquivo,'') " &
+                "FROM dbo.ReceitaPagamentos WHERE CNPJ = @c  ", cn)
                 ' Payments are matched on CNPJ as stored, so only rows holding the bare digits
-                ' count, and rows with a NULL or empty CaminhoArquivo are left out. ValorTotal
+                ' count, and rows with a NULL or empty CaminhoArquivo are left out of the counts,
+                ' sums and docsComPagamento; they still give their receipt a payment row. ValorTotal
                 ' is text: "1.234,56" loses its dots and gets "." for ",", giving 1234.56.
                 cmd.Parameters.AddWithValue("@c", f)
                 Using rd = cmd.ExecuteReader()
                     While rd.Read()
+                        If rd.GetString(2) = "" Then docsSemArquivo.Add(rd.GetString(0)) : Continue While
                         r.QtdArquivosPagamentos += 1
                         ' Text that TRY_CONVERT cannot read becomes 0, so that row adds to the
                         ' count but not to the sum.
@@ -265,7 +268,8 @@ Public Class ConciliadorPagamentosComprovantes
         r.DocsSemComprovante = docsComPagamento.Where(Function(d) Not docsComComprovante.Contains(d)).OrderBy(Function(d) d).ToList()
         ' Comprovantes sem pagamento: para esses, o grid não preenche a
         ' data de pagamento nem o valor.
-        r.ComprovantesSemPagamento = docsComComprovante.Where(Function(d) Not docsComPagamento.Contains(d)).OrderBy(Function(d) d).ToList()
+        r.ComprovantesSemPagamento = docsComComprovante.Where(Function(d) Not docsComPagamento.Contains(d) AndAlso
+                                                              Not docsSemArquivo.Contains(d)).OrderBy(Function(d) d).ToList()
 
         Return r
     End Function

@@ -59,7 +59,7 @@ Friend Module LeitorComprovante
             ' same line falls into no case and is not read here.
             Select Case linhas(idx).Trim()
                 Case "Número do Documento"
-                    r.NumeroDocumento = UltimoToken(linhas(idx))
+                    r.NumeroDocumento = ProximoValor(linhas, idx)
 
                 Case "CNPJ"
                     Dim t = UltimoToken(linhas(idx))
@@ -73,14 +73,14 @@ Friend Module LeitorComprovante
                     r.Nome = ValorSeguinte(linhas(idx), linhas, idx)
 
                 Case "Data da Arrecadação/Transferência"
-                    r.DataArrecadacao = ConvData(UltimoToken(linhas(idx)))
+                    r.DataArrecadacao = ConvData(ProximoValor(linhas, idx))
 
                 Case "Número de Autenticação"
                     Dim t = UltimoToken(linhas(idx))
                     r.NumeroAutenticacao = If(t = "Autenticação" OrElse t = "", ProximoValor(linhas, idx), t)
 
                 Case "TOTAL GERAL ARRECADADO"
-                    r.TotalGeral = ConvValor(UltimoToken(linhas(idx)))
+                    r.TotalGeral = ConvValor(ProximoValor(linhas, idx))
             End Select
         Next
 
@@ -105,9 +105,10 @@ Friend Module LeitorComprovante
 
                 ' 3.1. Desce até "Total" — marca o fim da área de métricas
                 Dim iT = idx + 1
-                ' Only a line that is exactly "Total" ends this search, although the check
-                ' above also accepts lines ending in " Total" and the lowercase form.
-                While iT < linhas.Length AndAlso linhas(iT).Trim() <> "Total"
+                ' The search ends on the same lines the check above accepts: "Total", a line
+                ' ending in " Total", or the lowercase form.
+                While iT < linhas.Length AndAlso linhas(iT).Trim() <> "Total" AndAlso
+                        Not linhas(iT).Trim().EndsWith(" Total") AndAlso linhas(iT).Trim() <> "total"
                     iT += 1
                 End While
                 If iT >= linhas.Length Then Continue For    ' tabela quebrada, segue
@@ -135,7 +136,7 @@ Friend Module LeitorComprovante
                 ' 3.4. Agrupa todos os números imediatamente antes de "Total",
                 '      na ORDEM do cabeçalho. O 1º valor é o Principal, o 2º é
                 '      a Multa, o 3º é o Juros e o último é o Total. Colunas em
-                '      branco no PDF são completadas com "0,00".
+                '      branco no PDF são completadas com "0,00" antes do Total.
                 Dim toks As New List(Of String)
                 Dim k = iT - 1
                 ' Only lines of digits, commas and dots join the run. A date (it has "/") or a
@@ -149,7 +150,7 @@ Friend Module LeitorComprovante
                 ' k = última linha NÃO-numérica (denominação + NumRef + código receita);
                 ' ela é tratada na 3.6.
                 While toks.Count < 4
-                    toks.Add("0,00")
+                    toks.Insert(Math.Max(toks.Count - 1, 0), "0,00")
                 End While
                 ' After padding nT is at least 4, so Principal, Multa, Juros and Total are always
                 ' taken, counted from the end; tokens above the last four are never read.
@@ -179,7 +180,7 @@ Friend Module LeitorComprovante
                         dtVenc = datas.Last
                         datas.RemoveAt(datas.Count - 1)
                     Else
-                        dtVenc = datas.LastOrDefault()
+                        dtVenc = If(datas.Count > 0, datas.Last, CType(Nothing, Date?))
                     End If
                 End If
 
@@ -236,8 +237,9 @@ Friend Module LeitorComprovante
     End Function
 
     ' ProximoValor procura, dentro de uma janela curta à frente, a primeira linha
-    ' de CONTEÚDO (ignorando linhas vazias e rótulos) e devolve a última palavra.
-    Private Function ProximoValor(linhas() As String, idx As Integer) As String
+    ' de CONTEÚDO (ignorando linhas vazias e rótulos) e devolve a última palavra
+    ' (ou a linha inteira, quando linhaInteira é True).
+    Private Function ProximoValor(linhas() As String, idx As Integer, Optional linhaInteira As Boolean = False) As String
         ' The window is at most four lines after the label, clipped at the end of the array.
         ' If nothing qualifies in it, the result is empty.
         For k As Integer = idx + 1 To Math.Min(idx + 4, linhas.Length - 1)
@@ -245,7 +247,7 @@ Friend Module LeitorComprovante
             If s = "" OrElse s = "Total" OrElse s = "TOTAL GERAL ARRECADADO" Then Continue For
             ' Se a linha seguinte é outro rótulo, pula
             If s.EndsWith(":") Then Continue For
-            Return UltimoToken(s)
+            Return If(linhaInteira, s, UltimoToken(s))
         Next
         Return ""
     End Function
@@ -257,7 +259,7 @@ Friend Module LeitorComprovante
         ' This assumes the trimmed line starts with the label, which the calling case
         ' guarantees. On a tie the same-line text wins.
         Dim resto = linha.Trim().Substring("Nome Empresarial/Pessoa Física".Length).Trim()
-        Dim prox = ProximoValor(linhas, idx)
+        Dim prox = ProximoValor(linhas, idx, True)
         Return If(resto.Length >= prox.Length, resto, prox)
     End Function
 
@@ -292,7 +294,7 @@ Friend Module LeitorComprovante
         Dim p1, p2 As String
         Select Case B.Length
             Case 4 : p1 = B.Substring(0, 2) : p2 = B.Substring(2, 2)
-            Case 5 : p1 = B.Substring(0, 3) : p2 = B.Substring(3, 1)
+            Case 5 : p1 = B.Substring(0, 3) : p2 = B.Substring(3, 2)
             Case 6 : p1 = B.Substring(0, 4) : p2 = B.Substring(4, 2)
             Case 3 : p1 = B.Substring(0, 2) : p2 = B.Substring(2, 1)
             ' Any other length simply loses all its leading zeros.

@@ -28,7 +28,7 @@ Public Class LeitorComprovantePdf
 
     ' Totais  7.695,83  -  10,00  -  42,08  7.747,91
     Private Shared ReadOnly ReTotais As New Regex(
-        "^Totais[ \t]+([\d\.]+,\d{2})[ \t]+([\d\.]+,\d{2})[ \t]+([\d\.]+,\d{2})[ \t]+([\d\.]+,\d{2})[ \t\r]*$")
+        "^Totais[ \t]+(-|[\d\.]+,\d{2})[ \t]+(-|[\d\.]+,\d{2})[ \t]+(-|[\d\.]+,\d{2})[ \t]+([\d\.]+,\d{2})[ \t\r]*$")
 
     Private Shared ReadOnly ReCnpjRazao As New Regex(
         "^(\d{2}\.\d{3}\.\d{3}/\d{4}-\d{2})[ \t]+(.+?)[ \t\r]*$")
@@ -58,7 +58,7 @@ Public Class LeitorComprovantePdf
         "emitido às[ \t]+(\d{2}:\d{2}:\d{2})[ \t]+de[ \t]+(\d{2}/\d{2}/\d{4})")
 
     ' 0d84.433f.fb21.81f2.8044.b0d2.20a6.8f8d.
-    Private Shared ReadOnly ReControle As New Regex("^[0-9a-f]{4}(?:\.[0-9a-f]{4}){7}[ \t\r]*$")
+    Private Shared ReadOnly ReControle As New Regex("^[0-9a-f]{4}(?:\.[0-9a-f]{4}){7}\.?[ \t\r]*$")
 
     ''' <summary>Extrai o texto bruto do PDF, reagrupado por linhas físicas.</summary>
     Public Shared Function ExtrairTexto(caminhoPdf As String) As String
@@ -238,9 +238,10 @@ Public Class LeitorComprovantePdf
                 End If
             End If
 
-            ' The whole line must be eight dot-separated groups of four lowercase hex digits.
+            ' The whole line must be eight dot-separated groups of four lowercase hex digits; a
+            ' trailing dot after the last group is allowed and not kept.
             If comp.CodigoControle = "" AndAlso ReControle.IsMatch(linha) Then
-                comp.CodigoControle = linha
+                comp.CodigoControle = linha.TrimEnd("."c)
             End If
         Next
 

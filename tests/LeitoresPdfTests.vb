@@ -73,6 +73,15 @@ Public Class LeitoresPdfTests
     End Sub
 
     <Fact>
+    Public Sub Comprovante_TotaisComTracoEControleComPontoFinal()
+        Dim c = LeitorComprovantePdf.Ler(PdfTeste.Gravar(Path.Combine(PdfTeste.PastaNova(), "t.pdf"),
+                                                         "Totais 1.000,00 - - 1.000,00", "0d84.433f.fb21.81f2.8044.b0d2.20a6.8f8d."))
+        Assert.Equal((CType(1000D, Decimal?), CType(Nothing, Decimal?), CType(Nothing, Decimal?), CType(1000D, Decimal?)),
+                     (c.TotalPrincipal, c.TotalMulta, c.TotalJuros, c.TotalGeral))
+        Assert.Equal("0d84.433f.fb21.81f2.8044.b0d2.20a6.8f8d", c.CodigoControle)
+    End Sub
+
+    <Fact>
     Public Sub Perdcomp_LeCabecalhoResponsaveisOrigensEDebitos()
         Dim pdf = PdfTeste.Gravar(Path.Combine(PdfTeste.PastaNova(), "p.pdf"),
             "PEDIDO DE RESTITUIÇÃO, RESSARCIMENTO OU REEMBOLSO E DECLARAÇÃO DE COMPENSAÇÃO",
@@ -173,6 +182,21 @@ Public Class LeitoresPdfTests
         Dim i = Assert.Single(r.Itens)
         Assert.Equal(("601", "0190", "DIREITO CREDITORIO", "12345"), (i.Enderecamento, i.CodigoReceita, i.Denominacao, i.NumeroReferencia))
         Assert.Equal({1000D, 10D, 2D, 1012D}, {i.ValorPrincipal.Value, i.ValorMulta.Value, i.ValorJurosEncar.Value, i.ValorTotal.Value})
+    End Sub
+
+    <Fact>
+    Public Sub LeitorAntigo_RotulosComValorAbaixoEItemSemDataSoComPrincipalETotal()
+        Dim pdf = PdfTeste.Gravar(Path.Combine(PdfTeste.PastaNova(), "b.pdf"),
+            "Número do Documento", "07201234567890123", "Nome Empresarial/Pessoa Física", "EMPRESA TESTE LTDA",
+            "Data da Arrecadação/Transferência", "16/08/2023", "Código da Receita Denominação Principal Multa Juros Total",
+            "00056", "1082 - CP SEGURADOS", "1.000,00", "1.000,00", "total", "TOTAL GERAL ARRECADADO", "1.000,00")
+        Dim ler = GetType(DadosComprovante).Assembly.GetType("SeldaRen.LeitorComprovante").GetMethod("Ler")
+        Dim r = DirectCast(ler.Invoke(Nothing, {pdf}), DadosComprovante)
+        Assert.Equal(("07201234567890123", "EMPRESA TESTE LTDA", CType(#8/16/2023#, Date?), CType(1000D, Decimal?)),
+                     (r.NumeroDocumento, r.Nome, r.DataArrecadacao, r.TotalGeral))
+        Dim i = Assert.Single(r.Itens)
+        Assert.Equal(("56", "1082", CType(Nothing, Date?)), (i.Enderecamento, i.CodigoReceita, i.DataVencimento))
+        Assert.Equal({1000D, 0D, 0D, 1000D}, {i.ValorPrincipal.Value, i.ValorMulta.Value, i.ValorJurosEncar.Value, i.ValorTotal.Value})
     End Sub
 
 End Class

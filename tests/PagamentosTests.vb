@@ -104,4 +104,14 @@ Public Class PagamentosTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub G3_ReparoSemPdfNaPastaTiraOComprovanteDaListaSemPagamento()
+        AplicarSchema(cs)
+        Importar(New List(Of String))
+        ' Sem pasta de PDFs as duas linhas reconstruídas ficam sem CaminhoArquivo.
+        Dim r = New ConciliadorPagamentosComprovantes With {.ConnString = cs, .RepararFaltantes = True}.Executar(Cnpj)
+        Assert.Equal((2, 0, 0), (CInt(Escalar(cs, "SELECT COUNT(*) FROM dbo.ReceitaPagamentos")), r.QtdArquivosPagamentos,
+                     r.ComprovantesSemPagamento.Count))
+    End Sub
+
 End Class
