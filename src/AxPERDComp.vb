@@ -24,7 +24,7 @@ Public Class AxPERDComp
     End Sub
 
     Private Function Cnpj() As String
-        Return New String(Label1.Text.Where(AddressOf Char.IsDigit).ToArray())
+        Return RpaPastas.SomenteDigitos(Label1.Text)
     End Function
 
     ''' <summary>Só um job por vez; os botões ficam desabilitados enquanto ele roda.</summary>

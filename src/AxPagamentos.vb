@@ -11,7 +11,7 @@ Public Class AxPagamentos
 
     ''' <summary>CNPJ (14 dígitos) ou CPF (11) do Label1; "" e aviso quando ausente/inválido.</summary>
     Private Function CnpjSolicitado() As String
-        Dim d = New String(Label1.Text.Where(AddressOf Char.IsDigit).ToArray())
+        Dim d = RpaPastas.SomenteDigitos(Label1.Text)
         If d.Length = 14 OrElse d.Length = 11 Then Return d
         Log("[ERRO] CNPJ solicitado ausente ou inválido no Label1: '" & Label1.Text & "'")
         MessageBox.Show("O CNPJ solicitado não foi informado corretamente (Label1).", "CNPJ inválido",

@@ -13,7 +13,7 @@ Public Class AxSocial
 
     ''' <summary>CNPJ do Label1, só dígitos (as consultas comparam CNPJ=@CNPJ).</summary>
     Private Function CnpjDigitos() As String
-        Return New String(Label1.Text.Where(AddressOf Char.IsDigit).ToArray())
+        Return RpaPastas.SomenteDigitos(Label1.Text)
     End Function
 
     Private Sub AxSocial_Load(sender As Object, e As EventArgs) Handles MyBase.Load

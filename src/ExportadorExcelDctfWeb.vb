@@ -20,7 +20,7 @@ Public Class ExportadorExcelDctfWeb
 
     ''' <summary>Caminho gravado, ou "" quando não há dados ou deu erro (detalhe no log).</summary>
     Public Function Executar() As String
-        Dim f As String = New String((FiltroCnpj & "").Where(AddressOf Char.IsDigit).ToArray())
+        Dim f As String = RpaPastas.SomenteDigitos(FiltroCnpj)
         Try
             Using wb As New XLWorkbook()
                 Dim qtd As Integer

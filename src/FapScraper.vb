@@ -21,10 +21,6 @@ Public Class FapScraper
 
     ' =====================  Estado interno  =====================
     Private _driver As IWebDriver
-    ''' <summary>
-    ''' When True, the browser belongs to an existing session and EncerrarDriver leaves it running.
-    ''' </summary>
-    Private _anexado As Boolean = False
     Private _cancelado As Boolean = False
     ''' <summary>
     ''' pt-BR uses a comma as the decimal separator, which ToDecimalBr needs for values such as
@@ -175,14 +171,13 @@ Public Class FapScraper
     ' ========================================================================
     Private Sub IniciarDriver()
         ' With a port, the driver attaches through the debugger address to a Chrome already
-        ' running on this machine, and that browser stays open at the end (_anexado).
+        ' running on this machine, and that browser stays open at the end.
         If Porta > 0 Then
             RegistrarLog($"Conectando ao Chrome (porta {Porta})...")
-            _driver = New ChromeDriver(Servico(), CriarOptions())
+            _driver = New ChromeDriver(CriarOptions())
             ' Every wait in this class is an explicit polling loop. A non-zero implicit wait would
             ' make each FindElements that finds nothing block for the whole interval.
             _driver.Manage().Timeouts().ImplicitWait = TimeSpan.Zero
-            _anexado = True
             Return
         End If
 
@@ -194,15 +189,9 @@ Public Class FapScraper
         opt.AddArgument("--disable-notifications")
         ' No Linux, o lançador /usr/bin/chromium (lê as opções de /etc/chromium.d).
         If Environment.OSVersion.Platform = PlatformID.Unix Then opt.BinaryLocation = "/usr/bin/chromium"
-        _driver = New ChromeDriver(Servico(), opt)
+        _driver = New ChromeDriver(opt)
         _driver.Manage().Timeouts().ImplicitWait = TimeSpan.Zero
-        _anexado = False
     End Sub
-
-    ' No Linux o chromedriver é o do sistema (/usr/bin), achado sem download.
-    Private Shared Function Servico() As ChromeDriverService
-        Return If(Environment.OSVersion.Platform = PlatformID.Unix, ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver"), ChromeDriverService.CreateDefaultService())
-    End Function
 
     Private Function CriarOptions() As ChromeOptions
         Dim opt As New ChromeOptions()

@@ -124,7 +124,7 @@ Public Class ImportadorXmlDctfWeb
 
     ''' <summary>"2024-03", "202403", "03/2024" → "032024" (MMYYYY).</summary>
     Private Shared Function Periodo(s As String) As String
-        Dim d As String = New String(s.Where(AddressOf Char.IsDigit).ToArray())
+        Dim d As String = RpaPastas.SomenteDigitos(s)
         If d.Length = 6 AndAlso CInt(d.Substring(0, 2)) > 12 Then d = d.Substring(4) & d.Substring(0, 4)
         Return If(d.Length = 6, d, "")
     End Function

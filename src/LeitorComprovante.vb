@@ -107,8 +107,7 @@ Friend Module LeitorComprovante
                 Dim iT = idx + 1
                 ' The search ends on the same lines the check above accepts: "Total", a line
                 ' ending in " Total", or the lowercase form.
-                While iT < linhas.Length AndAlso linhas(iT).Trim() <> "Total" AndAlso
-                        Not linhas(iT).Trim().EndsWith(" Total") AndAlso linhas(iT).Trim() <> "total"
+                While iT < linhas.Length AndAlso Not EhLinhaTotal(linhas(iT).Trim())
                     iT += 1
                 End While
                 If iT >= linhas.Length Then Continue For    ' tabela quebrada, segue
@@ -272,9 +271,14 @@ Friend Module LeitorComprovante
         For i As Integer = idx + 1 To Math.Min(idx + 100, linhas.Length - 1)
             Dim s = linhas(i).Trim()
             If s.Contains("TOTAL GERAL ARRECADADO") Then Return False
-            If s = "Total" OrElse s.EndsWith(" Total") OrElse s = "total" Then Return True
+            If EhLinhaTotal(s) Then Return True
         Next
         Return False
+    End Function
+
+    ' EhLinhaTotal: a linha (já sem espaços nas pontas) que fecha a tabela de um item.
+    Private Function EhLinhaTotal(s As String) As Boolean
+        Return s = "Total" OrElse s.EndsWith(" Total") OrElse s = "total"
     End Function
 
     ' SepararDenominacaoNumRef quebra a linha acima dos números ("0190 - DENOMINAÇÃO.NUMREF",

@@ -33,7 +33,7 @@ Public Class RaspagemDCTFWeb
 
     Public Sub Executar()
         Dim gravados = 0, recibos = 0, xmls = 0, paginas = 0
-        Dim alvo As String = SoDigitos(Cnpj)
+        Dim alvo As String = RpaPastas.SomenteDigitos(Cnpj)
 
         ' Falha de banco aparece antes de anexar ao navegador.
         Dim repo As New RepositorioDCTFWeb(ConnString)
@@ -49,13 +49,13 @@ Public Class RaspagemDCTFWeb
                 Log($"Página {paginas}: {linhas.Count} declaração(ões).")
 
                 For Each l In linhas
-                    Dim ni As String = SoDigitos(l("ni"))
+                    Dim ni As String = RpaPastas.SomenteDigitos(l("ni"))
                     If FiltrarPorCnpj AndAlso Not MesmoContribuinte(ni, alvo) Then
                         Log($"  [IGNORADO] {l("ni")} {l("pa")} — não é o CNPJ solicitado.")
                         Continue For
                     End If
                     Try
-                        Dim base = $"DCTFWeb_{ni}_{SoDigitos(l("pa"))}_{l("codigo")}"
+                        Dim base = $"DCTFWeb_{ni}_{RpaPastas.SomenteDigitos(l("pa"))}_{l("codigo")}"
                         Dim caminhoRecibo = "", caminhoXml = ""
                         Dim numeroRecibo = "", debito = "", saldo = ""
 
@@ -104,9 +104,8 @@ Public Class RaspagemDCTFWeb
     Private Sub Conectar()
         Log($"Conectando ao Chrome (porta {Porta})...")
         Dim opt As New ChromeOptions With {.DebuggerAddress = $"127.0.0.1:{Porta}"}
-        ' No Linux o chromedriver do sistema; no Windows o Selenium localiza o seu.
-        Dim svc = If(File.Exists("/usr/bin/chromedriver"), ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver"),
-                     ChromeDriverService.CreateDefaultService())
+        ' O Selenium localiza o chromedriver (SE_CHROMEDRIVER, quando definido, aponta o do sistema).
+        Dim svc = ChromeDriverService.CreateDefaultService()
         svc.HideCommandPromptWindow = True
         _driver = New ChromeDriver(svc, opt)
         _driver.Manage().Timeouts().AsynchronousJavaScript = TimeSpan.FromSeconds(120)
@@ -173,10 +172,6 @@ Public Class RaspagemDCTFWeb
         Dim r = CStr(CType(_driver, IJavaScriptExecutor).ExecuteAsyncScript(js, url))
         If r.StartsWith("ERRO:") Then Throw New Exception($"Download falhou ({url}): {r.Substring(5)}")
         Return Convert.FromBase64String(r)
-    End Function
-
-    Private Shared Function SoDigitos(s As String) As String
-        Return New String((s & "").Where(AddressOf Char.IsDigit).ToArray())
     End Function
 
 End Class

@@ -128,8 +128,6 @@ Partial Public Class RpaEngine
         ' This attaches to a Chrome that is already running on this port rather than launching
         ' one. Options added here are not applied to that existing browser.
         opt.DebuggerAddress = $"127.0.0.1:{_porta}"
-        ' No Linux o chromedriver do sistema (/usr/bin) e usado direto, sem o Selenium Manager (offline).
-        If IO.File.Exists("/usr/bin/chromedriver") Then Environment.SetEnvironmentVariable("SE_CHROMEDRIVER", "/usr/bin/chromedriver")
         Return opt
     End Function
 

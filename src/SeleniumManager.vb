@@ -149,8 +149,7 @@ Public Module SeleniumManager
             ' driver's process.
             Dim antes = PidsChromedriver()
 
-            ' On Linux the distribution's chromedriver is used, found without the network.
-            _service = If(IO.File.Exists("/usr/bin/chromedriver"), ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver"), ChromeDriverService.CreateDefaultService())
+            _service = ChromeDriverService.CreateDefaultService()
             _service.HideCommandPromptWindow = True
 
             ' Each WebDriver command may wait up to 120 seconds.

@@ -56,4 +56,4 @@ fi
 mono stubs/Portal/bin/Debug/net48/Portal.exe --porta 443 --pasta "$CERT" --cnpj "$CNPJ" --nome "$RAZAO" &
 PIDS="$PIDS $!"
 echo "Login: $EMAIL — the code arrives in $DADOS/emails"
-MONO_IOMAP=all mono "$BIN/SeldaRen.exe"
+SE_CHROMEDRIVER=/usr/bin/chromedriver MONO_IOMAP=all mono "$BIN/SeldaRen.exe"

@@ -33,8 +33,7 @@ Public Class PerdcompExecucao
 
     ''' <summary>ProcessarTodoGrid on a driver attached to the test's Chromium; aoLogar sees each log line.</summary>
     Public Shared Function Rodar(pc As PortalChromium, logs As List(Of String), aoLogar As Action(Of ProcessadorPERDCOMP, String)) As List(Of RegistroPERDCOMP)
-        Using driver As New ChromeDriver(ChromeDriverService.CreateDefaultService("/usr/bin", "chromedriver"),
-                                         New ChromeOptions With {.DebuggerAddress = $"127.0.0.1:{pc.PortaDebug}"})
+        Using driver As New ChromeDriver(New ChromeOptions With {.DebuggerAddress = $"127.0.0.1:{pc.PortaDebug}"})
             Dim proc As New ProcessadorPERDCOMP()
             AddHandler proc.LogEvent, Sub(m)
                                           logs.Add(m)
