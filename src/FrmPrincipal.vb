@@ -16,7 +16,7 @@ Public Class FrmPrincipal
 
         ' The labels are filled before Show, so the module already holds the company when it first
         ' appears.
-        AxSocial.Label1.Text = empresa.Cnpj
+        AxSocial.Label1.Text = empresa.CNPJ
         AxSocial.Label2.Text = empresa.RazaoSocial
         AxSocial.Show()
         Hide()
@@ -29,7 +29,7 @@ Public Class FrmPrincipal
         If empresa Is Nothing Then Return
 
         ' This module receives only the CNPJ, not the company name.
-        AxDCTFWeb.Label1.Text = empresa.Cnpj
+        AxDCTFWeb.Label1.Text = empresa.CNPJ
         AxDCTFWeb.Show()
         Hide()
     End Sub
@@ -39,7 +39,7 @@ Public Class FrmPrincipal
         Dim empresa = EmpresasAutorizadas.Selecionada(cboEmpresa)
         If empresa Is Nothing Then Return
 
-        AxPERDComp.Label1.Text = empresa.Cnpj
+        AxPERDComp.Label1.Text = empresa.CNPJ
         AxPERDComp.Label2.Text = empresa.RazaoSocial
         AxPERDComp.Show()
         Hide()
@@ -50,7 +50,7 @@ Public Class FrmPrincipal
         Dim empresa = EmpresasAutorizadas.Selecionada(cboEmpresa)
         If empresa Is Nothing Then Return
 
-        AxPagamentos.Label1.Text = empresa.Cnpj
+        AxPagamentos.Label1.Text = empresa.CNPJ
         AxPagamentos.Label2.Text = empresa.RazaoSocial
         AxPagamentos.Show()
         Hide()
