@@ -889,7 +889,7 @@ Friend Class Tradutor
 
     ''' <summary>Rewrites t(ini..fim-1) into SQLite's dialect.</summary>
     Private Function Traduzir(t As List(Of Tok), ini As Integer, fim As Integer) As String
-        Dim sb As New List(Of String)()
+        Dim partes As New List(Of String)()
         Dim limite As String = Nothing
         Dim i = ini
         While i < fim
@@ -901,7 +901,7 @@ Friend Class Tradutor
             End If
             If k.S("(") Then
                 Dim f = Fechar(t, i)
-                sb.Add("(" & Traduzir(t, i + 1, f) & ")")
+                partes.Add("(" & Traduzir(t, i + 1, f) & ")")
                 i = f + 1
                 Continue While
             End If
@@ -919,21 +919,21 @@ Friend Class Tradutor
                     Continue While
                 End If
                 If up = "SYS" AndAlso i + 2 < fim AndAlso t(i + 1).S(".") AndAlso t(i + 2).E("TABLES") Then
-                    sb.Add("(SELECT name, type FROM sqlite_master WHERE type = 'table')")
+                    partes.Add("(SELECT name, type FROM sqlite_master WHERE type = 'table')")
                     i += 3
                     Continue While
                 End If
                 If (up = "GETDATE" OrElse up = "SYSDATETIME" OrElse up = "SCOPE_IDENTITY") AndAlso abre AndAlso i + 2 < fim AndAlso t(i + 2).S(")") Then
-                    sb.Add(If(up = "SCOPE_IDENTITY", "last_insert_rowid()", Agora))
+                    partes.Add(If(up = "SCOPE_IDENTITY", "last_insert_rowid()", Agora))
                     i += 3
                     Continue While
                 End If
-                If up = "CURRENT_TIMESTAMP" Then sb.Add(Agora) : i += 1 : Continue While
-                If up = "@@IDENTITY" Then sb.Add("last_insert_rowid()") : i += 1 : Continue While
+                If up = "CURRENT_TIMESTAMP" Then partes.Add(Agora) : i += 1 : Continue While
+                If up = "@@IDENTITY" Then partes.Add("last_insert_rowid()") : i += 1 : Continue While
                 If (up = "CAST" OrElse up = "TRY_CAST") AndAlso abre Then
                     Dim f = Fechar(t, i + 1)
                     Dim iAs = Achar(t, i + 2, f, "AS")
-                    sb.Add($"sr_{If(up = "CAST", "", "try")}cast({Traduzir(t, i + 2, iAs)}, '{TextoTipo(t, iAs + 1, f)}')")
+                    partes.Add($"sr_{If(up = "CAST", "", "try")}cast({Traduzir(t, i + 2, iAs)}, '{TextoTipo(t, iAs + 1, f)}')")
                     i = f + 1
                     Continue While
                 End If
@@ -941,7 +941,7 @@ Friend Class Tradutor
                     Dim f = Fechar(t, i + 1)
                     Dim args = Dividir(t, i + 2, f)
                     If args.Count < 2 Then Throw Erro($"The {up} function requires 2 to 3 arguments.")
-                    sb.Add($"sr_{If(up = "CONVERT", "", "try")}cast({Traduzir(args(1), 0, args(1).Count)}, '{TextoTipo(args(0), 0, args(0).Count)}')")
+                    partes.Add($"sr_{If(up = "CONVERT", "", "try")}cast({Traduzir(args(1), 0, args(1).Count)}, '{TextoTipo(args(0), 0, args(0).Count)}')")
                     i = f + 1
                     Continue While
                 End If
@@ -949,22 +949,22 @@ Friend Class Tradutor
                     Dim f = Fechar(t, i + 1)
                     Dim args = Dividir(t, i + 2, f).Select(Function(a) If(a.Count = 1 AndAlso a(0).Tipo = TipoTok.Texto, a(0).Valor, Nothing)).ToList()
                     If args.Contains(Nothing) Then Throw Erro($"{up} takes text literals in the SQL stand-in.")
-                    sb.Add(If(up = "OBJECT_ID", ObjectId(args(0), If(args.Count > 1, args(1), "")), ColLength(args(0), args(1))))
+                    partes.Add(If(up = "OBJECT_ID", ObjectId(args(0), If(args.Count > 1, args(1), "")), ColLength(args(0), args(1))))
                     i = f + 1
                     Continue While
                 End If
                 If abre AndAlso Renomeadas.ContainsKey(up) Then
-                    sb.Add(Renomeadas(up))
+                    partes.Add(Renomeadas(up))
                     i += 1
                     Continue While
                 End If
                 If up = "CLUSTERED" OrElse up = "NONCLUSTERED" Then i += 1 : Continue While
             End If
-            sb.Add(k.Sqlite())
+            partes.Add(k.Sqlite())
             i += 1
         End While
-        If limite IsNot Nothing Then sb.Add("LIMIT " & limite)
-        Return String.Join(" ", sb)
+        If limite IsNot Nothing Then partes.Add("LIMIT " & limite)
+        Return String.Join(" ", partes)
     End Function
 
     Private Shared Function TextoTipo(t As List(Of Tok), ini As Integer, fim As Integer) As String
