@@ -106,8 +106,7 @@ Public NotInheritable Class SqlCommand
     End Function
 
     Public Overrides Function ExecuteScalar() As Object
-        Dim t = Executar()
-        For Each r In t.Resultados
+        For Each r In Executar().Resultados
             If r.Linhas.Count > 0 Then Return r.Linhas(0)(0)
             Return Nothing
         Next
