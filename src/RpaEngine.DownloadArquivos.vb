@@ -58,11 +58,11 @@ Partial Public Class RpaEngine
                 ' 1. Menu Download → Consulta
                 Log("[NAV] Navegando pelo menu de Download...")
                 Dim menuDownload = AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d, By.Id("menuDownload")))
+                    Function(d) ElementoClicavel(d, By.Id("menuDownload")))
                 ClicarMostrando(driver, menuDownload, "Menu 'Download'")
 
                 Dim submenuConsulta = AteElemento(driver, 5,
-                    Function(d) ElementoCliclavel(d,
+                    Function(d) ElementoClicavel(d,
                         By.CssSelector("a[href='/portal/download/Pedido/Consulta']")))
                 ClicarMostrando(driver, submenuConsulta, "Submenu 'Consulta'")
 
@@ -71,7 +71,7 @@ Partial Public Class RpaEngine
 
                 ' 2. Página de Consulta — configurar filtros
                 Dim selectTipo = AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d, By.Id("TipoConsulta")))
+                    Function(d) ElementoClicavel(d, By.Id("TipoConsulta")))
                 ' Selects by option value, so the combo's visible text can change without effect,
                 ' but a changed value makes SelectByValue throw and ends the run.
                 SelecionarMostrando(driver, selectTipo, "3", "Combo 'Tipo de Consulta' = Por Situacao")
@@ -79,12 +79,12 @@ Partial Public Class RpaEngine
                 AguardarJQueryIdle(driver, T_LONGO)
 
                 Dim selectSituacao = AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d, By.Id("Situacao")))
+                    Function(d) ElementoClicavel(d, By.Id("Situacao")))
                 SelecionarMostrando(driver, selectSituacao, "2", "Combo 'Situacao' = Disponivel")
                 AguardarJQueryIdle(driver, T_LONGO)
 
                 Dim btnConsultar = AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d,
+                    Function(d) ElementoClicavel(d,
                         By.CssSelector("input[type='submit'][value='Consultar']")))
                 ClicarMostrando(driver, btnConsultar, "Botao 'Consultar'")
 

@@ -82,14 +82,14 @@ Partial Public Class RpaEngine
             ' aguarda o CNPJ ficar visivel via mecanismo explicito
             Dim inputCnpj As IWebElement =
                 AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d, By.Id("procuradorCnpj")))
+                    Function(d) ElementoClicavel(d, By.Id("procuradorCnpj")))
             RolarAteElemento(driver, inputCnpj)
             ' valor estável via JS (sem ordem errada), exatamente como o legado
             PreencherCampoRapido(driver, inputCnpj, _cnpj)
 
             ' The verify button gets a shorter 5 s wait than T_LONGO.
             AteElemento(driver, 5,
-                Function(d) ElementoCliclavel(d, By.Id("btn-verificar-procuracao-cnpj"))).Click()
+                Function(d) ElementoClicavel(d, By.Id("btn-verificar-procuracao-cnpj"))).Click()
         Catch te As WebDriverTimeoutException
             ' Passed on, so a caller does not go on as if profile and CNPJ were set and verified.
             Throw
@@ -102,7 +102,7 @@ Partial Public Class RpaEngine
 
     Private Sub ClicarBotaoComWait(driver As IWebDriver, locator As By, tSeg As Integer)
         Dim btn As IWebElement = AteElemento(driver, tSeg,
-            Function(d) ElementoCliclavel(d, locator))
+            Function(d) ElementoClicavel(d, locator))
         RolarAteElemento(driver, btn)
         ClicarComFallback(driver, btn)
     End Sub
@@ -449,7 +449,7 @@ Partial Public Class RpaEngine
         ' é memorizada para reabri-la via HTTP direto (sem re-clicar o menu).
         Dim btnMenu As IWebElement =
             AteElemento(driver, T_LONGO,
-                Function(d) ElementoCliclavel(d, By.Id("menuDownload")))
+                Function(d) ElementoClicavel(d, By.Id("menuDownload")))
         RolarAteElemento(driver, btnMenu)
         Call New OpenQA.Selenium.Interactions.Actions(driver).
             MoveToElement(btnMenu).Click().Perform()
@@ -457,7 +457,7 @@ Partial Public Class RpaEngine
         ' Matches the exact href attribute text; an absolute or differently written href would not
         ' match.
         AteElemento(driver, T_LONGO,
-            Function(d) ElementoCliclavel(d, By.CssSelector("a[href='/portal/download/Pedido/Solicitacao']"))).Click()
+            Function(d) ElementoClicavel(d, By.CssSelector("a[href='/portal/download/Pedido/Solicitacao']"))).Click()
         AguardarPaginaCarregar(driver, T_LONGO)
         AguardarJQueryIdle(driver, T_LONGO)
         ' Read after the load and jQuery waits, so it is the URL the page settled on.

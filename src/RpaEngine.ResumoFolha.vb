@@ -68,13 +68,13 @@ Partial Public Class RpaEngine
             End Try
 
             Dim campoCNPJ = AteElemento(driver, T_LONGO,
-                Function(d) ElementoCliclavel(d, By.Id("procuradorCnpj")))
+                Function(d) ElementoClicavel(d, By.Id("procuradorCnpj")))
             RolarAteElemento(driver, campoCNPJ)
             PreencherCampoRapido(driver, campoCNPJ, _cnpj)
             Log($"CNPJ {_cnpj} preenchido")
 
             AteElemento(driver, 5,
-                Function(d) ElementoCliclavel(d, By.Id("btn-verificar-procuracao-cnpj"))).Click()
+                Function(d) ElementoClicavel(d, By.Id("btn-verificar-procuracao-cnpj"))).Click()
             Log("Botao Verificar clicado")
 
             Dim btnGeral As IWebElement

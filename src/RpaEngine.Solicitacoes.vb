@@ -42,13 +42,13 @@ Partial Public Class RpaEngine
                     Dim atualizados As Integer = 0
                     Dim errosConsulta As Integer = 0
                     Try
-                        Dim menu As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("menuDownload")))
+                        Dim menu As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("menuDownload")))
                         RolarAteElemento(driver, menu)
                         Call New Actions(driver).MoveToElement(menu).Click().Perform()
-                        AteElemento(driver, 5, Function(d As IWebDriver) ElementoCliclavel(d, By.CssSelector("a[href='/portal/download/Pedido/Consulta']"))).Click()
+                        AteElemento(driver, 5, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("a[href='/portal/download/Pedido/Consulta']"))).Click()
                         AguardarPaginaCarregar(driver, T_LONGO)
                         AguardarJQueryIdle(driver, T_LONGO)
-                        Dim tipoConsulta As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("TipoConsulta")))
+                        Dim tipoConsulta As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("TipoConsulta")))
                         Call New SelectElement(tipoConsulta).SelectByValue("2")
                         AguardarJQueryIdle(driver, T_LONGO)
                         Dim dataConsulta As String
@@ -79,14 +79,14 @@ Partial Public Class RpaEngine
                             End Using
                         Catch ex As Exception
                         End Try
-                        Dim campoData As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("DataConsulta")))
+                        Dim campoData As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("DataConsulta")))
                         RolarAteElemento(driver, campoData)
                         LimparEDigitar(driver, campoData, dataConsulta)
                         ' Tab moves focus out of the field so that the page's handlers for it run
                         ' before the jQuery wait and the next step.
                         campoData.SendKeys(OpenQA.Selenium.Keys.Tab)
                         AguardarJQueryIdle(driver, 5)
-                        Dim botaoConsultar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.CssSelector("input[type='submit'][value='Consultar']")))
+                        Dim botaoConsultar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("input[type='submit'][value='Consultar']")))
                         ClicarComFallback(driver, botaoConsultar)
                         AguardarPaginaCarregar(driver, T_LONGO)
                         AguardarJQueryIdle(driver, T_LONGO)
@@ -228,17 +228,17 @@ Partial Public Class RpaEngine
                                 Dim tipoPedido As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoVisivel(d, By.Id("TipoPedido")))
                                 Call New SelectElement(tipoPedido).SelectByValue("1")
                                 AguardarJQueryIdle(driver, 5)
-                                Dim campoInicio As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("DataInicial")))
+                                Dim campoInicio As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("DataInicial")))
                                 RolarAteElemento(driver, campoInicio)
                                 LimparEDigitar(driver, campoInicio, item.DataInicio)
                                 campoInicio.SendKeys(OpenQA.Selenium.Keys.Tab)
                                 AguardarJQueryIdle(driver, 5)
-                                Dim campoFim As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("DataFinal")))
+                                Dim campoFim As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("DataFinal")))
                                 RolarAteElemento(driver, campoFim)
                                 LimparEDigitar(driver, campoFim, item.DataFim)
                                 campoFim.SendKeys(OpenQA.Selenium.Keys.Tab)
                                 AguardarJQueryIdle(driver, 5)
-                                Dim botaoSalvar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("btnSalvar")))
+                                Dim botaoSalvar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("btnSalvar")))
                                 RolarAteElemento(driver, botaoSalvar)
                                 botaoSalvar.Click()
                                 ' A missing confirmation counts one error but still sets
@@ -309,13 +309,13 @@ Partial Public Class RpaEngine
                 driver.Manage().Timeouts().PageLoad = TimeSpan.FromSeconds(60)
                 GarantirJanelaEsocial(driver)
                 ExigirPerfilEmpresa(driver)
-                Dim menu As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("menuDownload")))
+                Dim menu As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("menuDownload")))
                 RolarAteElemento(driver, menu)
                 Call New Actions(driver).MoveToElement(menu).Click().Perform()
-                AteElemento(driver, 5, Function(d As IWebDriver) ElementoCliclavel(d, By.CssSelector("a[href='/portal/download/Pedido/Consulta']"))).Click()
+                AteElemento(driver, 5, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("a[href='/portal/download/Pedido/Consulta']"))).Click()
                 AguardarPaginaCarregar(driver, T_LONGO)
                 AguardarJQueryIdle(driver, T_LONGO)
-                Dim tipoConsulta As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("TipoConsulta")))
+                Dim tipoConsulta As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("TipoConsulta")))
                 Call New SelectElement(tipoConsulta).SelectByValue("2")
                 AguardarJQueryIdle(driver, T_LONGO)
                 Dim dataConsulta As String = DateTime.Now.ToString("dd/MM/yyyy")
@@ -338,12 +338,12 @@ Partial Public Class RpaEngine
                     End Using
                 Catch ex As Exception
                 End Try
-                Dim campoData As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.Id("DataConsulta")))
+                Dim campoData As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("DataConsulta")))
                 RolarAteElemento(driver, campoData)
                 LimparEDigitar(driver, campoData, dataConsulta)
                 campoData.SendKeys(OpenQA.Selenium.Keys.Tab)
                 AguardarJQueryIdle(driver, 5)
-                Dim botaoConsultar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoCliclavel(d, By.CssSelector("input[type='submit'][value='Consultar']")))
+                Dim botaoConsultar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("input[type='submit'][value='Consultar']")))
                 ClicarComFallback(driver, botaoConsultar)
                 AguardarPaginaCarregar(driver, T_LONGO)
                 AguardarJQueryIdle(driver, T_LONGO)
@@ -412,7 +412,7 @@ Partial Public Class RpaEngine
     ''' Any exception, or an element that is hidden or disabled, yields Nothing. That lets the
     ''' function serve as a polling condition that keeps waiting instead of failing.
     ''' </summary>
-    Private Shared Function ElementoCliclavel(driver As IWebDriver, locator As By) As IWebElement
+    Private Shared Function ElementoClicavel(driver As IWebDriver, locator As By) As IWebElement
         Try
             Dim elemento As IWebElement = driver.FindElement(locator)
             If elemento IsNot Nothing AndAlso elemento.Displayed AndAlso elemento.Enabled Then

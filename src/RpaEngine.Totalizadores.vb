@@ -394,19 +394,19 @@ IF OBJECT_ID('VW_FolhaResumo_Comparativo','V') IS NULL
 
         '' --- Fallback pelo menu ------------------------
         Try
-            Dim linkFolha As IWebElement = AteElemento(driver, T_LONGO, Function(d) ElementoCliclavel(d, By.XPath("//a[contains(normalize-space(.),'Folha de Pagamento')]")))
+            Dim linkFolha As IWebElement = AteElemento(driver, T_LONGO, Function(d) ElementoClicavel(d, By.XPath("//a[contains(normalize-space(.),'Folha de Pagamento')]")))
             RolarAteElemento(driver, linkFolha)
             ' Each hover opens the next submenu; the 600 ms pauses give it time to appear before
             ' the next lookup.
             Call New Actions(driver).MoveToElement(linkFolha).Perform()
             Thread.Sleep(600)
-            Dim linkTotalizadores As IWebElement = AteElemento(driver, 5, Function(d) ElementoCliclavel(d, By.XPath("//a[contains(normalize-space(.),'Totalizadores')]")))
+            Dim linkTotalizadores As IWebElement = AteElemento(driver, 5, Function(d) ElementoClicavel(d, By.XPath("//a[contains(normalize-space(.),'Totalizadores')]")))
             Call New Actions(driver).MoveToElement(linkTotalizadores).Perform()
             Thread.Sleep(600)
-            Dim linkEmpregador As IWebElement = AteElemento(driver, 5, Function(d) ElementoCliclavel(d, By.XPath("//a[contains(normalize-space(.),'Empregador')]")))
+            Dim linkEmpregador As IWebElement = AteElemento(driver, 5, Function(d) ElementoClicavel(d, By.XPath("//a[contains(normalize-space(.),'Empregador')]")))
             Call New Actions(driver).MoveToElement(linkEmpregador).Perform()
             Thread.Sleep(600)
-            Dim linkContrib As IWebElement = AteElemento(driver, 5, Function(d) ElementoCliclavel(d, By.XPath("//a[contains(normalize-space(.),'Contribuição Previdenciária')]")))
+            Dim linkContrib As IWebElement = AteElemento(driver, 5, Function(d) ElementoClicavel(d, By.XPath("//a[contains(normalize-space(.),'Contribuição Previdenciária')]")))
             ClicarComFallback(driver, linkContrib)
             AguardarPaginaCarregar(driver, T_LONGO)
             AguardarJQueryIdle(driver, T_LONGO)

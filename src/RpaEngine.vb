@@ -242,7 +242,7 @@ END", cn)
 
             ' Menu "Download" no topo (aguarda a pagina renderizar)
             Dim menuDownload = AteElemento(driver, T_LONGO,
-                Function(d) ElementoCliclavel(d, By.Id("menuDownload")))
+                Function(d) ElementoClicavel(d, By.Id("menuDownload")))
             RolarAteElemento(driver, menuDownload)
             ' The pointer is moved onto the menu before clicking it.
             Call New Actions(driver).MoveToElement(menuDownload).Click().Perform()
@@ -250,7 +250,7 @@ END", cn)
 
             ' Submenu "Ver pedidos disponiveis para baixar"
             AteElemento(driver, T_CURTO,
-                Function(d) ElementoCliclavel(d, By.CssSelector(
+                Function(d) ElementoClicavel(d, By.CssSelector(
                     "a[href='/portal/download/Pedido/Consulta']"))).Click()
             AguardarPaginaCarregar(driver, T_LONGO)
             AguardarJQueryIdle(driver, T_LONGO)
@@ -258,7 +258,7 @@ END", cn)
 
             ' Tipo de consulta = "Por situacao da Solicitacao" (value=3)
             Dim elTipo As IWebElement = AteElemento(driver, T_LONGO,
-                Function(d) ElementoCliclavel(d, By.Id("TipoConsulta")))
+                Function(d) ElementoClicavel(d, By.Id("TipoConsulta")))
             Dim selTipo As New SelectElement(elTipo)
             selTipo.SelectByValue("3")
             AguardarJQueryIdle(driver, T_LONGO)
@@ -266,7 +266,7 @@ END", cn)
 
             ' Dropdown de situacao e seleciona "Disponivel para baixar" (value=2)
             Dim eleSituacao As IWebElement = AteElemento(driver, T_LONGO,
-                Function(d) ElementoCliclavel(d, By.Id("Situacao")))
+                Function(d) ElementoClicavel(d, By.Id("Situacao")))
             Dim selSituacao As New SelectElement(eleSituacao)
             selSituacao.SelectByValue("2")
             AguardarJQueryIdle(driver, T_LONGO)
@@ -274,7 +274,7 @@ END", cn)
 
             ' Clica em Consultar
             Dim btnConsultar As IWebElement = AteElemento(driver, T_LONGO,
-                Function(d) ElementoCliclavel(d, By.CssSelector(
+                Function(d) ElementoClicavel(d, By.CssSelector(
                     "input[type='submit'][value='Consultar']")))
             ClicarComFallback(driver, btnConsultar)
             AguardarPaginaCarregar(driver, T_LONGO)
