@@ -61,7 +61,7 @@ Partial Public Class RpaEngine
                     Function(d) ElementoClicavel(d, By.Id("menuDownload")))
                 ClicarMostrando(driver, menuDownload, "Menu 'Download'")
 
-                Dim submenuConsulta = AteElemento(driver, 5,
+                Dim submenuConsulta = AteElemento(driver, T_CURTO,
                     Function(d) ElementoClicavel(d,
                         By.CssSelector("a[href='/portal/download/Pedido/Consulta']")))
                 ClicarMostrando(driver, submenuConsulta, "Submenu 'Consulta'")
@@ -103,7 +103,7 @@ Partial Public Class RpaEngine
                 While temMaisPaginas AndAlso Not _cancelado
                     RenovarSessaoSeNecessario(driver)
                     AguardarTabela(driver, T_LONGO)
-                    AguardarJQueryIdle(driver, 5)
+                    AguardarJQueryIdle(driver, T_CURTO)
 
                     Dim linhas As List(Of IWebElement) = ObterLinhas(driver)
                     Log($"[INFO] Pag {paginaAtual}/{totalPaginas} — {linhas.Count} linha(s)")

@@ -473,7 +473,7 @@ Partial Public Class RpaEngine
             ' known screen. A failure here is ignored.
             Try
                 driver.Navigate().GoToUrl(URL_REFERER_PORTAL)
-                AguardarPaginaCarregar(driver, 5)
+                AguardarPaginaCarregar(driver, T_CURTO)
             Catch
             End Try
 

@@ -351,7 +351,7 @@ Partial Public Class RpaEngine
                 End Try
             End While
 
-            AguardarJQueryIdle(driver, 5)
+            AguardarJQueryIdle(driver, T_CURTO)
             Thread.Sleep(POLL_MS)
             Return True
 

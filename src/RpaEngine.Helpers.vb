@@ -87,8 +87,8 @@ Partial Public Class RpaEngine
             ' valor estável via JS (sem ordem errada), exatamente como o legado
             PreencherCampoRapido(driver, inputCnpj, _cnpj)
 
-            ' The verify button gets a shorter 5 s wait than T_LONGO.
-            AteElemento(driver, 5,
+            ' The verify button gets the shorter T_CURTO wait (5 s) instead of T_LONGO.
+            AteElemento(driver, T_CURTO,
                 Function(d) ElementoClicavel(d, By.Id("btn-verificar-procuracao-cnpj"))).Click()
         Catch te As WebDriverTimeoutException
             ' Passed on, so a caller does not go on as if profile and CNPJ were set and verified.

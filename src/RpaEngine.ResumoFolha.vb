@@ -73,7 +73,7 @@ Partial Public Class RpaEngine
             PreencherCampoRapido(driver, campoCNPJ, _cnpj)
             Log($"CNPJ {_cnpj} preenchido")
 
-            AteElemento(driver, 5,
+            AteElemento(driver, T_CURTO,
                 Function(d) ElementoClicavel(d, By.Id("btn-verificar-procuracao-cnpj"))).Click()
             Log("Botao Verificar clicado")
 
@@ -153,7 +153,7 @@ Partial Public Class RpaEngine
                     Function(d) d.FindElements(By.CssSelector("a.seletorAno")).Count > 0)
 
                 ' Coleta os anos disponiveis (mais recente em cima).
-                Dim anos = ColetarAtributos(driver, 5, "a.seletorAno", "data-ano")
+                Dim anos = ColetarAtributos(driver, T_CURTO, "a.seletorAno", "data-ano")
                 Log($"Anos: {String.Join(", ", anos)}")
 
                 ' Períodos já mapeados no banco de dados são carregados para consulta rápida.
@@ -172,9 +172,9 @@ Partial Public Class RpaEngine
                     ' If the year does not parse, anoInt stays 0. The year then gets the short
                     ' waits, and its keys use year 0.
                     Integer.TryParse(ano, anoInt)
-                    ' Slow years get T_LONGO for every month wait and click. Older years use 5
-                    ' seconds.
-                    Dim tMes As Integer = If(anoInt >= ANO_LENTO, T_LONGO, 5)
+                    ' Slow years get T_LONGO for every month wait and click. Older years use
+                    ' T_CURTO (5 seconds).
+                    Dim tMes As Integer = If(anoInt >= ANO_LENTO, T_LONGO, T_CURTO)
                     ' Força GC do V8 entre anos — JS acumula memória ao navegar mesma sessão
                     LimparMemoriaV8(driver)
 
@@ -182,7 +182,7 @@ Partial Public Class RpaEngine
                     ' that have no months.
                     res.TotalAnos += 1
                     ' Clica no ano e verifica os meses disponíveis
-                    If ClicarPorAtributo(driver, 5, "a.seletorAno", "data-ano", ano) Then
+                    If ClicarPorAtributo(driver, T_CURTO, "a.seletorAno", "data-ano", ano) Then
                         ' Espera o loading do seletor de meses sumir — sinal de que o JS terminou de popular meses
                         ' Para anos recentes (2021 em diante), precisa verificar meses carregados para não clicar, pois há lentidão no sistema. 
                         If anoInt >= ANO_LENTO Then AguardarLoadingDesaparecer(driver, T_LONGO)
@@ -214,7 +214,7 @@ Partial Public Class RpaEngine
 
                             ' Se os meses sumiram, re-seleciona o ano antes de clicar no mês.
                             If Not MesesDisponiveis(driver) Then
-                                ClicarPorAtributo(driver, 5, "a.seletorAno", "data-ano", ano)
+                                ClicarPorAtributo(driver, T_CURTO, "a.seletorAno", "data-ano", ano)
                                 If anoInt >= ANO_LENTO Then AguardarLoadingDesaparecer(driver, T_LONGO)
                                 AguardarMesesCarregarem(driver, tMes)
                             End If

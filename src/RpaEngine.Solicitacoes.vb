@@ -45,7 +45,7 @@ Partial Public Class RpaEngine
                         Dim menu As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("menuDownload")))
                         RolarAteElemento(driver, menu)
                         Call New Actions(driver).MoveToElement(menu).Click().Perform()
-                        AteElemento(driver, 5, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("a[href='/portal/download/Pedido/Consulta']"))).Click()
+                        AteElemento(driver, T_CURTO, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("a[href='/portal/download/Pedido/Consulta']"))).Click()
                         AguardarPaginaCarregar(driver, T_LONGO)
                         AguardarJQueryIdle(driver, T_LONGO)
                         Dim tipoConsulta As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("TipoConsulta")))
@@ -85,7 +85,7 @@ Partial Public Class RpaEngine
                         ' Tab moves focus out of the field so that the page's handlers for it run
                         ' before the jQuery wait and the next step.
                         campoData.SendKeys(OpenQA.Selenium.Keys.Tab)
-                        AguardarJQueryIdle(driver, 5)
+                        AguardarJQueryIdle(driver, T_CURTO)
                         Dim botaoConsultar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("input[type='submit'][value='Consultar']")))
                         ClicarComFallback(driver, botaoConsultar)
                         AguardarPaginaCarregar(driver, T_LONGO)
@@ -100,7 +100,7 @@ Partial Public Class RpaEngine
                                 Exit Do
                             End If
                             AguardarTabela(driver, T_LONGO)
-                            AguardarJQueryIdle(driver, 5)
+                            AguardarJQueryIdle(driver, T_CURTO)
                             Dim linhas As List(Of IWebElement) = ObterLinhas(driver)
                             If linhas.Count = 0 Then
                                 Exit Do
@@ -227,17 +227,17 @@ Partial Public Class RpaEngine
                                 End If
                                 Dim tipoPedido As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoVisivel(d, By.Id("TipoPedido")))
                                 Call New SelectElement(tipoPedido).SelectByValue("1")
-                                AguardarJQueryIdle(driver, 5)
+                                AguardarJQueryIdle(driver, T_CURTO)
                                 Dim campoInicio As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("DataInicial")))
                                 RolarAteElemento(driver, campoInicio)
                                 LimparEDigitar(driver, campoInicio, item.DataInicio)
                                 campoInicio.SendKeys(OpenQA.Selenium.Keys.Tab)
-                                AguardarJQueryIdle(driver, 5)
+                                AguardarJQueryIdle(driver, T_CURTO)
                                 Dim campoFim As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("DataFinal")))
                                 RolarAteElemento(driver, campoFim)
                                 LimparEDigitar(driver, campoFim, item.DataFim)
                                 campoFim.SendKeys(OpenQA.Selenium.Keys.Tab)
-                                AguardarJQueryIdle(driver, 5)
+                                AguardarJQueryIdle(driver, T_CURTO)
                                 Dim botaoSalvar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("btnSalvar")))
                                 RolarAteElemento(driver, botaoSalvar)
                                 botaoSalvar.Click()
@@ -312,7 +312,7 @@ Partial Public Class RpaEngine
                 Dim menu As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("menuDownload")))
                 RolarAteElemento(driver, menu)
                 Call New Actions(driver).MoveToElement(menu).Click().Perform()
-                AteElemento(driver, 5, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("a[href='/portal/download/Pedido/Consulta']"))).Click()
+                AteElemento(driver, T_CURTO, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("a[href='/portal/download/Pedido/Consulta']"))).Click()
                 AguardarPaginaCarregar(driver, T_LONGO)
                 AguardarJQueryIdle(driver, T_LONGO)
                 Dim tipoConsulta As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("TipoConsulta")))
@@ -342,7 +342,7 @@ Partial Public Class RpaEngine
                 RolarAteElemento(driver, campoData)
                 LimparEDigitar(driver, campoData, dataConsulta)
                 campoData.SendKeys(OpenQA.Selenium.Keys.Tab)
-                AguardarJQueryIdle(driver, 5)
+                AguardarJQueryIdle(driver, T_CURTO)
                 Dim botaoConsultar As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.CssSelector("input[type='submit'][value='Consultar']")))
                 ClicarComFallback(driver, botaoConsultar)
                 AguardarPaginaCarregar(driver, T_LONGO)
@@ -358,7 +358,7 @@ Partial Public Class RpaEngine
                     ' The session is checked before each page is read.
                     RenovarSessaoSeNecessario(driver)
                     AguardarTabela(driver, T_LONGO)
-                    AguardarJQueryIdle(driver, 5)
+                    AguardarJQueryIdle(driver, T_CURTO)
                     Dim linhas As List(Of IWebElement) = ObterLinhas(driver)
                     If linhas.Count = 0 Then
                         Exit Do
