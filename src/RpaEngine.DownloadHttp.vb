@@ -539,10 +539,10 @@ Partial Public Class RpaEngine
                          .Replace(vbLf, " ") _
                          .Replace(vbCr, " ")
 
-                    ' The text is limited to POLL_MS characters (300) after line breaks are
+                    ' The text is limited to 300 characters after line breaks are
                     ' flattened into spaces.
-                    If txt.Length > POLL_MS Then
-                        txt = txt.Substring(0, POLL_MS)
+                    If txt.Length > 300 Then
+                        txt = txt.Substring(0, 300)
                     End If
 
                     Return txt

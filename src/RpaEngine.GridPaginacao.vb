@@ -422,9 +422,9 @@ Partial Public Class RpaEngine
         ' A missing prefix yields "", not Nothing.
         If idx < 0 Then Return ""
         Dim resto = texto.Substring(idx + prefixo.Length).Trim()
-        ' Takes at most T_LONGO (10) characters after the prefix, enough for a "dd/mm/aaaa"
+        ' Takes at most 10 characters after the prefix, enough for a "dd/mm/aaaa"
         ' value. Any following text, such as the next label, is cut off.
-        Return If(resto.Length >= T_LONGO, resto.Substring(0, T_LONGO).Trim(), resto)
+        Return If(resto.Length >= 10, resto.Substring(0, 10).Trim(), resto)
     End Function
 
     ' ---------------------------------------------------------------

@@ -159,9 +159,9 @@ Partial Public Class RpaEngine
                     ' outlast it.
                     RenovarSessaoSeNecessario(driver)
                     contador += 1
-                    ' Browser memory and cache are cleared on every T_LONGO-th item, for example
-                    ' items 10, 20 and 30. T_LONGO is both a wait in seconds and this interval.
-                    If contador > 1 AndAlso contador Mod T_LONGO = 0 Then
+                    ' Browser memory and cache are cleared on every 10th item, for example
+                    ' items 10, 20 and 30.
+                    If contador > 1 AndAlso contador Mod 10 = 0 Then
                         LimparMemoriaV8(driver)
                         LimparCacheNavegador(driver)
                         Log("[HIGIENE] Memoria/cache do navegador limpos.")

@@ -75,7 +75,7 @@ END", cn)
                 ' setting these two values is ignored.
                 ServicePointManager.SecurityProtocol =
                     ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
-                ServicePointManager.DefaultConnectionLimit = T_LONGO
+                ServicePointManager.DefaultConnectionLimit = 10
             Catch
             End Try
 
