@@ -432,12 +432,12 @@ Partial Public Class RpaEngine
                     cmd13.Parameters.AddWithValue("@CNPJ", _cnpj)
                     cmd13.Parameters.AddWithValue("@Ini", iniCodigo)
                     cmd13.Parameters.AddWithValue("@Fim", fimCodigo)
-                    Dim leds = cmd13.ExecuteNonQuery()
-                    marcados += leds
+                    Dim marcadosAnuais = cmd13.ExecuteNonQuery()
+                    marcados += marcadosAnuais
                     ' This warning fires only when no annual row was marked. The two extra
                     ' conditions compare the December codes of the given start and end years
                     ' against the normalized range, which may have been swapped above.
-                    If leds = 0 AndAlso (anoInicio * 100 + 12 >= iniCodigo) AndAlso
+                    If marcadosAnuais = 0 AndAlso (anoInicio * 100 + 12 >= iniCodigo) AndAlso
                        (anoFim    * 100 + 12 <= fimCodigo + 100) Then
                         Log("[DIAG] Nenhuma linha anual (13o) encontrada para " &
                             "flagar no periodo — verifique se a competencia anual existe " &
@@ -465,9 +465,9 @@ Partial Public Class RpaEngine
                         cmdRes.Parameters.AddWithValue("@Fase", FaseAtual)
                         cmdRes.Parameters.AddWithValue("@Ini", iniCodigo)
                         cmdRes.Parameters.AddWithValue("@Fim", fimCodigo)
-                        Dim leds = cmdRes.ExecuteNonQuery()
-                        If leds > 0 Then
-                            Log($"[OK] {leds} registro(s) da fase {FaseAtual} " &
+                        Dim excluidos = cmdRes.ExecuteNonQuery()
+                        If excluidos > 0 Then
+                            Log($"[OK] {excluidos} registro(s) da fase {FaseAtual} " &
                                 $"excluidos de ESOCIAL_FolhaResumo para reinsercao.")
                         End If
                     End Using
@@ -552,7 +552,7 @@ UPDATE ESOCIAL_FolhaSituacao
             Using conn As New SqlConnection(ConnString)
                 conn.Open()
                 Using cmd As New SqlCommand(sql, conn)
-                    cmd.Parameters.AddWithValue("@Print", CType(caminhoPrint, Object))
+                    cmd.Parameters.AddWithValue("@Print", caminhoPrint)
                     cmd.Parameters.AddWithValue("@Id", comp.Id)
                     cmd.ExecuteNonQuery()
                 End Using

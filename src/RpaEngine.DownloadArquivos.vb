@@ -38,10 +38,8 @@ Partial Public Class RpaEngine
 
         Log($"[INFO] Pasta de download: {PastaDownload}")
 
-        Dim options As ChromeOptions = CriarOptions()
-
         Try
-            Using driver As IWebDriver = New ChromeDriver(options)
+            Using driver As IWebDriver = New ChromeDriver(CriarOptions())
                 ' Implicit wait is zero, so FindElements returns at once when nothing matches. All
                 ' waiting is done by the explicit helpers, and the selector loop in
                 ' LocalizarBotaoDownload does not pause on each miss.

@@ -283,12 +283,12 @@ Partial Public Class RpaEngine
 
                 Using resp = http.GetAsync(URL_REFERER_PORTAL).GetAwaiter().GetResult()
                     Dim statusCode = CInt(resp.StatusCode)
-                    Dim uriFinal = Me.UriFinal(resp)
+                    Dim uriResposta = UriFinal(resp)
 
                     ' The login check comes before the status check because login pages answer
                     ' 200.
-                    If UrlEhLogin(uriFinal) Then
-                        Log($"[DIAG] Validacao: redirecionado para login ({uriFinal}).")
+                    If UrlEhLogin(uriResposta) Then
+                        Log($"[DIAG] Validacao: redirecionado para login ({uriResposta}).")
                         Return False
                     End If
 

@@ -51,9 +51,7 @@ Partial Public Class RpaEngine
                         Dim tipoConsulta As IWebElement = AteElemento(driver, T_LONGO, Function(d As IWebDriver) ElementoClicavel(d, By.Id("TipoConsulta")))
                         Call New SelectElement(tipoConsulta).SelectByValue("2")
                         AguardarJQueryIdle(driver, T_LONGO)
-                        Dim dataConsulta As String
-                        Dim agora As DateTime = DateTime.Now
-                        dataConsulta = agora.ToString("dd/MM/yyyy")
+                        Dim dataConsulta As String = DateTime.Now.ToString("dd/MM/yyyy")
                         Try
                             Using cn As New SqlConnection(ConnString)
                                 cn.Open()
