@@ -250,14 +250,14 @@ Partial Class AxSocial
         lblStatus.Name = "lblStatus"
         lblStatus.TabIndex = 32
         ' 
-        ' btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador (E4, E5, E10)
+        ' btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador
         ' 
         btnVigencias = New Button() With {.Name = "btnVigencias", .Text = "Vigências", .Location = New Point(992, 461), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         btnParticoes = New Button() With {.Name = "btnParticoes", .Text = "Partições", .Location = New Point(992, 511), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         btnDashboard = New Button() With {.Name = "btnDashboard", .Text = "Dashboard", .Location = New Point(992, 561), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         btnDashboardNavegador = New Button() With {.Name = "btnDashboardNavegador", .Text = "Dashboard (web)", .Location = New Point(992, 611), .Size = New Size(169, 44), .BackColor = Color.DimGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         TabPage1.Controls.AddRange({btnVigencias, btnParticoes, btnDashboard, btnDashboardNavegador})
-        ' btnFap (E11; cancelado pelo btnCancelar)
+        ' btnFap (cancelado pelo btnCancelar)
         ' 
         btnFap = New Button() With {.Name = "btnFap", .Text = "FAP", .Location = New Point(250, 170), .Size = New Size(220, 44), .BackColor = Color.DarkSlateGray, .ForeColor = Color.White, .FlatStyle = FlatStyle.Popup}
         TabPage1.Controls.Add(btnFap)

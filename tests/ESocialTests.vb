@@ -6,7 +6,7 @@ Imports Portal
 Imports Xunit.Abstractions
 
 ''' <summary>
-''' eSocial (E3, E6–E9): RpaEngine against the eSocial part of the portal stand-in in headless Chromium, on a client
+''' eSocial: RpaEngine against the eSocial part of the portal stand-in in headless Chromium, on a client
 ''' catalog each test creates. The portal's payroll has three periods: the two months before this one (closed) and
 ''' this month (open).
 ''' </summary>
@@ -69,7 +69,7 @@ Public Class ESocialTests
 
     ''' <summary>Signed in as another employer, the robot takes the company's profile as its attorney; the jobs then run.</summary>
     <Fact>
-    Public Sub E2_PreencherCNPJ_TrocaParaOPerfilDaEmpresa()
+    Public Sub PreencherCNPJ_TrocaParaOPerfilDaEmpresa()
         Using pc = Portal("44555666000199," & CNPJ, "https://login.esocial.gov.br/Login.aspx")
             Dim robo = NovoRobo(pc)
             robo.PreencherCNPJNoPortal()
@@ -79,7 +79,7 @@ Public Class ESocialTests
     End Sub
 
     <Fact>
-    Public Sub E3_ResumoFolha_GravaASituacaoDeCadaMes()
+    Public Sub ResumoFolha_GravaASituacaoDeCadaMes()
         Using pc = Portal()
             Dim r = NovoRobo(pc).RPAResumoFolha()
             Assert.True(r.Sucesso, r.MensagemErro)
@@ -92,7 +92,7 @@ Public Class ESocialTests
 
     ''' <summary>Cancelar during the first month: the job stops there, reports no success and keeps that month.</summary>
     <Fact>
-    Public Sub E12_Cancelar_ParaOTrabalhoNoMesSeguinte()
+    Public Sub Cancelar_ParaOTrabalhoNoMesSeguinte()
         Using pc = Portal()
             Dim robo As RpaEngine = Nothing
             robo = NovoRobo(pc, Sub(p) robo.Cancelar())
@@ -105,7 +105,7 @@ Public Class ESocialTests
 
     ''' <summary>Only past months are requested; each request's number is then read back into its month.</summary>
     <Fact>
-    Public Sub E6_E7_SolicitaEDepoisCapturaONumeroDeCadaMesFechado()
+    Public Sub SolicitaEDepoisCapturaONumeroDeCadaMesFechado()
         InserirCompetencias()
         Using pc = Portal()
             SolicitarEConsultar(NovoRobo(pc))
@@ -118,7 +118,7 @@ Public Class ESocialTests
 
     ''' <summary>The robot's own HttpClient downloads each request's ZIP (through <see cref="ProxyPortal"/>).</summary>
     <Fact>
-    Public Sub E8_DownloadDireto_BaixaOZipDeCadaPedidoEMarcaDataDownload()
+    Public Sub DownloadDireto_BaixaOZipDeCadaPedidoEMarcaDataDownload()
         InserirCompetencias()
         Using pc = Portal(), proxy As New ProxyPortal(pc.Servidor.Porta)
             Dim robo = NovoRobo(pc)
@@ -139,7 +139,7 @@ Public Class ESocialTests
 
     ''' <summary>Each phase keeps its own rows, date and print.</summary>
     <Fact>
-    Public Sub E9_Totalizadores_GravaResumoEPrintPorFase()
+    Public Sub Totalizadores_GravaResumoEPrintPorFase()
         InserirCompetencias()
         Using pc = Portal()
             Dim robo = NovoRobo(pc)
