@@ -38,10 +38,8 @@ Partial Public Class RpaEngine
 
         Log($"[INFO] Pasta de download: {PastaDownload}")
 
-        Dim options As ChromeOptions = CriarOptions()
-
         Try
-            Using driver As IWebDriver = New ChromeDriver(options)
+            Using driver As IWebDriver = New ChromeDriver(CriarOptions())
                 ' Implicit wait is zero, so FindElements returns at once when nothing matches. All
                 ' waiting is done by the explicit helpers, and the selector loop in
                 ' LocalizarBotaoDownload does not pause on each miss.
@@ -58,11 +56,11 @@ Partial Public Class RpaEngine
                 ' 1. Menu Download → Consulta
                 Log("[NAV] Navegando pelo menu de Download...")
                 Dim menuDownload = AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d, By.Id("menuDownload")))
+                    Function(d) ElementoClicavel(d, By.Id("menuDownload")))
                 ClicarMostrando(driver, menuDownload, "Menu 'Download'")
 
-                Dim submenuConsulta = AteElemento(driver, 5,
-                    Function(d) ElementoCliclavel(d,
+                Dim submenuConsulta = AteElemento(driver, T_CURTO,
+                    Function(d) ElementoClicavel(d,
                         By.CssSelector("a[href='/portal/download/Pedido/Consulta']")))
                 ClicarMostrando(driver, submenuConsulta, "Submenu 'Consulta'")
 
@@ -71,7 +69,7 @@ Partial Public Class RpaEngine
 
                 ' 2. Página de Consulta — configurar filtros
                 Dim selectTipo = AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d, By.Id("TipoConsulta")))
+                    Function(d) ElementoClicavel(d, By.Id("TipoConsulta")))
                 ' Selects by option value, so the combo's visible text can change without effect,
                 ' but a changed value makes SelectByValue throw and ends the run.
                 SelecionarMostrando(driver, selectTipo, "3", "Combo 'Tipo de Consulta' = Por Situacao")
@@ -79,12 +77,12 @@ Partial Public Class RpaEngine
                 AguardarJQueryIdle(driver, T_LONGO)
 
                 Dim selectSituacao = AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d, By.Id("Situacao")))
+                    Function(d) ElementoClicavel(d, By.Id("Situacao")))
                 SelecionarMostrando(driver, selectSituacao, "2", "Combo 'Situacao' = Disponivel")
                 AguardarJQueryIdle(driver, T_LONGO)
 
                 Dim btnConsultar = AteElemento(driver, T_LONGO,
-                    Function(d) ElementoCliclavel(d,
+                    Function(d) ElementoClicavel(d,
                         By.CssSelector("input[type='submit'][value='Consultar']")))
                 ClicarMostrando(driver, btnConsultar, "Botao 'Consultar'")
 
@@ -103,7 +101,7 @@ Partial Public Class RpaEngine
                 While temMaisPaginas AndAlso Not _cancelado
                     RenovarSessaoSeNecessario(driver)
                     AguardarTabela(driver, T_LONGO)
-                    AguardarJQueryIdle(driver, 5)
+                    AguardarJQueryIdle(driver, T_CURTO)
 
                     Dim linhas As List(Of IWebElement) = ObterLinhas(driver)
                     Log($"[INFO] Pag {paginaAtual}/{totalPaginas} — {linhas.Count} linha(s)")

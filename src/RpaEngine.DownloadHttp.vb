@@ -283,12 +283,12 @@ Partial Public Class RpaEngine
 
                 Using resp = http.GetAsync(URL_REFERER_PORTAL).GetAwaiter().GetResult()
                     Dim statusCode = CInt(resp.StatusCode)
-                    Dim uriFinal = Me.UriFinal(resp)
+                    Dim uriResposta = UriFinal(resp)
 
                     ' The login check comes before the status check because login pages answer
                     ' 200.
-                    If UrlEhLogin(uriFinal) Then
-                        Log($"[DIAG] Validacao: redirecionado para login ({uriFinal}).")
+                    If UrlEhLogin(uriResposta) Then
+                        Log($"[DIAG] Validacao: redirecionado para login ({uriResposta}).")
                         Return False
                     End If
 
@@ -473,7 +473,7 @@ Partial Public Class RpaEngine
             ' known screen. A failure here is ignored.
             Try
                 driver.Navigate().GoToUrl(URL_REFERER_PORTAL)
-                AguardarPaginaCarregar(driver, 5)
+                AguardarPaginaCarregar(driver, T_CURTO)
             Catch
             End Try
 
@@ -539,10 +539,10 @@ Partial Public Class RpaEngine
                          .Replace(vbLf, " ") _
                          .Replace(vbCr, " ")
 
-                    ' The text is limited to POLL_MS characters (300) after line breaks are
+                    ' The text is limited to 300 characters after line breaks are
                     ' flattened into spaces.
-                    If txt.Length > POLL_MS Then
-                        txt = txt.Substring(0, POLL_MS)
+                    If txt.Length > 300 Then
+                        txt = txt.Substring(0, 300)
                     End If
 
                     Return txt
