@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports Microsoft.Data.SqlClient
 
 ''' <summary>
-''' Vigências, partições e dashboard do eSocial (E4, E5, E10) num banco de cliente que o teste cria (SQL stand-in).
+''' Vigências, partições e dashboard do eSocial num banco de cliente que o teste cria (SQL stand-in).
 ''' As MessageBox que os formulários abrem são fechadas por um timer e guardadas como "título: texto".
 ''' </summary>
 Public Class ESocialTelasTests
