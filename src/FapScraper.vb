@@ -307,7 +307,7 @@ Public Class FapScraper
         Try
             ' Only digits are compared, so a masked value such as "12.345.678" still counts as
             ' filled.
-            If SomenteDigitos(Convert.ToString(el.GetAttribute("value"))) <> raiz8 Then
+            If SomenteDigitos(el.GetAttribute("value")) <> raiz8 Then
                 SetValorInput(el, raiz8)
             End If
         Catch
@@ -459,7 +459,7 @@ Public Class FapScraper
         Dim cont As IWebElement = ContainerPorId(contId)
         If cont Is Nothing Then Return
         Try
-            If String.Equals(Convert.ToString(cont.GetAttribute("aria-expanded")), "true", StringComparison.OrdinalIgnoreCase) Then Return
+            If String.Equals(cont.GetAttribute("aria-expanded"), "true", StringComparison.OrdinalIgnoreCase) Then Return
         Catch
         End Try
         Try
@@ -478,7 +478,7 @@ Public Class FapScraper
             Try : ElementoPorId(inputId).Click() : Catch : End Try
         End Try
         ' While the container is missing, the predicate throws, and that counts as not yet open.
-        AteBooleanoOuIgnora(5, Function(d) String.Equals(Convert.ToString(ContainerPorId(contId).GetAttribute("aria-expanded")), "true", StringComparison.OrdinalIgnoreCase))
+        AteBooleanoOuIgnora(5, Function(d) String.Equals(ContainerPorId(contId).GetAttribute("aria-expanded"), "true", StringComparison.OrdinalIgnoreCase))
         Threading.Thread.Sleep(150)
     End Sub
 
@@ -512,7 +512,7 @@ Public Class FapScraper
             Dim html As String = ""
             Try : html = Convert.ToString(CType(_driver, IJavaScriptExecutor).ExecuteScript("return arguments[0].outerHTML;", el)) : Catch : End Try
             If html.Length > 300 Then html = html.Substring(0, 300)
-            Return el.TagName & "." & Convert.ToString(el.GetAttribute("class")) & " html=" & html
+            Return el.TagName & "." & el.GetAttribute("class") & " html=" & html
         Catch
             Return "(indisponível)"
         End Try
@@ -666,14 +666,14 @@ Public Class FapScraper
     ' Valor do input = estabelecimento desejado; ou combo fechado + input com valor.
     Private Function EstabelecimentoConfirmado(alvoDig As String) As Boolean
         Try
-            Dim val As String = Convert.ToString(ElementoPorId(ID_EST_INPUT).GetAttribute("value"))
+            Dim val As String = ElementoPorId(ID_EST_INPUT).GetAttribute("value")
             Dim vd As String = SomenteDigitos(val)
             ' With eleven or more digits in the input, containment in either direction confirms
             ' the selection. Below that, any non-blank value counts once the panel reports
             ' aria-expanded other than "true".
             If vd.Length >= 11 Then Return vd.Contains(alvoDig) OrElse alvoDig.Contains(vd)
             Dim cont As IWebElement = ContainerPorId(ID_EST_CONT)
-            If cont IsNot Nothing AndAlso Not String.Equals(Convert.ToString(cont.GetAttribute("aria-expanded")), "true", StringComparison.OrdinalIgnoreCase) AndAlso val IsNot Nothing AndAlso val.Trim() <> "" Then Return True
+            If cont IsNot Nothing AndAlso Not String.Equals(cont.GetAttribute("aria-expanded"), "true", StringComparison.OrdinalIgnoreCase) AndAlso val IsNot Nothing AndAlso val.Trim() <> "" Then Return True
         Catch : End Try
         Return False
     End Function
@@ -799,7 +799,7 @@ Public Class FapScraper
 
     Private Function LerValor(inputId As String) As String
         Try
-            Return Convert.ToString(ElementoPorId(inputId).GetAttribute("value"))
+            Return ElementoPorId(inputId).GetAttribute("value")
         Catch
             Return ""
         End Try
@@ -973,7 +973,7 @@ Public Class FapScraper
     Private Function VigenciaConfirmada(alvoDig As String) As Boolean
         ' valor do input presente e coerente
         Try
-            Dim v As String = SomenteDigitos(Convert.ToString(ElementoPorId(ID_VIG_INPUT).GetAttribute("value")))
+            Dim v As String = SomenteDigitos(ElementoPorId(ID_VIG_INPUT).GetAttribute("value"))
             If v.Length >= 4 AndAlso (v.Contains(alvoDig) OrElse alvoDig.Contains(v)) Then Return True
         Catch : End Try
         ' dropdown da vigência fechado com o texto desejado
@@ -1036,8 +1036,8 @@ Public Class FapScraper
         Try
             Dim inp As IWebElement = cont.FindElement(By.CssSelector("input"))
             Dim listaId As String = PrimeiroNaoVazio(
-                Convert.ToString(inp.GetAttribute("aria-controls")),
-                Convert.ToString(inp.GetAttribute("aria-owns")))
+                inp.GetAttribute("aria-controls"),
+                inp.GetAttribute("aria-owns"))
             If Not String.IsNullOrEmpty(listaId) Then
                 Dim listas As ReadOnlyCollection(Of IWebElement) = _driver.FindElements(By.Id(listaId))
                 If listas.Count > 0 Then
@@ -1249,7 +1249,7 @@ Public Class FapScraper
     Private Function InputContemTexto(inputId As String, valor As String) As Boolean
         Try
             Dim inp As IWebElement = ElementoPorId(inputId)
-            Dim v As String = Convert.ToString(inp.GetAttribute("value"))
+            Dim v As String = inp.GetAttribute("value")
             If String.IsNullOrEmpty(v) Then Return False
             Dim alvoTxt As String = NormalizarChave(valor)
             Dim valTxt As String = NormalizarChave(v)
@@ -1268,7 +1268,7 @@ Public Class FapScraper
     ' corresponde ao texto ou aos dígitos desejados.
     Private Function SelecaoConfirmada(inputId As String, alvoTxt As String, alvoDig As String) As Boolean
         Try
-            Dim v As String = Convert.ToString(ElementoPorId(inputId).GetAttribute("value"))
+            Dim v As String = ElementoPorId(inputId).GetAttribute("value")
             Dim vt As String = NormalizarChave(v)
             If vt <> "" AndAlso (vt.Contains(alvoTxt) OrElse alvoTxt.Contains(vt)) Then Return True
             Dim vd As String = SomenteDigitos(v)
@@ -1531,7 +1531,7 @@ Public Class FapScraper
             Try
                 Dim els As ReadOnlyCollection(Of IWebElement) = _driver.FindElements(By.CssSelector(sel))
                 If els.Count > 0 Then
-                    Dim html As String = Convert.ToString(els(0).GetAttribute("outerHTML"))
+                    Dim html As String = els(0).GetAttribute("outerHTML")
                     If Not String.IsNullOrEmpty(html) Then Return html
                 End If
             Catch : End Try
