@@ -1117,9 +1117,9 @@ Public Class FapScraper
         For tentativa As Integer = 1 To 3
             If tentativa Mod 2 = 1 Then
                 Try
-                    Dim spn = cont.FindElement(By.CssSelector(".br-input button, button.br-button"))
-                    Rolar(spn)
-                    Clicar(spn)
+                    Dim btn = cont.FindElement(By.CssSelector(".br-input button, button.br-button"))
+                    Rolar(btn)
+                    Clicar(btn)
                 Catch
                     Try : Clicar(ElementoPorId(inputId)) : Catch : End Try
                 End Try
