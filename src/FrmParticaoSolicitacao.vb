@@ -135,17 +135,17 @@ Public Class FrmParticaoSolicitacao
         ' leaves 11 days, and [21–30] would leave only 1, so it stretches to [21–31]. That gives
         ' three partitions.
         While d <= fim
-            Dim p2 = d.AddDays(intervaloDias - 1)
+            Dim fimParticao = d.AddDays(intervaloDias - 1)
             ' Clamps at month end. For February with an interval of 10, the third range is [21–28]
             ' rather than running past the month.
-            If p2 > fim Then p2 = fim
+            If fimParticao > fim Then fimParticao = fim
             ' Absorve sobra final: se o que sobrar for MENOR que o próprio
             ' intervalo (menos de 2×intervalo no total), fecha nesta partição.
-            If (fim - p2).Days > 0 AndAlso (fim - p2).Days < intervaloDias Then p2 = fim
-            result.Add(Tuple.Create(d, p2))
+            If (fim - fimParticao).Days > 0 AndAlso (fim - fimParticao).Days < intervaloDias Then fimParticao = fim
+            result.Add(Tuple.Create(d, fimParticao))
             ' Each partition starts the day after the previous one ends, so the ranges never
             ' overlap, leave no gaps, and together cover day 1 through the last day of the month.
-            d = p2.AddDays(1)
+            d = fimParticao.AddDays(1)
         End While
         Return result
     End Function
