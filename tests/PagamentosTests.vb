@@ -2,7 +2,7 @@ Imports ClosedXML.Excel
 Imports Microsoft.Data.SqlClient
 
 ''' <summary>
-''' Pagamentos module jobs G1–G3 through the program's classes, on receipt PDFs the tests write and a
+''' Pagamentos module jobs through the program's classes, on receipt PDFs the tests write and a
 ''' fresh catalog of the SQL Server stand-in.
 ''' </summary>
 Public Class PagamentosTests
@@ -31,7 +31,7 @@ Public Class PagamentosTests
     End Function
 
     <Fact>
-    Public Sub G1_ImportaSoOsComprovantesDoCnpjComNumero()
+    Public Sub ImportaSoOsComprovantesDoCnpjComNumero()
         Dim log As New List(Of String)
         Dim imp = Importar(log)
 
@@ -46,7 +46,7 @@ Public Class PagamentosTests
     End Sub
 
     <Fact>
-    Public Sub G2_ExcelTemAbasComprovantesEItensComOsValores()
+    Public Sub ExcelTemAbasComprovantesEItensComOsValores()
         Importar(New List(Of String))
         Dim xlsx = Path.Combine(PdfTeste.PastaNova(), "c.xlsx")
         Call New ExportadorExcelComprovantes With {.ConnString = cs}.Executar(xlsx, Cnpj)
@@ -66,7 +66,7 @@ Public Class PagamentosTests
     End Sub
 
     <Fact>
-    Public Sub G3_ConciliaContagemESomaEReparaOPagamentoFaltante()
+    Public Sub ConciliaContagemESomaEReparaOPagamentoFaltante()
         AplicarSchema(cs)
         Importar(New List(Of String))
         ' N1 tem pagamento; o pagamento 0720...777 não tem comprovante; N2 não tem pagamento.
@@ -105,7 +105,7 @@ Public Class PagamentosTests
     End Sub
 
     <Fact>
-    Public Sub G3_ReparoSemPdfNaPastaTiraOComprovanteDaListaSemPagamento()
+    Public Sub ReparoSemPdfNaPastaTiraOComprovanteDaListaSemPagamento()
         AplicarSchema(cs)
         Importar(New List(Of String))
         ' Sem pasta de PDFs as duas linhas reconstruídas ficam sem CaminhoArquivo.
