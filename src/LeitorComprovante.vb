@@ -184,13 +184,13 @@ Friend Module LeitorComprovante
                 End If
 
                 ' 3.6. Passos finais: aplica o código recuperado à linha correta
-                Dim _uc = If(k >= idx, SepararDenominacaoNumRef(linhas(k).Trim()), Nothing)
+                Dim denominacaoNumRef = If(k >= idx, SepararDenominacaoNumRef(linhas(k).Trim()), Nothing)
 
                 r.Itens.Add(New ItemComprovante With {
                         .Enderecamento = If(j >= idx, ExtrairCodigos(linhas(j)), ""),
-                        .CodigoReceita = If(_uc Is Nothing, "", _uc.Item1),
-                        .NumeroReferencia = If(_uc Is Nothing, "", _uc.Item3),
-                        .Denominacao = If(_uc Is Nothing, "", _uc.Item2),
+                        .CodigoReceita = If(denominacaoNumRef Is Nothing, "", denominacaoNumRef.Item1),
+                        .NumeroReferencia = If(denominacaoNumRef Is Nothing, "", denominacaoNumRef.Item3),
+                        .Denominacao = If(denominacaoNumRef Is Nothing, "", denominacaoNumRef.Item2),
                         .Periodo = "",
                         .DataVencimento = dtVenc,
                         .ValorPrincipal = vPrin,
@@ -294,15 +294,15 @@ Friend Module LeitorComprovante
     Private Function ExtrairCodigos(codigoUC As String) As String
         ' Leading zeros are stripped only from the first part. So 000601 gives 6 and 01, that
         ' is 601, and 0005 gives "" and 05, that is 05.
-        Dim B = codigoUC.Trim()
+        Dim codigo = codigoUC.Trim()
         Dim p1, p2 As String
-        Select Case B.Length
-            Case 4 : p1 = B.Substring(0, 2) : p2 = B.Substring(2, 2)
-            Case 5 : p1 = B.Substring(0, 3) : p2 = B.Substring(3, 2)
-            Case 6 : p1 = B.Substring(0, 4) : p2 = B.Substring(4, 2)
-            Case 3 : p1 = B.Substring(0, 2) : p2 = B.Substring(2, 1)
+        Select Case codigo.Length
+            Case 4 : p1 = codigo.Substring(0, 2) : p2 = codigo.Substring(2, 2)
+            Case 5 : p1 = codigo.Substring(0, 3) : p2 = codigo.Substring(3, 2)
+            Case 6 : p1 = codigo.Substring(0, 4) : p2 = codigo.Substring(4, 2)
+            Case 3 : p1 = codigo.Substring(0, 2) : p2 = codigo.Substring(2, 1)
             ' Any other length simply loses all its leading zeros.
-            Case Else : Return B.TrimStart("0"c)
+            Case Else : Return codigo.TrimStart("0"c)
         End Select
         Return p1.TrimStart("0"c) & p2
     End Function
