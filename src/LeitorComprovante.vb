@@ -101,7 +101,7 @@ Friend Module LeitorComprovante
         For idx As Integer = 0 To linhas.Length - 1
             ' Each header line that passes the check yields exactly one item. A header that
             ' reaches the grand total before any "Total" line is not a table and is skipped.
-            If linhas(idx).Contains("Código da Receita") AndAlso LinhaSomenteTotal(linhas, idx) Then
+            If linhas(idx).Contains("Código da Receita") AndAlso EhTabelaDeItens(linhas, idx) Then
 
                 ' 3.1. Desce até "Total" — marca o fim da área de métricas
                 Dim iT = idx + 1
@@ -262,10 +262,10 @@ Friend Module LeitorComprovante
         Return If(resto.Length >= prox.Length, resto, prox)
     End Function
 
-    ' LinhaSomenteTotal confere se, a partir desta linha, o bloco é uma tabela de
+    ' EhTabelaDeItens confere se, a partir desta linha, o bloco é uma tabela de
     ' itens — ou seja, as próximas linhas NÃO-vazias contém "Total" antes de
     ' "TOTAL GERAL ARRECADADO".
-    Private Function LinhaSomenteTotal(linhas() As String, idx As Integer) As Boolean
+    Private Function EhTabelaDeItens(linhas() As String, idx As Integer) As Boolean
         ' At most 100 lines are scanned. The grand-total test runs first, so reaching the
         ' grand total before a "Total" line means no item table.
         For i As Integer = idx + 1 To Math.Min(idx + 100, linhas.Length - 1)
