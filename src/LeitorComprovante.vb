@@ -101,7 +101,7 @@ Friend Module LeitorComprovante
         For idx As Integer = 0 To linhas.Length - 1
             ' Each header line that passes the check yields exactly one item. A header that
             ' reaches the grand total before any "Total" line is not a table and is skipped.
-            If linhas(idx).Contains("Código da Receita") AndAlso LinhaSomenteTotal(linhas, idx) Then
+            If linhas(idx).Contains("Código da Receita") AndAlso EhTabelaDeItens(linhas, idx) Then
 
                 ' 3.1. Desce até "Total" — marca o fim da área de métricas
                 Dim iT = idx + 1
@@ -184,13 +184,13 @@ Friend Module LeitorComprovante
                 End If
 
                 ' 3.6. Passos finais: aplica o código recuperado à linha correta
-                Dim _uc = If(k >= idx, SepararDenominacaoNumRef(linhas(k).Trim()), Nothing)
+                Dim denominacaoNumRef = If(k >= idx, SepararDenominacaoNumRef(linhas(k).Trim()), Nothing)
 
                 r.Itens.Add(New ItemComprovante With {
                         .Enderecamento = If(j >= idx, ExtrairCodigos(linhas(j)), ""),
-                        .CodigoReceita = If(_uc Is Nothing, "", _uc.Item1),
-                        .NumeroReferencia = If(_uc Is Nothing, "", _uc.Item3),
-                        .Denominacao = If(_uc Is Nothing, "", _uc.Item2),
+                        .CodigoReceita = If(denominacaoNumRef Is Nothing, "", denominacaoNumRef.Item1),
+                        .NumeroReferencia = If(denominacaoNumRef Is Nothing, "", denominacaoNumRef.Item3),
+                        .Denominacao = If(denominacaoNumRef Is Nothing, "", denominacaoNumRef.Item2),
                         .Periodo = "",
                         .DataVencimento = dtVenc,
                         .ValorPrincipal = vPrin,
@@ -262,10 +262,10 @@ Friend Module LeitorComprovante
         Return If(resto.Length >= prox.Length, resto, prox)
     End Function
 
-    ' LinhaSomenteTotal confere se, a partir desta linha, o bloco é uma tabela de
+    ' EhTabelaDeItens confere se, a partir desta linha, o bloco é uma tabela de
     ' itens — ou seja, as próximas linhas NÃO-vazias contém "Total" antes de
     ' "TOTAL GERAL ARRECADADO".
-    Private Function LinhaSomenteTotal(linhas() As String, idx As Integer) As Boolean
+    Private Function EhTabelaDeItens(linhas() As String, idx As Integer) As Boolean
         ' At most 100 lines are scanned. The grand-total test runs first, so reaching the
         ' grand total before a "Total" line means no item table.
         For i As Integer = idx + 1 To Math.Min(idx + 100, linhas.Length - 1)
@@ -294,15 +294,15 @@ Friend Module LeitorComprovante
     Private Function ExtrairCodigos(codigoUC As String) As String
         ' Leading zeros are stripped only from the first part. So 000601 gives 6 and 01, that
         ' is 601, and 0005 gives "" and 05, that is 05.
-        Dim B = codigoUC.Trim()
+        Dim codigo = codigoUC.Trim()
         Dim p1, p2 As String
-        Select Case B.Length
-            Case 4 : p1 = B.Substring(0, 2) : p2 = B.Substring(2, 2)
-            Case 5 : p1 = B.Substring(0, 3) : p2 = B.Substring(3, 2)
-            Case 6 : p1 = B.Substring(0, 4) : p2 = B.Substring(4, 2)
-            Case 3 : p1 = B.Substring(0, 2) : p2 = B.Substring(2, 1)
+        Select Case codigo.Length
+            Case 4 : p1 = codigo.Substring(0, 2) : p2 = codigo.Substring(2, 2)
+            Case 5 : p1 = codigo.Substring(0, 3) : p2 = codigo.Substring(3, 2)
+            Case 6 : p1 = codigo.Substring(0, 4) : p2 = codigo.Substring(4, 2)
+            Case 3 : p1 = codigo.Substring(0, 2) : p2 = codigo.Substring(2, 1)
             ' Any other length simply loses all its leading zeros.
-            Case Else : Return B.TrimStart("0"c)
+            Case Else : Return codigo.TrimStart("0"c)
         End Select
         Return p1.TrimStart("0"c) & p2
     End Function
