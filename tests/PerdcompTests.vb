@@ -2,7 +2,7 @@ Imports ClosedXML.Excel
 Imports OpenQA.Selenium.Chrome
 Imports Portal
 
-''' <summary>R2 once against the PER/DCOMP part of the portal stand-in; R3/R4 use what it saved.</summary>
+''' <summary>The grid run, once against the PER/DCOMP part of the portal stand-in; the import and Excel tests use what it saved.</summary>
 Public Class PerdcompExecucao
     Implements IDisposable
 
@@ -65,7 +65,7 @@ Public Class PerdcompTests
     End Function
 
     <Fact>
-    Public Sub R2_MapeiaAsDuasPaginasGravaRecibosECsvEPulaOReciboQueAApiNaoTem()
+    Public Sub MapeiaAsDuasPaginasGravaRecibosECsvEPulaOReciboQueAApiNaoTem()
         Dim docs = _x.Parte.Documentos
         Assert.True(docs.Count > PortalPerdcomp.POR_PAGINA)
         Assert.Equal(docs.Select(Function(d) d.Numero), _x.Registros.Select(Function(r) r.NumeroPERDCOMP))
@@ -82,7 +82,7 @@ Public Class PerdcompTests
     End Sub
 
     <Fact>
-    Public Sub R3_ImportaOsRecibosNasTresTabelasEUmaSegundaImportacaoSubstitui()
+    Public Sub ImportaOsRecibosNasTresTabelasEUmaSegundaImportacaoSubstitui()
         Dim comRecibo = _x.Parte.Documentos.Where(Function(d) d.Tipo = "R").ToList()
         Assert.Equal(comRecibo.Count, Importar().Count)
         Importar()
@@ -95,7 +95,7 @@ Public Class PerdcompTests
     End Sub
 
     <Fact>
-    Public Sub R4_ExcelTemAsTresAbasComAsLinhasImportadas()
+    Public Sub ExcelTemAsTresAbasComAsLinhasImportadas()
         Dim docs = Importar()
         Dim xlsx = Path.Combine(_pasta, "perdcomp.xlsx")
         Call New ExportadorExcelPerdcomp With {.ConnString = CONN}.Executar(xlsx, PerdcompExecucao.CNPJ)
@@ -109,7 +109,7 @@ Public Class PerdcompTests
     End Sub
 
     <Fact>
-    Public Sub R2_CancelarParaEntrePaginasESemBaixar()
+    Public Sub CancelarParaEntrePaginasESemBaixar()
         Dim parte As PortalPerdcomp = Nothing
         Dim logs As New List(Of String)
         Using pc = PerdcompExecucao.Iniciar(parte)
@@ -123,7 +123,7 @@ Public Class PerdcompTests
     End Sub
 
     <Fact>
-    Public Sub R2_GridNumFrameDentroDoFrameDoECacMapeiaTodasAsPaginas()
+    Public Sub GridNumFrameDentroDoFrameDoECacMapeiaTodasAsPaginas()
         Dim parte As PortalPerdcomp = Nothing
         Dim logs As New List(Of String)
         Using pc = PerdcompExecucao.Iniciar(parte, "/ecac/Aplicacao.aspx")
@@ -134,7 +134,7 @@ Public Class PerdcompTests
     End Sub
 
     <Fact>
-    Public Sub R3_ReimportarNumeroComEspacosSubstituiODocumento()
+    Public Sub ReimportarNumeroComEspacosSubstituiODocumento()
         Dim repo As New RepositorioPerdcomp(CONN)
         repo.GarantirTabelas()
         Dim doc As New PerdcompDocumento With {.NumeroPerdcomp = " 12345.12345.123456.1.3.04-1234 "}
