@@ -54,36 +54,36 @@ Public Class PerdcompTests
 
     ' The form's database (Data Source is never contacted by the SQL stand-in), in a new folder per test.
     Private Const CONN As String = "Data Source=.\sqlexpress;Initial Catalog=eSOCIAL;User ID=sa;Password=x;"
-    Private ReadOnly _x As PerdcompExecucao
+    Private ReadOnly _execucao As PerdcompExecucao
 
-    Public Sub New(x As PerdcompExecucao)
-        _x = x
+    Public Sub New(execucao As PerdcompExecucao)
+        _execucao = execucao
     End Sub
 
     Private Function Importar() As List(Of PerdcompDocumento)
-        Return New ImportadorPerdcompPdf With {.ConnString = CONN, .FiltroCnpj = PerdcompExecucao.CNPJ}.Executar(_x.PastaRecibos)
+        Return New ImportadorPerdcompPdf With {.ConnString = CONN, .FiltroCnpj = PerdcompExecucao.CNPJ}.Executar(_execucao.PastaRecibos)
     End Function
 
     <Fact>
     Public Sub MapeiaAsDuasPaginasGravaRecibosECsvEPulaOReciboQueAApiNaoTem()
-        Dim docs = _x.Parte.Documentos
+        Dim docs = _execucao.Parte.Documentos
         Assert.True(docs.Count > PortalPerdcomp.POR_PAGINA)
-        Assert.Equal(docs.Select(Function(d) d.Numero), _x.Registros.Select(Function(r) r.NumeroPERDCOMP))
+        Assert.Equal(docs.Select(Function(d) d.Numero), _execucao.Registros.Select(Function(r) r.NumeroPERDCOMP))
         ' The document sent today has no copy yet: logged with the 404 and left without a receipt.
-        Dim hoje = _x.Registros.Single(Function(r) r.Tipo = "E")
+        Dim hoje = _execucao.Registros.Single(Function(r) r.Tipo = "E")
         Assert.False(hoje.ReciboDownloaded)
-        Assert.Contains(_x.Logs, Function(l) l.Contains("✘ " & hoje.NumeroPERDCOMP & " — API status 404"))
-        Dim pdfs = Directory.GetFiles(_x.PastaRecibos, "*.pdf")
+        Assert.Contains(_execucao.Logs, Function(l) l.Contains("✘ " & hoje.NumeroPERDCOMP & " — API status 404"))
+        Dim pdfs = Directory.GetFiles(_execucao.PastaRecibos, "*.pdf")
         Assert.Equal(docs.Count - 1, pdfs.Length)
-        Assert.All(_x.Registros.Where(Function(r) r.Tipo = "R"), Sub(r) Assert.True(r.ReciboDownloaded AndAlso File.Exists(r.ArquivoRecibo)))
-        Dim csv = File.ReadAllLines(Directory.GetFiles(_x.PastaRecibos, "PERDCOMP_*.csv").Single())
+        Assert.All(_execucao.Registros.Where(Function(r) r.Tipo = "R"), Sub(r) Assert.True(r.ReciboDownloaded AndAlso File.Exists(r.ArquivoRecibo)))
+        Dim csv = File.ReadAllLines(Directory.GetFiles(_execucao.PastaRecibos, "PERDCOMP_*.csv").Single())
         Assert.Equal(docs.Count + 1, csv.Length)
         Assert.StartsWith($"""R"";""{docs(1).Data:dd\/MM\/yyyy}"";""{docs(1).Numero}""", csv(2))
     End Sub
 
     <Fact>
     Public Sub ImportaOsRecibosNasTresTabelasEUmaSegundaImportacaoSubstitui()
-        Dim comRecibo = _x.Parte.Documentos.Where(Function(d) d.Tipo = "R").ToList()
+        Dim comRecibo = _execucao.Parte.Documentos.Where(Function(d) d.Tipo = "R").ToList()
         Assert.Equal(comRecibo.Count, Importar().Count)
         Importar()
         Assert.Equal(comRecibo.Count, CInt(Escalar(CONN, "SELECT COUNT(*) FROM dbo.PerdcompDocumentos")))
