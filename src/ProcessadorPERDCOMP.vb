@@ -1012,7 +1012,7 @@ Public Class ProcessadorPERDCOMP
 
             ' Matches both formatted ID forms: 14 digits with "/" and 11 digits with "-".
             Dim rxNi As New Regex("\d{2}\.\d{3}\.\d{3}/\d{4}-\d{2}|\d{3}\.\d{3}\.\d{3}-\d{2}")
-            Dim receiverNi As String = ""
+            Dim titularNi As String = ""
             Dim deleganteNi As String = ""
             For Each linha In texto.Split(New Char() {ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
                 Dim ln = linha.Trim()
@@ -1020,7 +1020,7 @@ Public Class ProcessadorPERDCOMP
                     ' Only the first line of each kind is kept.
                     If deleganteNi = "" Then deleganteNi = ln
                 ElseIf ln.IndexOf("Titular", StringComparison.OrdinalIgnoreCase) >= 0 Then
-                    If receiverNi = "" Then receiverNi = ln
+                    If titularNi = "" Then titularNi = ln
                 End If
             Next
             If deleganteNi <> "" Then
@@ -1029,10 +1029,10 @@ Public Class ProcessadorPERDCOMP
                     perfilAtivo = SomenteDigitos(mP.Value) : descricao = deleganteNi : ehProcurador = True : Return True
                 End If
             End If
-            If receiverNi <> "" Then
-                Dim mT = rxNi.Match(receiverNi)
+            If titularNi <> "" Then
+                Dim mT = rxNi.Match(titularNi)
                 If mT.Success Then
-                    perfilAtivo = SomenteDigitos(mT.Value) : descricao = receiverNi : ehProcurador = False : Return True
+                    perfilAtivo = SomenteDigitos(mT.Value) : descricao = titularNi : ehProcurador = False : Return True
                 End If
             End If
             Dim mQ = rxNi.Match(texto)
