@@ -628,9 +628,9 @@ Public Class ProcessadorPERDCOMP
                 Try
                     Dim divs = _driver.FindElements(By.CssSelector("simple-collapsible"))
                     If indice < divs.Count Then
-                        Dim ics2 = divs(indice).FindElements(By.CssSelector("i.icon-print, i[class*='icon-print']"))
+                        Dim iconesBloco = divs(indice).FindElements(By.CssSelector("i.icon-print, i[class*='icon-print']"))
                         ' Within the row's block, the last print icon is used.
-                        If ics2.Count > 0 Then btn = ics2(ics2.Count - 1)
+                        If iconesBloco.Count > 0 Then btn = iconesBloco(iconesBloco.Count - 1)
                     End If
                 Catch
                 End Try
@@ -865,16 +865,16 @@ Public Class ProcessadorPERDCOMP
                     For Each lk In links.Cast(Of IWebElement)().Reverse()
                         Dim txt = lk.Text.Trim()
                         If txt = "»" OrElse txt = "›" OrElse txt = ">" Then
-                            Dim classeL = False
+                            Dim liDesabilitado = False
                             Try
                                 Dim pai = DirectCast(_driver, IJavaScriptExecutor).ExecuteScript("return arguments[0].closest('li');", lk)
                                 If TypeOf pai Is IWebElement Then
                                     Dim cls = If(DirectCast(pai, IWebElement).GetAttribute("class"), "")
-                                    classeL = cls.Contains("disabled")
+                                    liDesabilitado = cls.Contains("disabled")
                                 End If
                             Catch
                             End Try
-                            If Not classeL Then
+                            If Not liDesabilitado Then
                                 btn = lk : Exit For
                             End If
                         End If
