@@ -83,7 +83,7 @@ Public Class ExportadorExcelPerdcomp
         Dim dt As New DataTable()
         Using cmd As New SqlCommand(sql, cn)
             ' The filter is always a string, and '' switches the WHERE condition off.
-            cmd.Parameters.AddWithValue("@f", CObj(filtro))
+            cmd.Parameters.AddWithValue("@f", filtro)
             Using da As New SqlDataAdapter(cmd) : da.Fill(dt) : End Using
         End Using
 

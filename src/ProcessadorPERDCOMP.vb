@@ -612,7 +612,7 @@ Public Class ProcessadorPERDCOMP
         Try
             Dim js = DirectCast(_driver, IJavaScriptExecutor)
             Dim handleOrigem = _driver.CurrentWindowHandle
-            Dim handlesAntes = _driver.WindowHandles.Cast(Of String)().ToList()
+            Dim handlesAntes = _driver.WindowHandles.ToList()
 
             Dim btn As IWebElement = Nothing
 
@@ -641,7 +641,7 @@ Public Class ProcessadorPERDCOMP
                     Dim linhas = _driver.FindElements(By.CssSelector("table tbody tr"))
                     If indice < linhas.Count Then
                         Dim acoes = linhas(indice).FindElements(By.TagName("a"))
-                        For Each acao In acoes.Cast(Of IWebElement)().Reverse()
+                        For Each acao In acoes.Reverse()
                             Dim t = acao.GetAttribute("title")
                             If t Is Nothing Then t = ""
                             Dim cls = If(acao.GetAttribute("class"), "")
@@ -714,7 +714,7 @@ Public Class ProcessadorPERDCOMP
                 If String.IsNullOrEmpty(janelaNova) Then
                     ' Takes the first new handle. The driver stays switched to it until the Close
                     ' below.
-                    For Each h In _driver.WindowHandles.Cast(Of String)()
+                    For Each h In _driver.WindowHandles
                         If Not handlesAntes.Contains(h) Then
                             janelaNova = h
                             _driver.SwitchTo().Window(janelaNova)
@@ -862,7 +862,7 @@ Public Class ProcessadorPERDCOMP
                     Dim links = _driver.FindElements(By.CssSelector("ngb-pagination a, .pagination a"))
                     ' Scans from the end of the pager. A link whose enclosing li has the disabled
                     ' class is skipped.
-                    For Each lk In links.Cast(Of IWebElement)().Reverse()
+                    For Each lk In links.Reverse()
                         Dim txt = lk.Text.Trim()
                         If txt = "»" OrElse txt = "›" OrElse txt = ">" Then
                             Dim liDesabilitado = False
