@@ -702,9 +702,8 @@ Public Class ProcessadorPERDCOMP
                 Thread.Sleep(200)
 
                 If String.IsNullOrEmpty(janelaNova) Then
-                    Dim arquivosDiretamente = Directory.GetFiles(_pastaDownloadChrome, "*.pdf")
                     ' Any PDF not in the snapshot counts, whatever its name.
-                    If arquivosDiretamente.Any(Function(f) Not snapshotAntes.Contains(f)) Then
+                    If Directory.GetFiles(_pastaDownloadChrome, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f)) Then
                         RegistrarPDF(snapshotAntes, reg)
                         Log("    PDF detectado diretamente.")
                         Return True
@@ -725,8 +724,7 @@ Public Class ProcessadorPERDCOMP
                 End If
 
                 If Not String.IsNullOrEmpty(janelaNova) Then
-                    Dim arquivosAba = Directory.GetFiles(_pastaDownloadChrome, "*.pdf")
-                    If arquivosAba.Any(Function(f) Not snapshotAntes.Contains(f)) Then
+                    If Directory.GetFiles(_pastaDownloadChrome, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f)) Then
                         pdfBaixadoNaAba = True
                         Exit Do
                     End If
@@ -777,8 +775,7 @@ Public Class ProcessadorPERDCOMP
                 arquivosNovos = arquivosNovos.OrderByDescending(Function(f) File.GetCreationTime(f)).ToArray()
             End If
             Dim arquivoOrigem = arquivosNovos(0)
-            Dim nomeDestino = SanitizarNome(reg.NumeroPERDCOMP) & ".pdf"
-            Dim pathDestino = Path.Combine(_pastaSaida, nomeDestino)
+            Dim pathDestino = Path.Combine(_pastaSaida, SanitizarNome(reg.NumeroPERDCOMP) & ".pdf")
             Try
                 ' An existing destination is overwritten by Copy, and then deletion of the source
                 ' is attempted. If the move or copy fails, the record points at the file left in
@@ -903,8 +900,7 @@ Public Class ProcessadorPERDCOMP
             Thread.Sleep(200)
             Try
                 ' Same rule as the click path: any PDF not in the snapshot counts.
-                Dim novos = Directory.GetFiles(pasta, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f))
-                If novos Then Return True
+                If Directory.GetFiles(pasta, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f)) Then Return True
             Catch
             End Try
         Loop While DateTime.Now.Subtract(ini) < timeout
@@ -1204,10 +1200,9 @@ Public Class ProcessadorPERDCOMP
             ' order, and indices(k) maps each one back.
             For k As Integer = 0 To indices.Count - 1
                 Dim reg = _registros(indices(k))
-                Dim numero As String = SomenteDigitos(reg.NumeroPERDCOMP)
                 Dim item As New Dictionary(Of String, Object)()
                 item("k") = k
-                item("url") = API_COPIA_BASE & numero
+                item("url") = API_COPIA_BASE & SomenteDigitos(reg.NumeroPERDCOMP)
                 itens.Add(item)
             Next
 

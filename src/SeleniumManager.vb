@@ -181,8 +181,7 @@ Public Module SeleniumManager
     Public Function DriverVivo() As Boolean
         If _driver Is Nothing Then Return False
         Try
-            Dim h = _driver.CurrentWindowHandle
-            Return Not String.IsNullOrEmpty(h)
+            Return Not String.IsNullOrEmpty(_driver.CurrentWindowHandle)
         Catch
             Return False
         End Try
@@ -290,8 +289,7 @@ Public Module SeleniumManager
                     .UseShellExecute = False,
                     .CreateNoWindow = True
                 }
-                Dim tk = Process.Start(psi)
-                tk.WaitForExit(5000)
+                Process.Start(psi).WaitForExit(5000)
             Catch
             End Try
         End Try

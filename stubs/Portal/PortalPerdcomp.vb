@@ -53,9 +53,8 @@ Public Class PortalPerdcomp
         If req.Caminho = "/ecac/Aplicacao.aspx" Then Return Resposta.Html("<!DOCTYPE html><html><head><meta charset=""utf-8""><title>e-CAC</title></head><body>" &
             "<iframe id=""frmApp"" src=""/perdcomp-web/"" style=""width:100%;height:640px""></iframe></body></html>")
         If req.Caminho <> "/" AndAlso Not req.Caminho.StartsWith("/perdcomp-web") Then Return Resposta.NaoEncontrado()
-        Dim ni = FormatarCnpj(Cnpj)
         Return Resposta.Html("<!DOCTYPE html><html><head><meta charset=""utf-8""><title>PER/DCOMP Web</title></head><body>" &
-            $"<div id=""informacao-perfil""><span>Titular (Responsável Legal): {ni} - {Nome}</span></div>" &
+            $"<div id=""informacao-perfil""><span>Titular (Responsável Legal): {FormatarCnpj(Cnpj)} - {Nome}</span></div>" &
             "<h2>PER/DCOMP Web - Documentos Enviados</h2>" &
             "<iframe src=""/perdcomp-web/documentos-enviados?pagina=1"" style=""width:100%;height:560px""></iframe></body></html>")
     End Function
