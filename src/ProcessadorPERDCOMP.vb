@@ -694,12 +694,12 @@ Public Class ProcessadorPERDCOMP
                 Return False
             End If
 
-            Dim prazoMonitor = DateTime.Now.AddSeconds(20)
+            Dim prazoMonitor = DateTime.Now.AddSeconds(TIMEOUT_PDF_S)
             Dim janelaNova As String = ""
             Dim pdfBaixadoNaAba As Boolean = False
 
             Do
-                Thread.Sleep(200)
+                Thread.Sleep(POLL_PDF_MS)
 
                 If String.IsNullOrEmpty(janelaNova) Then
                     ' Any PDF not in the snapshot counts, whatever its name.
@@ -897,7 +897,7 @@ Public Class ProcessadorPERDCOMP
     Private Function AguardarPDF(pasta As String, snapshotAntes As HashSet(Of String), timeout As TimeSpan) As Boolean
         Dim ini = DateTime.Now
         Do
-            Thread.Sleep(200)
+            Thread.Sleep(POLL_PDF_MS)
             Try
                 ' Same rule as the click path: any PDF not in the snapshot counts.
                 If Directory.GetFiles(pasta, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f)) Then Return True
