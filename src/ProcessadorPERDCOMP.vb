@@ -612,7 +612,7 @@ Public Class ProcessadorPERDCOMP
         Try
             Dim js = DirectCast(_driver, IJavaScriptExecutor)
             Dim handleOrigem = _driver.CurrentWindowHandle
-            Dim handlesAntes = _driver.WindowHandles.Cast(Of String)().ToList()
+            Dim handlesAntes = _driver.WindowHandles.ToList()
 
             Dim btn As IWebElement = Nothing
 
@@ -628,9 +628,9 @@ Public Class ProcessadorPERDCOMP
                 Try
                     Dim divs = _driver.FindElements(By.CssSelector("simple-collapsible"))
                     If indice < divs.Count Then
-                        Dim ics2 = divs(indice).FindElements(By.CssSelector("i.icon-print, i[class*='icon-print']"))
+                        Dim iconesBloco = divs(indice).FindElements(By.CssSelector("i.icon-print, i[class*='icon-print']"))
                         ' Within the row's block, the last print icon is used.
-                        If ics2.Count > 0 Then btn = ics2(ics2.Count - 1)
+                        If iconesBloco.Count > 0 Then btn = iconesBloco(iconesBloco.Count - 1)
                     End If
                 Catch
                 End Try
@@ -641,7 +641,7 @@ Public Class ProcessadorPERDCOMP
                     Dim linhas = _driver.FindElements(By.CssSelector("table tbody tr"))
                     If indice < linhas.Count Then
                         Dim acoes = linhas(indice).FindElements(By.TagName("a"))
-                        For Each acao In acoes.Cast(Of IWebElement)().Reverse()
+                        For Each acao In acoes.Reverse()
                             Dim t = acao.GetAttribute("title")
                             If t Is Nothing Then t = ""
                             Dim cls = If(acao.GetAttribute("class"), "")
@@ -694,17 +694,16 @@ Public Class ProcessadorPERDCOMP
                 Return False
             End If
 
-            Dim prazoMonitor = DateTime.Now.AddSeconds(20)
+            Dim prazoMonitor = DateTime.Now.AddSeconds(TIMEOUT_PDF_S)
             Dim janelaNova As String = ""
             Dim pdfBaixadoNaAba As Boolean = False
 
             Do
-                Thread.Sleep(200)
+                Thread.Sleep(POLL_PDF_MS)
 
                 If String.IsNullOrEmpty(janelaNova) Then
-                    Dim arquivosDiretamente = Directory.GetFiles(_pastaDownloadChrome, "*.pdf")
                     ' Any PDF not in the snapshot counts, whatever its name.
-                    If arquivosDiretamente.Any(Function(f) Not snapshotAntes.Contains(f)) Then
+                    If Directory.GetFiles(_pastaDownloadChrome, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f)) Then
                         RegistrarPDF(snapshotAntes, reg)
                         Log("    PDF detectado diretamente.")
                         Return True
@@ -714,7 +713,7 @@ Public Class ProcessadorPERDCOMP
                 If String.IsNullOrEmpty(janelaNova) Then
                     ' Takes the first new handle. The driver stays switched to it until the Close
                     ' below.
-                    For Each h In _driver.WindowHandles.Cast(Of String)()
+                    For Each h In _driver.WindowHandles
                         If Not handlesAntes.Contains(h) Then
                             janelaNova = h
                             _driver.SwitchTo().Window(janelaNova)
@@ -725,8 +724,7 @@ Public Class ProcessadorPERDCOMP
                 End If
 
                 If Not String.IsNullOrEmpty(janelaNova) Then
-                    Dim arquivosAba = Directory.GetFiles(_pastaDownloadChrome, "*.pdf")
-                    If arquivosAba.Any(Function(f) Not snapshotAntes.Contains(f)) Then
+                    If Directory.GetFiles(_pastaDownloadChrome, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f)) Then
                         pdfBaixadoNaAba = True
                         Exit Do
                     End If
@@ -777,8 +775,7 @@ Public Class ProcessadorPERDCOMP
                 arquivosNovos = arquivosNovos.OrderByDescending(Function(f) File.GetCreationTime(f)).ToArray()
             End If
             Dim arquivoOrigem = arquivosNovos(0)
-            Dim nomeDestino = SanitizarNome(reg.NumeroPERDCOMP) & ".pdf"
-            Dim pathDestino = Path.Combine(_pastaSaida, nomeDestino)
+            Dim pathDestino = Path.Combine(_pastaSaida, SanitizarNome(reg.NumeroPERDCOMP) & ".pdf")
             Try
                 ' An existing destination is overwritten by Copy, and then deletion of the source
                 ' is attempted. If the move or copy fails, the record points at the file left in
@@ -862,19 +859,19 @@ Public Class ProcessadorPERDCOMP
                     Dim links = _driver.FindElements(By.CssSelector("ngb-pagination a, .pagination a"))
                     ' Scans from the end of the pager. A link whose enclosing li has the disabled
                     ' class is skipped.
-                    For Each lk In links.Cast(Of IWebElement)().Reverse()
+                    For Each lk In links.Reverse()
                         Dim txt = lk.Text.Trim()
                         If txt = "»" OrElse txt = "›" OrElse txt = ">" Then
-                            Dim classeL = False
+                            Dim liDesabilitado = False
                             Try
                                 Dim pai = DirectCast(_driver, IJavaScriptExecutor).ExecuteScript("return arguments[0].closest('li');", lk)
                                 If TypeOf pai Is IWebElement Then
                                     Dim cls = If(DirectCast(pai, IWebElement).GetAttribute("class"), "")
-                                    classeL = cls.Contains("disabled")
+                                    liDesabilitado = cls.Contains("disabled")
                                 End If
                             Catch
                             End Try
-                            If Not classeL Then
+                            If Not liDesabilitado Then
                                 btn = lk : Exit For
                             End If
                         End If
@@ -900,11 +897,10 @@ Public Class ProcessadorPERDCOMP
     Private Function AguardarPDF(pasta As String, snapshotAntes As HashSet(Of String), timeout As TimeSpan) As Boolean
         Dim ini = DateTime.Now
         Do
-            Thread.Sleep(200)
+            Thread.Sleep(POLL_PDF_MS)
             Try
                 ' Same rule as the click path: any PDF not in the snapshot counts.
-                Dim novos = Directory.GetFiles(pasta, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f))
-                If novos Then Return True
+                If Directory.GetFiles(pasta, "*.pdf").Any(Function(f) Not snapshotAntes.Contains(f)) Then Return True
             Catch
             End Try
         Loop While DateTime.Now.Subtract(ini) < timeout
@@ -1012,7 +1008,7 @@ Public Class ProcessadorPERDCOMP
 
             ' Matches both formatted ID forms: 14 digits with "/" and 11 digits with "-".
             Dim rxNi As New Regex("\d{2}\.\d{3}\.\d{3}/\d{4}-\d{2}|\d{3}\.\d{3}\.\d{3}-\d{2}")
-            Dim receiverNi As String = ""
+            Dim titularNi As String = ""
             Dim deleganteNi As String = ""
             For Each linha In texto.Split(New Char() {ChrW(10), ChrW(13)}, StringSplitOptions.RemoveEmptyEntries)
                 Dim ln = linha.Trim()
@@ -1020,7 +1016,7 @@ Public Class ProcessadorPERDCOMP
                     ' Only the first line of each kind is kept.
                     If deleganteNi = "" Then deleganteNi = ln
                 ElseIf ln.IndexOf("Titular", StringComparison.OrdinalIgnoreCase) >= 0 Then
-                    If receiverNi = "" Then receiverNi = ln
+                    If titularNi = "" Then titularNi = ln
                 End If
             Next
             If deleganteNi <> "" Then
@@ -1029,10 +1025,10 @@ Public Class ProcessadorPERDCOMP
                     perfilAtivo = SomenteDigitos(mP.Value) : descricao = deleganteNi : ehProcurador = True : Return True
                 End If
             End If
-            If receiverNi <> "" Then
-                Dim mT = rxNi.Match(receiverNi)
+            If titularNi <> "" Then
+                Dim mT = rxNi.Match(titularNi)
                 If mT.Success Then
-                    perfilAtivo = SomenteDigitos(mT.Value) : descricao = receiverNi : ehProcurador = False : Return True
+                    perfilAtivo = SomenteDigitos(mT.Value) : descricao = titularNi : ehProcurador = False : Return True
                 End If
             End If
             Dim mQ = rxNi.Match(texto)
@@ -1204,10 +1200,9 @@ Public Class ProcessadorPERDCOMP
             ' order, and indices(k) maps each one back.
             For k As Integer = 0 To indices.Count - 1
                 Dim reg = _registros(indices(k))
-                Dim numero As String = SomenteDigitos(reg.NumeroPERDCOMP)
                 Dim item As New Dictionary(Of String, Object)()
                 item("k") = k
-                item("url") = API_COPIA_BASE & numero
+                item("url") = API_COPIA_BASE & SomenteDigitos(reg.NumeroPERDCOMP)
                 itens.Add(item)
             Next
 
