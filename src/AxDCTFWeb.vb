@@ -127,7 +127,7 @@ Public Class AxDCTFWeb
         Return ""
     End Function
 
-    Private Sub Button1_Click_1(sender As Object, e As EventArgs) Handles Button1.Click
+    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         Try
             ' Se já existe um Chrome de automação com a porta de debug aberta, reutiliza.
             If ChromeDebugAtivo(PORTA_DCTF) Then
