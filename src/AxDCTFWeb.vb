@@ -318,9 +318,7 @@ Public Class AxDCTFWeb
                          importador.Executar()
 
                          ' 2) Gera o CSV com os saldos a pagar do CNPJ solicitado.
-                         Dim arquivo As String = Path.Combine(pastaXmls,
-                             $"DctfWeb_Resumo_{cnpjSolicitado}.csv")
-                         ExportarCsvResumo(arquivo, cnpjSolicitado)
+                         ExportarCsvResumo(Path.Combine(pastaXmls, $"DctfWeb_Resumo_{cnpjSolicitado}.csv"), cnpjSolicitado)
                      Catch ex As Exception
                          Log("ERRO: " & ex.Message)
                      Finally
